@@ -1,7 +1,7 @@
 Imports System.Runtime.InteropServices
 Imports System.Text
 
-Namespace Belvinix
+Namespace Luna
 
     ''' <summary>
     ''' 簡体字・繁体字変換クラス

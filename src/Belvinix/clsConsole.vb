@@ -4,7 +4,7 @@ Imports System.Runtime.InteropServices
 Imports System.Text
 Imports System.IO
 
-Namespace Belvinix
+Namespace Luna
 ''' <summary>
 ''' システムコンソールを開く
 ''' </summary>

@@ -7,7 +7,7 @@ Imports System.ComponentModel
 Imports System.Runtime.InteropServices
 Imports C1.Win.C1FlexGrid
 
-Namespace Belvinix
+Namespace Luna
 
 #Region "一般的な関数"
 ''' <summary>

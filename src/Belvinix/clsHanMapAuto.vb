@@ -1,7 +1,7 @@
 Option Strict On
 Option Explicit On
 
-Namespace Belvinix
+Namespace Luna
 ''' <summary>
 ''' Places the jobs read from one DataTable column onto sheets of MapEven equal slots. Jobs whose
 ''' quantities differ by at most MapThreshold share a sheet.

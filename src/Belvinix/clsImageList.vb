@@ -1,6 +1,6 @@
 Option Strict On
 Option Explicit On
-Namespace Belvinix
+Namespace Luna
 Public Class clsImageList
     Implements IDisposable
     '

@@ -3,7 +3,7 @@ Option Explicit On
 
 Imports System.ComponentModel
 
-Namespace Belvinix
+Namespace Luna
 
 Partial Public Class clsLayoutField
     Implements IDisposable

@@ -11,7 +11,7 @@ Imports VB = Microsoft.VisualBasic
 Imports Microsoft.VisualBasic.Compatibility
 
 
-Namespace Belvinix
+Namespace Luna
 Partial Public Class clsLayoutField
     Implements IDisposable
 

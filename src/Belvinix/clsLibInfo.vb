@@ -1,4 +1,4 @@
-Namespace Belvinix
+Namespace Luna
 ''' <summary>
 ''' 本ライブラリの情報クラス
 ''' </summary>

@@ -1,4 +1,4 @@
-Namespace Belvinix
+Namespace Luna
 ''' <summary>
 ''' メッセージテーブルの要素
 ''' </summary>

@@ -3,7 +3,7 @@ Imports System.IO.Compression
 Imports System.Xml.Serialization
 Imports System.Data
 
-Namespace Belvinix
+Namespace Luna
 ''' <summary>
 ''' 複数のデータテーブルを格納した物
 ''' </summary>

@@ -6,7 +6,7 @@ Imports System.ComponentModel
 Imports System.Xml.Serialization
 Imports System.Reflection
 
-Namespace Belvinix
+Namespace Luna
 ''' <summary>
 ''' 用紙情報定義
 ''' </summary>

@@ -1,4 +1,4 @@
-Namespace Belvinix
+Namespace Luna
 Public Class clsPrinterCmmDef
     Private Const PRTDEF_NAME As String = "CmmPrinter.JPP"
 

@@ -1,4 +1,4 @@
-Namespace Belvinix
+Namespace Luna
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Class ctlImageListEdit
     Inherits System.Windows.Forms.UserControl

@@ -1,6 +1,6 @@
 Imports C1.Win.C1FlexGrid
 
-Namespace Belvinix
+Namespace Luna
 Public Class ctlImageListEdit
     ''' <summary>
     ''' Shared by all instances. It must be set before Setup, because cell, grid and control sizes
@@ -224,7 +224,7 @@ Public Class ctlImageListEdit
         ' tooltip.
         If s IsNot Nothing AndAlso g Is grdImageList Then
             If s.Length > 0 Then s &= vbNewLine
-            s &= Belvinix.clsMessage.Text("Del:削除／Ins:挿入")
+            s &= clsMessage.Text("Del:削除／Ins:挿入")
         End If
         tooltipGrid.SetToolTip(g, s)
     End Sub

@@ -1,6 +1,6 @@
 Option Strict Off
 Option Explicit On
-Namespace Belvinix.Wings
+Namespace Luna.Wings
 Module CheckDigit
 	
 	Private Const C39CHAR As String = "0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZ-. $/+%"
