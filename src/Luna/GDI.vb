@@ -46,6 +46,7 @@ Public Class GDI
     Public Const BI_RGB As Integer = 0
     Public Const DIB_RGB_COLORS As Integer = 0     ' color table in RGBs
     Public Const DIB_PAL_COLORS As Integer = 1
+    Public Const FW_DONTCARE As Integer = 0, OUT_TT_PRECIS As Byte = 4, ANTIALIASED_QUALITY As Byte = 4, DEFAULT_PITCH As Byte = 0
 
 
 
@@ -108,6 +109,7 @@ Public Class GDI
     <Runtime.InteropServices.StructLayout(Runtime.InteropServices.LayoutKind.Sequential, pack:=4)>
     Public Structure BITMAPINFO
         Public bmiHeader As BITMAPINFOHEADER
+        <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.ByValArray, SizeConst:=1)>
         Public bmiCollors0() As RGBQUAD
     End Structure
 

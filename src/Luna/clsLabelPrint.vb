@@ -164,7 +164,7 @@ Partial Public Class clsLabelPrint : Implements IDisposable
             bmi.bmiHeader.biSize = Runtime.InteropServices.Marshal.SizeOf(GetType(GDI.BITMAPINFOHEADER))
             bmi.bmiHeader.biPlanes = 1
             bmi.bmiHeader.biBitCount = 32
-            bmi.bmiHeader.biCompression = GDI.BI.RGB
+            bmi.bmiHeader.biCompression = GDI.BI_RGB
             bmi.bmiHeader.biSizeImage = 0
             bmi.bmiHeader.biXPelsperMeter = 0
             bmi.bmiHeader.biYPelsPerMeter = 0
@@ -209,7 +209,7 @@ Partial Public Class clsLabelPrint : Implements IDisposable
                                         ' ANDs the bitmap into what is already drawn: white pixels
                                         ' leave the page unchanged and dark pixels darken it, and
                                         ' the alpha channel plays no part.
-                                        GDI.StretchDIBits(dc, offset.X, offset.Y, rcfld.Width, rcfld.Height, 0, 0, bdat.Width, bdat.Height, bdat.Scan0, bmi, GDI.DIB.RGB_COLORS, GDI.ROP.SRCAND)
+                                        GDI.StretchDIBits(dc, offset.X, offset.Y, rcfld.Width, rcfld.Height, 0, 0, bdat.Width, bdat.Height, bdat.Scan0, bmi, GDI.DIB_RGB_COLORS, GDI.ROP.SRCAND)
 
                                         ' The HDC must be released before g is used again through
                                         ' GDI+, and this happens once per bitmap field, inside the
@@ -440,7 +440,7 @@ Partial Public Class clsLabelPrint : Implements IDisposable
 
             If devMode = IntPtr.Zero Then Throw New Exception(clsMessage.Text("デバイスの設定を取得できません"))
 
-            Dim dmFields As Integer = GDI.DM.COPIES
+            Dim dmFields As Integer = GDI.DEVMODE.DM.Copies
             Dim np As Integer = Runtime.InteropServices.Marshal.OffsetOf(GetType(GDI.DEVMODE), "dmCopies").ToInt32
             ' dmCopies is a 16-bit field, so count is narrowed to Short, and a count outside the
             ' Int16 range raises an overflow.
