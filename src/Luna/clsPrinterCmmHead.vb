@@ -2,7 +2,7 @@ Namespace Luna
 ''' <summary>
 ''' CMM プリンターの印字ヘッドごとの設定 (clsPrinterInfo.HeadInfo の要素)
 ''' </summary>
-<Serializable, System.ComponentModel.TypeConverter(GetType(PropertyDisplayConverter))>
+<Serializable>
 Public Class clsPrinterCmmHead
 
     Public Sub New()
