@@ -4,7 +4,9 @@
  * winspool.drv (OpenPrinter, ClosePrinter, DocumentProperties, GetPrinter) and shell32.dll
  * (SHGetFileInfo). Mapped by <dllmap> in App.config. Drawing and measuring go through libgdiplus:
  * under Mono an HDC is libgdiplus' GpGraphics*, and GdipCreateFromHDC draws onto its surface.
- * Strings of Auto/Ansi declares arrive as UTF-8 (counts are UTF-16 units), Unicode ones as UTF-16.
+ * Under Mono, strings of Auto/Ansi declares arrive as UTF-8 (counts stay UTF-16 units): TextOut,
+ * DrawText, CreateDC, ScriptStringAnalyse; Unicode ones as UTF-16: LOGFONT (clsFont, LOGFONTW),
+ * DOCINFO, the API class (winspool, shell32). Mono binds the unsuffixed names first.
  * Only MM_TEXT is known (other map modes draw as MM_TEXT); DrawText does no '&' prefixes.
  * A printer DC (CreateDC) is a page bitmap; EndPage saves page 1 to DOCINFO.pOutputFile and page n
  * to "<name>-n<ext>" (TIFF for .tif/.tiff, PNG otherwise; no file name: <tmp>/<device>.png).
@@ -69,9 +71,6 @@ GpStatus GdipTransformPath(GpPath *, GpMatrix *);
 GpStatus GdipDrawPath(GpGraphics *, GpPen *, GpPath *);
 GpStatus GdipDeletePath(GpPath *);
 GpStatus GdipIsVisibleRegionPoint(GpRegion *, float, float, GpGraphics *, BOOL *);
-GpStatus GdipCreateImageAttributes(GpImageAttributes **);
-GpStatus GdipSetImageAttributesColorKeys(GpImageAttributes *, int, BOOL, unsigned int, unsigned int);
-GpStatus GdipDisposeImageAttributes(GpImageAttributes *);
 GpStatus GdipDrawImageRectRectI(GpGraphics *, GpImage *, int, int, int, int, int, int, int, int, int, GpImageAttributes *, void *, void *);
 
 /* ---- strings ---- */
@@ -115,11 +114,11 @@ enum { OBJ_FONT = 1, OBJ_PEN, OBJ_BRUSH };
 typedef struct {
 	int lfHeight, lfWidth, lfEscapement, lfOrientation, lfWeight;
 	unsigned char lfItalic, lfUnderline, lfStrikeOut, lfCharSet, lfOutPrecision, lfClipPrecision, lfQuality, lfPitchAndFamily;
-	char lfFaceName[32];            /* ByValTStr under Mono: UTF-8 */
-} LOGFONTA;
+	WCHAR lfFaceName[32];
+} LOGFONTW;
 typedef struct {
 	int type;
-	LOGFONTA lf;
+	LOGFONTW lf;
 	GpFontFamily *fam; GpFont *font;
 	int style; float em, sx, ascent, height;
 	int pstyle, pwidth; unsigned int color;
@@ -194,10 +193,10 @@ static Obj *font_ready(Obj *f)
 {
 	unsigned short emh = 1, asc = 1, desc = 0;
 	if (f->font) return f;
-	WCHAR *face = u8to16(f->lf.lfFaceName, 32, NULL);
+	WCHAR face[33] = { 0 };
+	memcpy(face, f->lf.lfFaceName, sizeof f->lf.lfFaceName);
 	if (!face[0] || GdipCreateFontFamilyFromName(face, NULL, &f->fam) != 0 || !f->fam)
 		GdipGetGenericFontFamilySansSerif(&f->fam);
-	free(face);
 	f->style = (f->lf.lfWeight >= 600 ? 1 : 0) | (f->lf.lfItalic ? 2 : 0) | (f->lf.lfUnderline ? 4 : 0) | (f->lf.lfStrikeOut ? 8 : 0);
 	GdipGetEmHeight(f->fam, f->style, &emh);
 	GdipGetCellAscent(f->fam, f->style, &asc);
@@ -219,7 +218,7 @@ static Obj *font_ready(Obj *f)
 
 static Obj *dc_font(DC *d) { return font_ready(d && d->font ? d->font : &stock_font); }
 
-void *CreateFontIndirect(const LOGFONTA *lf)
+void *CreateFontIndirect(const LOGFONTW *lf)
 {
 	Obj *o = calloc(1, sizeof(Obj));
 	o->type = OBJ_FONT; o->lf = *lf;
@@ -548,30 +547,34 @@ GpStatus GdipSetInterpolationMode(GpGraphics *, int);
 GpStatus GdipSetPixelOffsetMode(GpGraphics *, int);
 
 int StretchDIBits(void *hdc, int xd, int yd, int wd, int hd, int xs, int ys, int ws, int hs,
-                  unsigned char *bits, const unsigned char *bmi, unsigned int usage, unsigned int rop)
+                  const unsigned char *bits, const unsigned char *bmi, unsigned int usage, unsigned int rop)
 {
-	int w, h, bpp, comp, stride;
+	int w, h, bpp, comp;
 	GpImage *img = NULL;
-	GpImageAttributes *ia = NULL;
 	if (!hdc || !bits || !bmi) return 0;
 	memcpy(&w, bmi + 4, 4); memcpy(&h, bmi + 8, 4); bpp = bmi[14] | bmi[15] << 8; memcpy(&comp, bmi + 16, 4);
 	if (comp != 0 || (bpp != 24 && bpp != 32) || w <= 0 || h == 0) return 0;
-	stride = (w * bpp + 31) / 32 * 4;
-	int top = h < 0 ? ys : abs(h) - ys - hs;
-	if (h > 0) GdipCreateBitmapFromScan0(w, h, -stride, bpp == 32 ? 0x22009 : 0x21808, bits + (h - 1) * stride, &img);
-	else GdipCreateBitmapFromScan0(w, -h, stride, bpp == 32 ? 0x22009 : 0x21808, bits, &img);
-	GpGraphics *g = img ? dc_graphics(hdc, NULL) : NULL;
-	if (!g) { if (img) GdipDisposeImage(img); return 0; }
-	GdipSetInterpolationMode(g, 5);
-	GdipSetPixelOffsetMode(g, 4);
-	if (rop == 0x8800C6) {
-		GdipCreateImageAttributes(&ia);
-		GdipSetImageAttributesColorKeys(ia, 0, 1, 0xFFFFFFFF, 0xFFFFFFFF);
+	int stride = (w * bpp + 31) / 32 * 4, ah = abs(h), top = h < 0 ? ys : ah - ys - hs;
+	unsigned char *px = malloc((size_t)w * ah * 4);
+	for (int y = 0; y < ah; y++) {   /* top-down BGRA; the DIB's alpha byte plays no part */
+		const unsigned char *s = bits + (size_t)(h < 0 ? y : ah - 1 - y) * stride;
+		unsigned char *d = px + (size_t)y * w * 4;
+		for (int x = 0; x < w; x++, s += bpp / 8, d += 4) {
+			d[0] = s[0]; d[1] = s[1]; d[2] = s[2];
+			d[3] = rop == 0x8800C6 && (s[0] & s[1] & s[2]) == 255 ? 0 : 255;
+		}
 	}
-	GpStatus st = GdipDrawImageRectRectI(g, img, xd, yd, wd, hd, xs, top, ws, hs, 2, ia, NULL, NULL);
-	if (ia) GdipDisposeImageAttributes(ia);
-	dc_graphics_end(hdc, g);
-	GdipDisposeImage(img);
+	GdipCreateBitmapFromScan0(w, ah, w * 4, 0x26200A, px, &img);
+	GpGraphics *g = img ? dc_graphics(hdc, NULL) : NULL;
+	GpStatus st = 1;
+	if (g) {
+		GdipSetInterpolationMode(g, 5);
+		GdipSetPixelOffsetMode(g, 4);
+		st = GdipDrawImageRectRectI(g, img, xd, yd, wd, hd, xs, top, ws, hs, 2, NULL, NULL, NULL);
+		dc_graphics_end(hdc, g);
+	}
+	if (img) GdipDisposeImage(img);
+	free(px);
 	return st == 0 ? hs : 0;
 }
 
@@ -710,7 +713,7 @@ BOOL DeleteDC(void *hdc)
 	return 1;
 }
 
-/* ---- winspool.drv (A and unsuffixed names take UTF-8, W names UTF-16) ---- */
+/* ---- winspool.drv (API class: Unicode) ---- */
 typedef struct { cups_dest_t *dest; char *name; } PRN;
 
 static BOOL open_printer(char *name, PRN **ph)
@@ -723,9 +726,7 @@ static BOOL open_printer(char *name, PRN **ph)
 	(*ph)->dest = d; (*ph)->name = name;
 	return 1;
 }
-BOOL OpenPrinter(const char *name, PRN **ph, void *def) { return open_printer(name ? strdup(name) : NULL, ph); }
-BOOL OpenPrinterA(const char *name, PRN **ph, void *def) { return OpenPrinter(name, ph, def); }
-BOOL OpenPrinterW(const WCHAR *name, PRN **ph, void *def) { return open_printer(name ? u16to8(name) : NULL, ph); }
+BOOL OpenPrinter(const WCHAR *name, PRN **ph, void *def) { return open_printer(name ? u16to8(name) : NULL, ph); }
 
 BOOL ClosePrinter(PRN *h)
 {
@@ -750,19 +751,17 @@ static int doc_props(PRN *h, unsigned char *out, const unsigned char *in, int mo
 	}
 	return 1;   /* IDOK; DM_IN_PROMPT shows no dialog here */
 }
-int DocumentProperties(void *hwnd, PRN *h, const char *dev, unsigned char *out, const unsigned char *in, int mode) { return doc_props(h, out, in, mode); }
-int DocumentPropertiesA(void *hwnd, PRN *h, const char *dev, unsigned char *out, const unsigned char *in, int mode) { return doc_props(h, out, in, mode); }
-int DocumentPropertiesW(void *hwnd, PRN *h, const WCHAR *dev, unsigned char *out, const unsigned char *in, int mode) { return doc_props(h, out, in, mode); }
+int DocumentProperties(void *hwnd, PRN *h, const WCHAR *dev, unsigned char *out, const unsigned char *in, int mode) { return doc_props(h, out, in, mode); }
 
 /* PRINTER_INFO_2: 13 pointers, 8 DWORDs; then the DEVMODE and the strings. */
-static BOOL get_printer(PRN *h, int level, unsigned char *buf, int cb, int *needed, int wide)
+BOOL GetPrinter(PRN *h, int level, unsigned char *buf, int cb, int *needed)
 {
 	const char *s[13] = { 0 };
 	int need = 13 * sizeof(void *) + 32 + DM_SIZE + DM_EXTRA;
 	if (!h || level != 2) { errno = 124; return 0; }   /* ERROR_INVALID_LEVEL */
 	s[1] = h->name; s[3] = dest_opt(h->dest, "device-uri"); s[4] = dest_opt(h->dest, "printer-make-and-model");
 	s[5] = dest_opt(h->dest, "printer-info"); s[6] = dest_opt(h->dest, "printer-location"); s[10] = "RAW";
-	for (int i = 0; i < 13; i++) if (s[i]) need += (strlen(s[i]) + 1) * (wide ? 2 : 1);
+	for (int i = 0; i < 13; i++) if (s[i]) need += (strlen(s[i]) + 1) * 2;
 	if (needed) *needed = need;
 	if (!buf || cb < need) { errno = 122; return 0; }   /* ERROR_INSUFFICIENT_BUFFER */
 	memset(buf, 0, need);
@@ -774,30 +773,70 @@ static BOOL get_printer(PRN *h, int level, unsigned char *buf, int cb, int *need
 	for (int i = 0; i < 13; i++) {
 		if (!s[i]) continue;
 		ptr[i] = p;
-		if (wide) { int n; WCHAR *w = u8to16(s[i], -1, &n); memcpy(p, w, (n + 1) * 2); p += (n + 1) * 2; free(w); }
-		else { strcpy((char *)p, s[i]); p += strlen(s[i]) + 1; }
+		int n;
+		WCHAR *w = u8to16(s[i], -1, &n);
+		memcpy(p, w, (n + 1) * 2); p += (n + 1) * 2; free(w);
 	}
 	dw[0] = h->dest->is_default ? 4 : 0;   /* Attributes: PRINTER_ATTRIBUTE_DEFAULT */
 	return 1;
 }
-BOOL GetPrinter(PRN *h, int level, unsigned char *buf, int cb, int *needed) { return get_printer(h, level, buf, cb, needed, 0); }
-BOOL GetPrinterA(PRN *h, int level, unsigned char *buf, int cb, int *needed) { return get_printer(h, level, buf, cb, needed, 0); }
-BOOL GetPrinterW(PRN *h, int level, unsigned char *buf, int cb, int *needed) { return get_printer(h, level, buf, cb, needed, 1); }
+
+/* Raw jobs (clsPrinterCmmDevice): to DOC_INFO_1.pOutputFile when named, else a CUPS raw job. */
+typedef struct { const WCHAR *pDocName, *pOutputFile, *pDatatype; } DOC_INFO_1W;
+static FILE *raw_file;
+static int raw_job;
+int StartDocPrinter(PRN *h, int level, const DOC_INFO_1W *di)
+{
+	if (!h || level != 1 || !di || raw_file || raw_job) return 0;
+	if (di->pOutputFile && di->pOutputFile[0]) {
+		char *fn = u16to8(di->pOutputFile);
+		raw_file = fopen(fn, "wb");
+		free(fn);
+		return raw_file ? 1 : 0;
+	}
+	int (*create)(void *, const char *, const char *, int, void *) = cups("cupsCreateJob");
+	int (*start)(void *, const char *, int, const char *, const char *, int) = cups("cupsStartDocument");
+	char *title = u16to8(di->pDocName);
+	raw_job = create ? create(NULL, h->name, title, 0, NULL) : 0;
+	if (raw_job && start(NULL, h->name, raw_job, title, "application/vnd.cups-raw", 1) != 100) raw_job = 0;
+	free(title);
+	return raw_job;
+}
+BOOL WritePrinter(PRN *h, const void *buf, int cb, int *written)
+{
+	int (*wr)(void *, const void *, size_t) = cups("cupsWriteRequestData");
+	int ok = raw_file ? fwrite(buf, 1, cb, raw_file) == (size_t)cb : raw_job && wr && wr(NULL, buf, cb) == 100;
+	if (written) *written = ok ? cb : 0;
+	return ok;
+}
+BOOL EndDocPrinter(PRN *h)
+{
+	int (*fin)(void *, const char *) = cups("cupsFinishDocument");
+	int ok = raw_file ? fclose(raw_file) == 0 : raw_job && fin && h && fin(NULL, h->name) == 0;
+	raw_file = NULL; raw_job = 0;
+	return ok;
+}
 
 /* ---- user32 PostMessage: Mono's windows have no native message queue to post to ---- */
 BOOL PostMessage(void *hwnd, unsigned int msg, void *wp, void *lp) { errno = 1400; return 0; }   /* ERROR_INVALID_WINDOW_HANDLE */
 
 /* ---- shell32 SHGetFileInfo, SHGFI_TYPENAME: the type name Windows gives an unregistered extension ---- */
-typedef struct { void *hIcon; int iIcon; unsigned int dwAttributes; char szDisplayName[260], szTypeName[80]; } SHFILEINFOA;
-void *SHGetFileInfo(const char *path, unsigned int attr, SHFILEINFOA *sfi, unsigned int cb, unsigned int flags)
+typedef struct { void *hIcon; int iIcon; unsigned int dwAttributes; WCHAR szDisplayName[260], szTypeName[80]; } SHFILEINFOW;
+void *SHGetFileInfo(const WCHAR *wpath, unsigned int attr, SHFILEINFOW *sfi, unsigned int cb, unsigned int flags)
 {
+	char name[200] = "", *path = wpath ? u16to8(wpath) : NULL;
 	const char *dot = path ? strrchr(path, '.') : NULL, *sl = path ? strrchr(path, '/') : NULL;
-	if (!sfi || !(flags & 0x400)) return 0;   /* SHGFI_TYPENAME */
+	if (!sfi || !(flags & 0x400)) { free(path); return 0; }   /* SHGFI_TYPENAME */
 	memset(sfi, 0, sizeof *sfi);
 	if (dot && (!sl || dot > sl) && dot[1]) {
 		int n = 0;
-		for (const char *c = dot + 1; *c && n < 60; c++) sfi->szTypeName[n++] = (*c >= 'a' && *c <= 'z') ? *c - 32 : *c;
-		strcpy(sfi->szTypeName + n, " ファイル");
-	} else strcpy(sfi->szTypeName, "ファイル");
+		for (const char *c = dot + 1; *c && n < 60; c++) name[n++] = (*c >= 'a' && *c <= 'z') ? *c - 32 : *c;
+		name[n++] = ' ';
+	}
+	strcat(name, "ファイル");
+	int n;
+	WCHAR *w = u8to16(name, 79, &n);
+	memcpy(sfi->szTypeName, w, n * sizeof(WCHAR));
+	free(w); free(path);
 	return (void *)1;
 }
