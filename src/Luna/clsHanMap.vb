@@ -875,7 +875,7 @@ Public Class clsHanMap
             For n As Integer = 0 To .LabelFaceCount - 1
                 '編集対象の内容で無ければなにもしない
                 If face < 0 OrElse face = n Then
-                    For Each lay As clsLayout In .Item(n).Layers
+                    For Each lay As clsLayout In .Label(n).Layers
                         For Each fld As clsLayoutField In lay.Fields
                             With fld
                                 If .ImportItemName.Trim.Length > 0 Then

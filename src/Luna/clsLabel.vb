@@ -382,7 +382,7 @@ Partial Public Class clsLabel
     <Description("指定の面にアクセス")> _
     <Browsable(False)> _
     <XmlIgnore()> _
-    Default Public Property LabelFaces(ByVal face As Integer) As clsLabelFace
+    Default Public Property Label(ByVal face As Integer) As clsLabelFace
         Get
             Return mlabel_face(face)
         End Get
@@ -402,15 +402,15 @@ Partial Public Class clsLabel
     <Description("面とレイヤーを指定してレイアウトにアクセス")> _
     <Browsable(False)> _
     <XmlIgnore()> _
-    Default Public Property LabelFaces(ByVal face As Integer, ByVal layer As enLayer) As clsLayout
+    Default Public Property Label(ByVal face As Integer, ByVal layer As enLayer) As clsLayout
         Get
             With mlabel_face(face)
-                Return .Layers(layer)
+                Return .Item(layer)
             End With
         End Get
         Set(ByVal Value As clsLayout)
             With mlabel_face(face)
-                .Layers(layer) = Value
+                .Item(layer) = Value
             End With
         End Set
     End Property
@@ -458,6 +458,7 @@ Partial Public Class clsLabel
                 If siz.Height < .Size.Height Then siz.Height = .Size.Height
             End With
         Next
+        mlabel_info.Size = siz
         ' Points the printer settings back at this label. This has to run again whenever
         ' mprinter_info is replaced, as LoadAll and LoadForUndo do.
         mprinter_info.Label = Me
@@ -1103,14 +1104,14 @@ Partial Public Class clsLabel
         If LoadBlock("", fullname, blo) Then
             mlabel_file = fullname
             'ブロックは一面のみ
-            If mlabel_face.Count > 1 Then mlabel_face.RemoveAt(1)
+            If mlabel_face.Count > 1 Then mlabel_face.RemoveRange(1, mlabel_face.Count - 1)
             mlabel_info.Size = blo.Size
             ' Only the Layout layer of face 0 is replaced. Its old fields are removed from that
             ' list, and the other layers keep theirs. Both the label size and the size of face 0
             ' take the block size.
             With mlabel_face(0)
                 .Size = blo.Size
-                Dim flist As List(Of clsLayoutField) = .Layers(enLayer.Layout).Fields
+                Dim flist As List(Of clsLayoutField) = .Item(enLayer.Layout).Fields
                 flist.Clear()
                 flist.AddRange(blo.Fields)
             End With
@@ -1504,7 +1505,7 @@ Partial Public Class clsLabel
             Return MyBase.CanConvertFrom(context, sourceType)
         End Function
 
-        Public Overrides Function ConvertFrom(ByVal context As ComponentModel.ITypeDescriptorContext, ByVal culture As System.Globalization.CultureInfo, ByVal value As Object) As Object
+        Public Overrides Function ConvertFrom(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal culture As System.Globalization.CultureInfo, ByVal value As Object) As Object
             If TypeOf value Is String Then
                 If setup_face(context) Then
                     Dim i As Integer = Array.IndexOf(mfaces, CType(value, String))
@@ -1559,7 +1560,7 @@ Partial Public Class clsLabel
         ''' <param name="context"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Public Overrides Function GetStandardValues(ByVal context As ComponentModel.ITypeDescriptorContext) As ComponentModel.TypeConverter.StandardValuesCollection
+        Public Overrides Function GetStandardValues(ByVal context As System.ComponentModel.ITypeDescriptorContext) As System.ComponentModel.TypeConverter.StandardValuesCollection
             ' This uses the list left by the last setup_face call and does not rebuild it.
             Return New TypeConverter.StandardValuesCollection(mfaces)
         End Function
@@ -1571,7 +1572,7 @@ Partial Public Class clsLabel
         ''' <param name="context"></param>
         ''' <returns>false</returns>
         ''' <remarks></remarks>
-        Public Overrides Function GetStandardValuesExclusive(ByVal context As ComponentModel.ITypeDescriptorContext) As Boolean
+        Public Overrides Function GetStandardValuesExclusive(ByVal context As System.ComponentModel.ITypeDescriptorContext) As Boolean
             ' False lets the user type a name that is not in the list. ConvertFrom then treats it
             ' as an unknown name.
             Return False
@@ -1582,7 +1583,7 @@ Partial Public Class clsLabel
         ''' An instance whose Label is Nothing keeps the previous list, and an instance of another
         ''' type returns False.
         ''' </summary>
-        Private Function setup_face(ByVal context As ComponentModel.ITypeDescriptorContext) As Boolean
+        Private Function setup_face(ByVal context As System.ComponentModel.ITypeDescriptorContext) As Boolean
             If TypeOf context.Instance Is clsPrinterInfo Then
                 Dim p As clsPrinterInfo = CType(context.Instance, clsPrinterInfo)
                 If p.Label Is Nothing = False Then mfaces = p.Label.LabelFaceNames(mno_select)
@@ -1619,7 +1620,7 @@ Partial Public Class clsLabel
     Private Class cls_error_list_converter
         Inherits StringConverter
 
-        Public Overrides Function ConvertTo(ByVal context As ComponentModel.ITypeDescriptorContext, ByVal culture As CultureInfo, ByVal value As Object, ByVal destinationType As Type) As Object
+        Public Overrides Function ConvertTo(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal culture As CultureInfo, ByVal value As Object, ByVal destinationType As Type) As Object
             If destinationType Is GetType(String) Then
                 ' "---" is shown when the value is not a list of strings.
                 Dim ret As String = "---"
@@ -1692,6 +1693,14 @@ Partial Public Class clsLabel
         Private Const CATEGORY_NUMBERING As String = "C.ナンバリング"
         Private Const CATEGORY_FOLD As String = "D.２つ折り"
 
+        Public Sub New()
+            mcomment = ""
+            mback_color = Color.White
+            mculture = CultureInfo.CurrentCulture
+            mscript_language = enScriptLanguage.VBScript
+            mscript_code = ""
+            mscript_error = ""
+        End Sub
 
         <Category(CATEGORY_BASIC), Browsable(False)> _
         Public Property Size() As SizeF
@@ -2002,6 +2011,22 @@ Partial Public Class clsLabel
         Private mscript_function As String          '面ごとに呼び出すスクリプトの関数名
         Private mlayer As List(Of clsLayout)
 
+        Public Sub New()
+            mlayer = New List(Of clsLayout)
+            mname = ""
+            mcomment = ""
+            mscript_function = ""
+            mfore_color = Color.Black
+            mback_color = Color.White
+            mculture = CultureInfo.CurrentCulture
+        End Sub
+
+        Public Sub New(ByVal siz As SizeF, ByVal bak As Color)
+            Me.New()
+            msize = siz
+            auto_add_layer(enLayer.Layout4)
+            BackColor = bak
+        End Sub
 
 #Region "破棄"
         '
@@ -2364,7 +2389,7 @@ Partial Public Class clsLabel
         ''' <returns></returns>
         ''' <remarks><para>レイヤーコレクションの特定の要素を操作するプロパティ</para></remarks>
         <Browsable(False), XmlIgnore()> _
-        Default Public Property Layers(ByVal layer As clsLabel.enLayer) As clsLayout
+        Default Public Property Item(ByVal layer As clsLabel.enLayer) As clsLayout
             Get
                 ' Reading or writing a layer past the end of the list first adds the missing
                 ' layers.
