@@ -165,6 +165,17 @@ Public Class clsPaperInfo
     ''' <summary>用紙名称</summary>
     Private mname As String
 
+    Public Sub New()
+        mname = ""
+    End Sub
+
+    Public Sub New(ByVal name As String, ByVal code As clsPaper.enSize, ByVal siz As SizeF)
+        mname = name
+        mcode = code
+        msize = siz
+        muser_size = siz
+    End Sub
+
     ''' <summary>
     ''' 用紙名称
     ''' </summary>

@@ -28,6 +28,12 @@ Public Class clsDragDropObject
     mobject = obj
   End Sub
 
+  Public Sub New(ByVal typ As enDdObject, ByVal obj As Object, ByVal bmp As Bitmap)
+    Me.New(typ, obj)
+    mbitmap = bmp
+    If bmp IsNot Nothing Then mbitmap_dpi = New SizeF(bmp.HorizontalResolution, bmp.VerticalResolution)
+  End Sub
+
   Public ReadOnly Property Type As enDdObject
     Get
       Return mtype

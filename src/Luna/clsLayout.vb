@@ -152,6 +152,18 @@ Public Class clsLayout
     End Property
 #End Region
 
+    Public Sub New()
+        mfields = New List(Of clsLayoutField)
+        mvisible = True
+        mopacity = 100
+        mscale = New PointF(1, 1)
+    End Sub
+
+    Public Sub New(ByVal layer As clsLabel.enLayer)
+        Me.New()
+        mlayer_index = layer
+    End Sub
+
 #Region "IDisposable Support"
     ''' <summary>
     ''' Later calls skip the cleanup, so Dispose can be called more than once.

@@ -103,6 +103,17 @@ Public Class clsLayoutFormat
         initial_font_size = fsize
     End Sub
 
+    Public Sub New()
+        mcolumn_name = ""
+        mimport_name = ""
+        mfont_name = If(initial_font_name, "")
+        mfont_size = initial_font_size
+        mcustom = ""
+        mvb6format = ""
+        mword_name = ""
+        mword_code = ""
+    End Sub
+
 #Region "全般"
     ''' <summary>カラムの名称</summary>
     Private mcolumn_name As String
