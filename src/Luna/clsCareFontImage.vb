@@ -48,7 +48,9 @@ Public Class clsCareFontImage
 	''' name and its character list.
 	''' </summary>
 	Public Sub New()
-
+		Me.mcare_font_name = ""
+		Me.mfont_chars = ""
+		Me.mfmt_text = "000"
 	End Sub
 
 
