@@ -74,7 +74,7 @@ Public Module modImage
     Public Function ImageToBw(ByVal img As Image, ByVal fore As Color, ByVal back As Color, ByVal threshold As Single) As Image
         Dim src As Bitmap = to_argb(img)
         Dim bmp As New Bitmap(src.Width, src.Height, PixelFormat.Format32bppArgb)
-        bmp.SetResolution(img.HorizontalResolution, img.VerticalResolution)
+        copy_resolution(bmp, img)
         Dim px As Integer() = read_pixels(src)
         Dim f As Integer = fore.ToArgb, b As Integer = back.ToArgb
         For i As Integer = 0 To px.Length - 1
@@ -97,7 +97,7 @@ Public Module modImage
         Dim by As Integer = CInt(bold * img.Height / siz.Height)
         stp = Math.Max(stp, 1)
         Dim bmp As New Bitmap(img.Width + bx * 2, img.Height + by * 2, PixelFormat.Format32bppArgb)
-        bmp.SetResolution(img.HorizontalResolution, img.VerticalResolution)
+        copy_resolution(bmp, img)
         Using g As Graphics = Graphics.FromImage(bmp), attr As New ImageAttributes
             g.Clear(back)
             attr.SetColorKey(back, back)
@@ -138,28 +138,16 @@ Public Module modImage
     End Function
 
     ''' <summary>
-    ''' 画像ファイル群を1つのマルチページTIFFにまとめる
+    ''' 画像ファイル群を1つのマルチページTIFF(非圧縮)にまとめる
     ''' </summary>
-    ''' <param name="bpp">1=白黒(CCITT4)、その他=LZW</param>
+    ''' <param name="bpp">1=白黒、その他=RGB</param>
     Public Function ImageTiffMultiPage(ByVal fn As String, ByVal files As List(Of String), ByVal bpp As Integer) As Boolean
-        Dim codec As ImageCodecInfo = Array.Find(ImageCodecInfo.GetImageEncoders, Function(c) c.FormatID = ImageFormat.Tiff.Guid)
         Dim pages As New List(Of Image)
         Try
             For Each f As String In files
                 pages.Add(ImageFromFile(f))
             Next
-            Dim comp As EncoderValue = If(bpp = 1, EncoderValue.CompressionCCITT4, EncoderValue.CompressionLZW)
-            Using ep As New EncoderParameters(2)
-                ep.Param(0) = New EncoderParameter(Encoder.SaveFlag, CLng(EncoderValue.MultiFrame))
-                ep.Param(1) = New EncoderParameter(Encoder.Compression, CLng(comp))
-                pages(0).Save(fn, codec, ep)
-                ep.Param(0) = New EncoderParameter(Encoder.SaveFlag, CLng(EncoderValue.FrameDimensionPage))
-                For i As Integer = 1 To pages.Count - 1
-                    pages(0).SaveAdd(pages(i), ep)
-                Next
-                ep.Param(0) = New EncoderParameter(Encoder.SaveFlag, CLng(EncoderValue.Flush))
-                pages(0).SaveAdd(ep)
-            End Using
+            tiff_write(fn, pages, bpp = 1, 0.5F)
             Return True
         Catch ex As Exception
             Return False
@@ -179,7 +167,7 @@ Public Module modImage
         Dim px As Integer() = read_pixels(src)
         src.Dispose()
         Using bw As New Bitmap(w, h, PixelFormat.Format1bppIndexed)
-            bw.SetResolution(img.HorizontalResolution, img.VerticalResolution)
+            copy_resolution(bw, img)
             Dim bd As BitmapData = bw.LockBits(New Rectangle(0, 0, w, h), ImageLockMode.WriteOnly, PixelFormat.Format1bppIndexed)
             Dim line(bd.Stride - 1) As Byte
             For y As Integer = 0 To h - 1
@@ -195,12 +183,80 @@ Public Module modImage
                 Dim codec As ImageCodecInfo = Array.Find(ImageCodecInfo.GetImageEncoders, Function(c) c.FormatID = ImageFormat.Tiff.Guid)
                 Using ep As New EncoderParameters(1)
                     ep.Param(0) = New EncoderParameter(Encoder.Compression, CLng(compression))
-                    bw.Save(fn, codec, ep)
+                    Try
+                        bw.Save(fn, codec, ep)
+                    Catch ex As NotImplementedException
+                        ' 1bitのTIFFを書けないGDI+(libgdiplus)では自前で書く
+                        tiff_write(fn, New List(Of Image) From {bw}, True, 0.5F)
+                    End Try
                 End Using
             Else
                 bw.Save(fn, fmt)
             End If
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' 非圧縮のTIFFを書く(1ページ1ストリップ、白黒は1bit BlackIsZero、その他は24bit RGB)
+    ''' </summary>
+    Private Sub tiff_write(ByVal fn As String, ByVal pages As List(Of Image), ByVal bw As Boolean, ByVal threshold As Single)
+        Using fs As New FileStream(fn, FileMode.Create), w As New BinaryWriter(fs)
+            w.Write(New Byte() {&H49, &H49, 42, 0})
+            w.Write(0)
+            Dim link As Long = 4    '次のIFDの位置を書く場所
+            For Each img As Image In pages
+                Dim src As Bitmap = to_argb(img)
+                Dim wd As Integer = src.Width, ht As Integer = src.Height
+                Dim px As Integer() = read_pixels(src)
+                src.Dispose()
+                Dim stride As Integer = If(bw, (wd + 7) \ 8, wd * 3)
+                Dim data(stride * ht - 1) As Byte
+                For y As Integer = 0 To ht - 1
+                    For x As Integer = 0 To wd - 1
+                        Dim c As Integer = px(y * wd + x)
+                        If bw Then
+                            If Not is_dark(c, threshold) Then data(y * stride + (x >> 3)) = data(y * stride + (x >> 3)) Or CByte(&H80 >> (x And 7))
+                        Else
+                            data(y * stride + x * 3) = CByte((c >> 16) And &HFF)
+                            data(y * stride + x * 3 + 1) = CByte((c >> 8) And &HFF)
+                            data(y * stride + x * 3 + 2) = CByte(c And &HFF)
+                        End If
+                    Next
+                Next
+                Dim pos As Long = fs.Position
+                w.Write(data)
+                ' BitsPerSample(8,8,8) と解像度(有理数)
+                Dim extra As Long = fs.Position
+                w.Write(CShort(8)) : w.Write(CShort(8)) : w.Write(CShort(8))
+                Dim dpi As Integer = CInt(If(img.HorizontalResolution > 0, img.HorizontalResolution, 96))
+                w.Write(dpi) : w.Write(1) : w.Write(dpi) : w.Write(1)
+                Dim ifd As Long = fs.Position
+                fs.Position = link : w.Write(CInt(ifd)) : fs.Position = ifd
+                Dim tags As Integer()() = {
+                    New Integer() {256, 4, 1, wd}, New Integer() {257, 4, 1, ht},
+                    New Integer() {258, 3, If(bw, 1, 3), If(bw, 1, CInt(extra))},
+                    New Integer() {259, 3, 1, 1}, New Integer() {262, 3, 1, If(bw, 1, 2)},
+                    New Integer() {273, 4, 1, CInt(pos)}, New Integer() {277, 3, 1, If(bw, 1, 3)},
+                    New Integer() {278, 4, 1, ht}, New Integer() {279, 4, 1, data.Length},
+                    New Integer() {282, 5, 1, CInt(extra + 6)}, New Integer() {283, 5, 1, CInt(extra + 14)},
+                    New Integer() {296, 3, 1, 2}}
+                w.Write(CShort(tags.Length))
+                For Each t As Integer() In tags
+                    w.Write(CShort(t(0))) : w.Write(CShort(t(1))) : w.Write(t(2))
+                    If t(1) = 3 AndAlso t(2) = 1 Then
+                        w.Write(CShort(t(3))) : w.Write(CShort(0))
+                    Else
+                        w.Write(t(3))
+                    End If
+                Next
+                link = fs.Position
+                w.Write(0)
+            Next
+        End Using
+    End Sub
+
+    Private Sub copy_resolution(ByVal dst As Bitmap, ByVal src As Image)
+        If src.HorizontalResolution > 0 AndAlso src.VerticalResolution > 0 Then dst.SetResolution(src.HorizontalResolution, src.VerticalResolution)
     End Sub
 
     Private Function to_argb(ByVal img As Image) As Bitmap
