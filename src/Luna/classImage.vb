@@ -36,6 +36,11 @@ Public Class clsGridImage
   Private mlabel As String()                      'ラベルコレクション
   Private mfmt_text As String                     'フォーマット
 
+  Public Sub New()
+    mfile_name = ""
+    mimage_file = ""
+  End Sub
+
 
   ''' <summary> イメージをリソース解放 </summary>
   Protected Overridable Overloads Sub Dispose(ByVal disposing As Boolean)
