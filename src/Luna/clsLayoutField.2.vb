@@ -563,7 +563,7 @@ Partial Public Class clsLayoutField
                 ' image shown.
                 ReDim mimage_memory(CInt(tm.Length - 1))
                 tm.Read(mimage_memory, 0, mimage_memory.Length)
-                mimage = Image.FromStream(tm)
+                mimage = Image.FromStream(New IO.MemoryStream(mimage_memory))
                 ret = True
             Catch ex As Exception
 

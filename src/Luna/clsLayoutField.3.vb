@@ -742,9 +742,9 @@ Partial Public Class clsLayoutField
                     ' Lookups use the upper-case key, so keys match regardless of case.
                     ukey = key.ToUpper()
                     rect_px.X = CInt(ScaleXtoPixel(cell.X))
-                    rect_px.Y = CInt(ScaleXtoPixel(cell.Y))
+                    rect_px.Y = CInt(ScaleYtoPixel(cell.Y))
                     rect_px.Width = CInt(ScaleXtoPixel(cell.Width))
-                    rect_px.Height = CInt(ScaleXtoPixel(cell.Height))
+                    rect_px.Height = CInt(ScaleYtoPixel(cell.Height))
                     img = mgrid_image_list.ItemImage(mgrid_group, ukey, rect_px.Size)
                     If img IsNot Nothing Then
                         If attrs(layer) Is Nothing Then

@@ -603,7 +603,7 @@ Partial Public Class clsLayoutField
                     If ff Is Nothing Then
                         mselect_sheet_names = .TableNames.ToArray
                         mselect_column_names = .ColumnNames(mtable_sheet, False).ToArray
-                        mselect_key_values = .ColumnValues(mtable_sheet, mtable_key_column)
+                        mselect_key_values = .ColumnValues(mtable_sheet, New String() {mtable_key_column})
                         Array.Sort(mselect_key_values)
                         clsImportDataCache.Add(fname, Me)
                     Else

@@ -2,15 +2,6 @@ Namespace Luna
 Partial Public Class clsLayoutField
     Implements System.IDisposable
 
-    <System.NonSerialized()> Private mparent_label As clsLabel
-    <System.NonSerialized()> Private marea_o As System.Drawing.Rectangle
-    <System.NonSerialized()> Private mdraw_bounds As System.Drawing.Rectangle
-    <System.NonSerialized()> Private mdraw_scale As System.Drawing.PointF
-    <System.NonSerialized()> Private mscaled_size As System.Drawing.Size
-    <System.NonSerialized()> Private mbitmap_buffer As System.Drawing.Bitmap
-    <System.NonSerialized()> Private mtext_measure_logfont As clsFont.LOGFONT
-    <System.NonSerialized()> Private mtext_measure_font_size As System.Drawing.SizeF
-    <System.NonSerialized()> Private mtext_measure_draw_scale As Single
 
     ''' <summary>
     ''' This draws the text one character at a time onto a temporary bitmap, with an optional
@@ -514,7 +505,7 @@ FINISH:
         mtext_measure_logfont.lfWidth = CInt(fsize.Width * Me.mdraw_scale.X)
         mtext_measure_logfont.lfEscapement = CInt(angle * 10)
         mtext_measure_logfont.lfOrientation = mtext_measure_logfont.lfEscapement
-        mtext_measure_logfont.lfWeight = If((Me.mfont_style And FontStyle.Bold) <> 0, 800, 0)
+        mtext_measure_logfont.lfWeight = If((fstyle And FontStyle.Bold) <> 0, 800, 0)
         mtext_measure_logfont.lfItalic = If((fstyle And FontStyle.Italic) <> 0, 1, 0)
         mtext_measure_logfont.lfUnderline = If((fstyle And FontStyle.Underline) <> 0, 1, 0)
         mtext_measure_logfont.lfStrikeOut = If((fstyle And FontStyle.Strikeout) <> 0, 1, 0)

@@ -237,7 +237,7 @@ Namespace Luna
 			Dim info As clsMeasureCharacterRanges.stMeasureStringInfo()
 			Dim lines As Integer
 			Dim hfnt_old As IntPtr
-			Dim result As Size = Size.Empty
+			Dim result As Size = Drawing.Size.Empty
 			' This must not be Nothing, or the callee would not fill it and the result below would
 			' stay Size.Empty.
 			info = New clsMeasureCharacterRanges.stMeasureStringInfo() {}

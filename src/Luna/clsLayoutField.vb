@@ -682,7 +682,6 @@ Partial Public Class clsLayoutField
 #End Region
 #End Region
 #Region "拡張変数"
-    Private disposedValue As Boolean ' 重複する呼び出しを検出するには
 
     ''' <summary>値コピー元フィールド名称</summary>
     Private _ValueCopyFieldName As String
