@@ -377,6 +377,80 @@ EnableByTypeAttribute(enFieldType.Barcode)> _
         Return False
     End Function
 
+    ''' <summary>
+    ''' フィールドを描画する。位置・大きさ・倍率が変わったとき、UpdateFlag のとき、または DrawFlag の Field/FieldNoBuffer で作り直す。
+    ''' parent(ブロック)の中ではブロックの画像が原点なので Bounds の位置を足さない。
+    ''' </summary>
+    Public Function Draw(ByVal layout As clsLayout, ByVal g As Graphics, ByVal parent As clsLayoutField) As Boolean
+        Dim ret As Boolean = False
+        mdraw_layout = layout
+        mdraw_bounds = layout.Bounds
+        mdraw_backcolor = layout.BackColor
+        mdraw_flag = layout.DrawFlag
+        Dim loc As New Point(CInt(mfield_location.X * layout.Scale.X), CInt(mfield_location.Y * layout.Scale.Y))
+        If parent Is Nothing Then loc.Offset(mdraw_bounds.Location)
+        Dim siz As Size = New SizeF(mfield_size.Width * layout.Scale.X, mfield_size.Height * layout.Scale.Y).ToSize
+        If mupdate_draw OrElse layout.Scale <> mdraw_scale OrElse loc <> mscaled_location OrElse siz <> mscaled_size OrElse (mdraw_flag And enDrawFlag.FieldNoBuffer) <> 0 Then
+            mdraw_flag = mdraw_flag Or enDrawFlag.Field
+        End If
+        mdraw_scale = layout.Scale
+        mscaled_location = loc
+        mscaled_size = siz
+        If (mdraw_flag And enDrawFlag.Field) <> 0 OrElse marea_pt Is Nothing Then
+            marea_o = New Rectangle(loc, siz)
+            marea_pt = New Point() {marea_o.Location, New Point(marea_o.Right, marea_o.Top), New Point(marea_o.Right, marea_o.Bottom), New Point(marea_o.Left, marea_o.Bottom)}
+        End If
+        If mvisible Then
+            Dim stt As GraphicsState = g.Save()
+            If (mdraw_flag And enDrawFlag.AntiAlias) <> 0 Then g.SmoothingMode = SmoothingMode.AntiAlias
+            Select Case mfield_type
+                Case enFieldType.Text : ret = field_draw_text(g)
+                Case enFieldType.Barcode : ret = field_draw_barcode(g)
+                Case enFieldType.Image : ret = field_draw_image(g)
+                Case enFieldType.GridImage : ret = field_draw_gridimage(g)
+                Case enFieldType.Shape : ret = field_draw_shape(g)
+                Case enFieldType.Block : ret = field_draw_block(g)
+                Case enFieldType.Rfid : ret = field_draw_rfid(g)
+                Case enFieldType.SyntheticSymbol : ret = field_draw_syntheticsymbol(g)
+            End Select
+            g.Restore(stt)
+        End If
+        mupdate_draw = False
+        marea_i = marea_o
+        marea_gh = Array.ConvertAll(marea_pt, Function(p As Point) New Rectangle(p.X - 3, p.Y - 3, 6, 6))
+        ' mm の外接矩形(Location と同じ原点)
+        Dim org As Point = If(parent Is Nothing, mdraw_bounds.Location, Point.Empty)
+        marea_outside_mm = New RectangleF(ScaleXfromPixel(marea_o.X - org.X), ScaleYfromPixel(marea_o.Y - org.Y), ScaleXfromPixel(marea_o.Width), ScaleYfromPixel(marea_o.Height))
+        If (mdraw_flag And (enDrawFlag.Printing Or enDrawFlag.NoHandle)) = 0 Then draw_attribute(g)
+        Return ret
+    End Function
+
+    ''' <summary>
+    ''' siz(ピクセル)を mangle 回転した外接矩形を marea_o、その角を marea_pt にし、画像の左上が来る marea_o 内の位置を loc に返す。
+    ''' orgmode の角(左下/左上)を mscaled_location に ofs(mm、回転する)を足した点に合わせる。
+    ''' </summary>
+    Private Sub calculate_rotate(ByRef loc As Point, ByVal siz As SizeF, ByVal ofs As PointF, Optional ByVal orgmode As enDrawOrgin = enDrawOrgin.orgLeftBottom)
+        Dim rad As Double = mangle * Math.PI / 180
+        Dim c As Double = Math.Cos(rad), s As Double = Math.Sin(rad)
+        Dim pts() As PointF = {PointF.Empty, New PointF(siz.Width, 0), New PointF(siz.Width, siz.Height), New PointF(0, siz.Height)}
+        For i As Integer = 0 To 3
+            pts(i) = New PointF(CSng(pts(i).X * c - pts(i).Y * s), CSng(pts(i).X * s + pts(i).Y * c))
+        Next
+        Dim anchor As PointF = mscaled_location
+        adjust_rotate_offset(anchor, ofs)
+        Dim org As PointF = PointF.Subtract(anchor, New SizeF(pts(If(orgmode = enDrawOrgin.orgLeftTop, 0, 3))))
+        Dim xmin As Single = Single.MaxValue, ymin As Single = Single.MaxValue, xmax As Single = Single.MinValue, ymax As Single = Single.MinValue
+        ReDim marea_pt(3)
+        For i As Integer = 0 To 3
+            pts(i) = PointF.Add(pts(i), New SizeF(org))
+            marea_pt(i) = Point.Round(pts(i))
+            xmin = Math.Min(xmin, pts(i).X) : ymin = Math.Min(ymin, pts(i).Y)
+            xmax = Math.Max(xmax, pts(i).X) : ymax = Math.Max(ymax, pts(i).Y)
+        Next
+        marea_o = Rectangle.FromLTRB(CInt(Math.Floor(xmin)), CInt(Math.Floor(ymin)), CInt(Math.Ceiling(xmax)), CInt(Math.Ceiling(ymax)))
+        loc = Point.Round(New PointF(org.X - marea_o.X, org.Y - marea_o.Y))
+    End Sub
+
 #Region "特殊描画"
 
 
@@ -583,6 +657,78 @@ EnableByTypeAttribute(enFieldType.Barcode)> _
     End Sub
 
 
+#End Region
+
+#Region "コンストラクタ"
+    ''' <summary>
+    ''' XML とコピー用。XmlSerializer は DefaultValue と同じ値を書かないので、ここでその値から始める。
+    ''' </summary>
+    Public Sub New()
+        _Barcode2of5Type = enFieldBarcode2of5Type.Interleaved
+        mbarcode_string = "" : mbarcode_type = enFieldBarcodeType.JAN : mbarcode_cmm = ""
+        mbarcode_zoom = 100 : mbarcode_human = True : mbarcode_fontname = "OCR-B" : mbarcode_check = True
+        mbarcode_blackratio = 100 : mbarcode_element = 0.508F : mbarcode_ratio = 2.0F
+        mbarcode_start_char = "a"c : mbarcode_stop_char = "a"c : mbarcode_check_pattern = enFieldBarcodeCheckPattern.Md10W3
+        mbarcode_qr_model = enFieldBarcodeQrModel.QRModel2 : mbarcode_qr_level = enFieldBarcodeQrLevel.QRLevelM
+        mbarcode_pdf_ratio = 1.0F
+        _BarcodeDataBarType = enFieldBarcodeDataBarType.DataBar : _BarcodeDataBarSeparator = 8
+        mbarcode_datamatrix_sizew = 10 : mbarcode_datamatrix_sizeh = 10
+        mbarcode_datamatrix_combination = New Size() {New Size(18, 8), New Size(32, 8), New Size(26, 12), New Size(36, 12), New Size(36, 16), New Size(48, 16)}
+        mbarcode_datamatrix_square = New Integer() {10, 12, 14, 16, 18, 20, 22, 24, 26, 32, 36, 40, 44, 48, 52, 64, 72, 80, 88, 96, 104, 120, 132, 144}
+        _BarcodeDataMatrixErrorLevel = 6 : _BarcodeDataMatrixDot = 1
+        mname = "" : mcomment = "" : mvisible = True : minput = True : mprint = True
+        mhead_index = clsPrinterInfo.enPrinterHead.HeadDefault
+        mfore_color = Color.Black : mfore_color2 = Color.Transparent : mback_color = Color.Transparent : mfill_color = Color.Transparent
+        mopacity = 100
+        mfont_name = "ＭＳ ゴシック" : mfont_size = New SizeF(0.0F, 3.5F)
+        mfile_name = "" : mscript_function = "" : mscript_value = ""
+        _ValueCopyFieldName = "" : _FieldOutlineColor = Color.White
+        mshape_type = enFieldShapeType.Line : mline_bold = 0.2F : mline_pattern = New Integer() {1, 1}
+        mline_join = Drawing2D.LineJoin.Miter
+        _OutlineImageStep = 1
+        mimage_file = ""
+        mgrid_fullname = "" : mgrid_name = "" : mgrid_group = "" : mgrid_keycrlf = True : mgrid_keytext = ""
+        mgrid_bitmap = New Bitmap() {Nothing, Nothing}
+        mimp_itemname = "" : mnum_varname = "" : mtable_fullname = "" : mtable_name = "" : mtable_sheet = ""
+        mtable_encode = "" : mtable_codepage = 932 : mtable_column = "" : mtable_key_column = "" : mtable_key_text = ""
+        mtable_value = "" : mtable_error = "" : mword_name = "" : mword_code = ""
+        mselect_sheet_names = New String() {} : mselect_column_names = New String() {} : mselect_key_values = New String() {}
+        mrfid_epc = "" : mrfid_tid = "" : mrfid_user = "" : mrfid_reserved = ""
+        mrfid_access_password = "00000000" : mrfid_kill_password = "00000000"
+        mrfid_epc_address = "0000" : mrfid_tid_address = "0000" : mrfid_user_address = "0000" : mrfid_reserved_address = "0000"
+        mrfid_epc_length = "0000" : mrfid_tid_length = "0000" : mrfid_user_length = "0000" : mrfid_reserved_length = "0000"
+        mrfid_rfchannel = 5 : mrfid_rt = "0000" : mrfid_it = "0000" : mrfid_cst = "0000" : mrfid_rfl = "0000" : mrfid_txpower = 500
+        RfidDisplayFontName = "ＭＳ ゴシック" : RfidDisplayFontPoint = 5 : RfidSelect = enFieldRfIdSelect.EPC
+        RfidEPCLock = enFieldRfIdLock.None : RfidUserDataLock = enFieldRfIdLock.None : RfidTIDLock = enFieldRfIdLock.None
+        RfidReservedLock = enFieldRfIdLock.None : RfidAccessPasswordLock = enFieldRfIdLock.None : RfidKillPasswordLock = enFieldRfIdLock.None
+        RfidImportEPCItemName = "" : RfidImportUserDataItemName = "" : RfidImportTIDItemName = ""
+        RfidImportReservedItemName = "" : RfidImportAccessPasswordItemName = "" : RfidImportKillPasswordItemName = ""
+        SyntheticSymbolType = enFieldSyntheticSymbolType.Type1 : SyntheticSymbolText = "" : SyntheticSymbolSecurityLevel = 1
+        SyntheticSymbolColumn = 1 : SyntheticSymbolHeight = 10 : SyntheticSymbolDotW = 2 : SyntheticSymbolDotH = 6 : SyntheticSymbolSeparatorH = 1
+        mtext_type = enFieldTextType.WindowsFont : mtext_string = "" : mtext_format_custom = "" : mtext_format_vb6 = ""
+        mtext_grid_bold = 0.2F
+        mtext_kinsoku_header = "" : mtext_kinsoku_trailer = "" : mtext_kinsoku_overtrail = "" : mtext_itemize_header = ""
+        TextAutosizeScaleValue = 95 : TextAutosizeLimitPoint = 3.0F
+        mblock_name = "" : mblock_fullname = "" : mblock_group = ""
+    End Sub
+
+    ''' <summary>
+    ''' subtype は種別ごとの副種別(文字:enFieldTextType, バーコード:enFieldBarcodeType, 図形:enFieldShapeType)、0 は既定のまま。
+    ''' </summary>
+    Public Sub New(ByVal plabel As clsLabel, ByVal ptype As enFieldType, ByVal subtype As Integer)
+        Me.New()
+        mparent_label = plabel
+        mfield_type = ptype
+        If subtype = 0 Then Exit Sub
+        Select Case ptype
+            Case enFieldType.Text
+                mtext_type = CType(subtype, enFieldTextType)
+            Case enFieldType.Barcode
+                mbarcode_type = CType(subtype, enFieldBarcodeType)
+            Case enFieldType.Shape
+                mshape_type = CType(subtype, enFieldShapeType)
+        End Select
+    End Sub
 #End Region
 
     ' 重複する呼び出しを検出するには

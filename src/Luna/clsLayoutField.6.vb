@@ -607,6 +607,38 @@ Partial Public Class clsLayoutField
         Return pre_process_text(mtext_string)
     End Function
 
+    ''' <summary>
+    ''' 描画する文字列を作る: 制御文字変換(\n \t)、書式、文字変換、前後空白除去。カラム指定のときは元の文字列から表(mtext_matrix)も作る。
+    ''' </summary>
+    Private Function pre_process_text(ByVal src As String) As String
+        Dim txt As String = If(src, "")
+        Dim cu As Globalization.CultureInfo = If(mdraw_layout Is Nothing, Nothing, mdraw_layout.Culture)
+        If mtext_column > 0 Then
+            Dim lines() As String = clsShared.TextSplitCrLf(txt)
+            mtext_matrix = New String(lines.Length - 1, mtext_column - 1) {}
+            For r As Integer = 0 To lines.Length - 1
+                Dim cols() As String = lines(r).Split(vbTab)
+                For c As Integer = 0 To Math.Min(cols.Length, mtext_column) - 1
+                    mtext_matrix(r, c) = cols(c)
+                Next
+            Next
+        End If
+        If mtext_escape Then txt = txt.Replace("\n", vbCrLf).Replace("\t", vbTab)
+        If mtext_format <> clsLayoutFormat.enFormat.Empty Then
+            Dim fmt As New clsLayoutFormat
+            fmt.TextFormat = mtext_format
+            fmt.CustomFormat = mtext_format_custom
+            txt = fmt.Format(txt, mtext_column > 0, cu, mparent_label)
+        ElseIf mtext_format_vb6.Length > 0 Then
+            txt = Compatibility.VB6.Format(txt, mtext_format_vb6)
+        End If
+        If mtext_convert <> clsLayoutFormat.enTextConvert.No Then
+            txt = StrConv(txt, CType(mtext_convert, VbStrConv), If(cu Is Nothing, 0, cu.LCID))
+        End If
+        If mtext_trim Then txt = txt.Trim
+        Return txt
+    End Function
+
     Public Function TextMatrix() As String(,)
         Return mtext_matrix
     End Function

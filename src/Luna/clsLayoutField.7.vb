@@ -4,6 +4,27 @@ Partial Public Class clsLayoutField
 
 
     ''' <summary>
+    ''' 文字フィールド描画。作り直すときは GDI の DrawText(TextDrawGdi)か文字単位(Uniscribe、禁則、縁取り)でバッファを作り、それを置く。
+    ''' </summary>
+    Private Function field_draw_text(ByVal g As System.Drawing.Graphics) As Boolean
+        If Me.mbitmap_buffer Is Nothing OrElse (mdraw_flag And enDrawFlag.Field) <> 0 Then
+            Dim ok As Boolean
+            If mtext_draw_gdi Then
+                ok = field_draw_text_type1_GDI_DrawText(g)
+            Else
+                ok = field_draw_text_type1_GDI_Outline(g)
+            End If
+            If Not ok Then
+                ' 空の文字などで作れなければ前の画像は残さない
+                If Me.mbitmap_buffer IsNot Nothing Then Me.mbitmap_buffer.Dispose()
+                Me.mbitmap_buffer = Nothing
+                Return False
+            End If
+        End If
+        Return draw_bitmap_buffer(g, mfield_size, System.Drawing.PointF.Empty, enDrawOrgin.orgLeftBottom)
+    End Function
+
+    ''' <summary>
     ''' This draws the text one character at a time onto a temporary bitmap, with an optional
     ''' outline, and then rotates that bitmap into mbitmap_buffer. It returns True only when the
     ''' buffer was rebuilt.

@@ -227,6 +227,31 @@ Namespace Luna
 		End Function
 
 		''' <summary>
+		''' 文字の配置を測る。siz(ピクセル)の幅で折り返す。行・文字の間隔は描画倍率と縮小率を掛けたピクセル、禁則・箇条書き・2つ折りはフィールドの設定。
+		''' </summary>
+		Private Function gdi_measure_character_ranges(ByVal ghdc As IntPtr, ByVal str As String, ByVal siz As Size) As clsMeasureCharacterRanges
+			Dim k As Single = mtext_measure_draw_scale
+			Dim info As New Uniscribe.strUniscribeFormatInfo
+			info.width = siz.Width
+			info.line_height = mtext_lineheight * mdraw_scale.Y * k
+			info.line_gap = mtext_linegap * mdraw_scale.Y * k
+			info.char_pitch = mtext_charpitch * mdraw_scale.X * k
+			info.char_gap = mtext_chargap * mdraw_scale.X * k
+			info.kinsoku = New clsKinsoku(mtext_kinsoku_type)
+			info.kinsoku.AddCustomHeader = mtext_kinsoku_header
+			info.kinsoku.AddCustomTrailer = mtext_kinsoku_trailer
+			info.kinsoku.AddCustomOverTrail = mtext_kinsoku_overtrail
+			info.itemize_header = mtext_itemize_header
+			If TextKinsokuFold Then
+				' 2つ折りは高さの半分で後半へ移す
+				info.fold_position1 = siz.Height / 2.0F
+				info.fold_position2 = siz.Height / 2.0F
+				info.fold_crlf = TextKinsokuFoldCrLf
+			End If
+			Return New clsMeasureCharacterRanges(ghdc, str, info)
+		End Function
+
+		''' <summary>
 		''' An empty size means the draw bounds with no wrapping. A zero width takes the draw-bounds
 		''' width with no wrapping. A zero height takes the draw-bounds height and allows wrapping.
 		''' </summary>
@@ -444,7 +469,15 @@ Namespace Luna
 			Field = 1
 			FieldBuffer = 2
 			FieldNoBuffer = 4
+			[Text] = Field
+			ActualRect = 8
+			AntiAlias = &H10
+			Draw = &H20
+			Escape = &H40
+			Grid = &H80
+			MeasureString = &H100
 			PrintEnable = &H1000
+			Printing = &H2000
 			NoHandle = &H10000
 			NoAlternate = &H20000
 			NoClear = &H40000
