@@ -451,6 +451,100 @@ Partial Public Class clsLayoutField
             mbarcode_check_pattern = value
         End Set
     End Property
+
+    <Category(CATEGORY_BAR_128), DefaultValue(GetType(enFieldBarcodeCodeSets), "CodeSetAuto"), PropertyDisplayName("コードセット"), Description("CODE128のコードセット"), LayoutFieldType(enFieldType.Barcode)> _
+    Public Property BarcodeCodeSet() As enFieldBarcodeCodeSets
+        Get
+            Return mbarcode_codeset
+        End Get
+        Set(ByVal value As enFieldBarcodeCodeSets)
+            mbarcode_codeset = value
+        End Set
+    End Property
+
+    <Category(CATEGORY_BAR_QR), DefaultValue(GetType(enFieldBarcodeQrType), "QRAuto"), PropertyDisplayName("型番"), Description("QRコードの型番(バージョン)"), LayoutFieldType(enFieldType.Barcode)> _
+    Public Property BarcodeQrType() As enFieldBarcodeQrType
+        Get
+            Return mbarcode_qr_type
+        End Get
+        Set(ByVal value As enFieldBarcodeQrType)
+            mbarcode_qr_type = value
+        End Set
+    End Property
+
+    <Category(CATEGORY_BAR_QR), DefaultValue(GetType(enFieldBarcodeQrModel), "QRModel2"), PropertyDisplayName("モデル"), Description("QRコードのモデル"), LayoutFieldType(enFieldType.Barcode)> _
+    Public Property BarcodeQrModel() As enFieldBarcodeQrModel
+        Get
+            Return mbarcode_qr_model
+        End Get
+        Set(ByVal value As enFieldBarcodeQrModel)
+            mbarcode_qr_model = value
+        End Set
+    End Property
+
+    <Category(CATEGORY_BAR_QR), DefaultValue(GetType(enFieldBarcodeQrLevel), "QRLevelM"), PropertyDisplayName("誤り訂正レベル"), Description("QRコードの誤り訂正レベル"), LayoutFieldType(enFieldType.Barcode)> _
+    Public Property BarcodeQrLevel() As enFieldBarcodeQrLevel
+        Get
+            Return mbarcode_qr_level
+        End Get
+        Set(ByVal value As enFieldBarcodeQrLevel)
+            mbarcode_qr_level = value
+        End Set
+    End Property
+
+    <Category(CATEGORY_BAR_QR), DefaultValue(GetType(enFieldBarcodeQrMask), "AutoMask"), PropertyDisplayName("マスク"), Description("QRコードのマスクパターン"), LayoutFieldType(enFieldType.Barcode)> _
+    Public Property BarcodeQrMask() As enFieldBarcodeQrMask
+        Get
+            Return mbarcode_qr_mask
+        End Get
+        Set(ByVal value As enFieldBarcodeQrMask)
+            mbarcode_qr_mask = value
+        End Set
+    End Property
+
+    <Category(CATEGORY_BAR_PDF), DefaultValue(GetType(Integer), "0"), PropertyDisplayName("列数"), Description("PDF417の列数(0=自動,1～30)"), LayoutFieldType(enFieldType.Barcode)> _
+    Public Property BarcodePdfColumn() As Integer
+        Get
+            Return mbarcode_pdf_column
+        End Get
+        Set(ByVal value As Integer)
+            mbarcode_pdf_column = value
+        End Set
+    End Property
+
+    <Category(CATEGORY_BAR_PDF), DefaultValue(GetType(Integer), "0"), PropertyDisplayName("行数"), Description("PDF417の行数(0=自動,3～90)"), LayoutFieldType(enFieldType.Barcode)> _
+    Public Property BarcodePdfRow() As Integer
+        Get
+            Return mbarcode_pdf_row
+        End Get
+        Set(ByVal value As Integer)
+            mbarcode_pdf_row = value
+        End Set
+    End Property
+
+    <Category(CATEGORY_BAR_PDF), DefaultValue(GetType(Single), "1.0"), PropertyDisplayName("スケール"), Description("PDF417のスケール(1.0～16.0)"), LayoutFieldType(enFieldType.Barcode)> _
+    Public Property BarcodePdfRatio() As Single
+        Get
+            Return mbarcode_pdf_ratio
+        End Get
+        Set(ByVal value As Single)
+            mbarcode_pdf_ratio = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' 出力するバーコード文字(前後空白除去の指定を反映)。NW7 はスタート/ストップ文字が無ければ付ける。
+    ''' </summary>
+    <Browsable(False), XmlIgnore()> _
+    Public ReadOnly Property BarCodeTextWithStartStopChar() As String
+        Get
+            Dim txt As String = If(mbarcode_trim, mbarcode_string.Trim, mbarcode_string)
+            If mbarcode_type = enFieldBarcodeType.CodeBar AndAlso txt.Length > 0 AndAlso NW7_StartStopChar.IndexOf(txt(0)) < 0 Then
+                txt = mbarcode_start_char & txt & mbarcode_stop_char
+            End If
+            Return txt
+        End Get
+    End Property
 #End Region
 
 #End Region
@@ -464,6 +558,56 @@ Partial Public Class clsLayoutField
     ''' 実行中に呼び出されると TRUE が返却される 
     ''' </summary>
     Private Shared use_barcode_control As Boolean = True
+
+    ''' <summary>
+    ''' バーコード描画。作り直すときは clsVbBarcodeExt で EMF を作り、その寸法(mm)で回転してバッファに描く。
+    ''' </summary>
+    Private Function field_draw_barcode(ByVal g As Graphics) As Boolean
+        If mbitmap_buffer IsNot Nothing AndAlso (mdraw_flag And enDrawFlag.Field) = 0 Then
+            Return draw_bitmap_buffer(g, mfield_size, mbarcode_ofs, mbarcode_org)
+        End If
+        If mbitmap_buffer IsNot Nothing Then mbitmap_buffer.Dispose()
+        mbitmap_buffer = Nothing
+        Dim txt As String = BarCodeTextWithStartStopChar
+        If txt.Length = 0 OrElse use_barcode_control = False Then Return False
+        use_barcode_control = False
+        Dim ret As Boolean = False
+        Try
+            If barcode_control4 Is Nothing Then barcode_control4 = New clsVbBarcodeExt
+            With barcode_control4
+                .TypeExt = mbarcode_type
+                .Type2of5 = _Barcode2of5Type
+                .TypeDataBar = _BarcodeDataBarType
+                .TypeSub3 = If(mbarcode_check, ":", "")
+                .Value = txt
+                .BarWidth = mbarcode_width
+                ' 高さ 0 はフィールドの高さ、それも無ければ 10mm
+                .BarHeight = If(mbarcode_height > 0, mbarcode_height, If(mfield_size.Height > 0, mfield_size.Height, 10.0F))
+                .Element = mbarcode_element
+                .CharSize = mbarcode_fontheight
+                .Zoom = mbarcode_zoom
+                .BlackRatio = mbarcode_blackratio
+                .BarRatio = mbarcode_ratio
+                .ShowMessage = mbarcode_human
+                .DpiX = If(Dpi.Width > 0, Dpi.Width, 96.0F)
+                .DpiY = If(Dpi.Height > 0, Dpi.Height, 96.0F)
+                .BarColor = RawForeColor()
+                .BackColor = RawBackColor
+                .Font = New Font(mbarcode_fontname, 10.0F, mbarcode_fontstyle)
+            End With
+            Using img As Image = barcode_control4.GetBarCodeImageEmf(True)
+                If img IsNot Nothing Then
+                    Dim sz = barcode_control4.GetScaleSizeMM()
+                    ret = draw_image(g, img, New SizeF(CSng(sz.Width), CSng(sz.Height)), mbarcode_ofs, mbarcode_org)
+                End If
+            End Using
+        Catch ex As Exception
+            If mparent_label IsNot Nothing Then mparent_label.ErrorListAdd(False, Me, clsMessage.Text("バーコードを作成できません"), txt, ex.Message)
+        Finally
+            use_barcode_control = True
+        End Try
+        Return ret
+    End Function
 #End Region
 #End Region
 #Region "印字ブロックフィールド"
@@ -482,6 +626,47 @@ Partial Public Class clsLayoutField
 #Region "印字ブロックフィールド"
     Private Const CATEGORY_BLOCK As String = "種別 ブロック"
 #End Region
+    <Category(CATEGORY_BLOCK), PropertyDisplayName("グループ名"), Description("ブロックのグループ(フォルダー)名"), LayoutFieldType(enFieldType.Block), TypeConverter(GetType(cls_block_grouplist_converter))> _
+    Public Property BlockGroupName() As String
+        Get
+            Return mblock_group
+        End Get
+        Set(ByVal value As String)
+            mblock_group = value
+            mblock = Nothing
+        End Set
+    End Property
+
+    <Category(CATEGORY_BLOCK), PropertyDisplayName("ブロック名"), Description("ブロックの登録名称"), LayoutFieldType(enFieldType.Block), PropertyFileExtention(clsFileName.enFileType.Block), TypeConverter(GetType(cls_block_namelist_converter))> _
+    Public Property BlockName() As String
+        Get
+            Return mblock_name
+        End Get
+        Set(ByVal value As String)
+            ' 名前を付け直したらフルパスは探し直す
+            If value <> mblock_name Then mblock_fullname = ""
+            mblock_name = value
+            mblock = Nothing
+        End Set
+    End Property
+
+    <Category(CATEGORY_BLOCK), Browsable(False), Description("ブロックファイルのフルパス")> _
+    Public Property BlockFullName() As String
+        Get
+            Return mblock_fullname
+        End Get
+        Set(ByVal value As String)
+            mblock_fullname = value
+            mblock = Nothing
+        End Set
+    End Property
+
+    <Browsable(False), XmlIgnore()> _
+    Public ReadOnly Property Block() As clsLayout.clsLayoutBlock
+        Get
+            Return mblock
+        End Get
+    End Property
 #End Region
 #Region "バーコードフィールド(99_99)"
     Private Const CATEGORY_BAR_DATABAR As String = "種別_バーコード(DataBar)"
