@@ -500,7 +500,7 @@ SkipDraw:
     Public Function RfidToValueString() As String
         ' Parts are emitted in a fixed order and empty parts are left out. Each line ends with a
         ' line break. The result is the format RfidFromValueString reads back.
-        Dim sb As New Text.StringBuilder
+        Dim sb As New System.Text.StringBuilder
         If Me.RfidEPC.Length > 0 Then
             sb.AppendLine("EPC:" & Me.RfidEPC)
         End If

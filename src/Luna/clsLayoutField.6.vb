@@ -630,7 +630,7 @@ Partial Public Class clsLayoutField
             fmt.CustomFormat = mtext_format_custom
             txt = fmt.Format(txt, mtext_column > 0, cu, mparent_label)
         ElseIf mtext_format_vb6.Length > 0 Then
-            txt = Compatibility.VB6.Format(txt, mtext_format_vb6)
+            txt = Microsoft.VisualBasic.Compatibility.VB6.Format(txt, mtext_format_vb6)
         End If
         If mtext_convert <> clsLayoutFormat.enTextConvert.No Then
             txt = StrConv(txt, CType(mtext_convert, VbStrConv), If(cu Is Nothing, 0, cu.LCID))
