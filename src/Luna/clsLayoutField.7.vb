@@ -9,7 +9,9 @@ Partial Public Class clsLayoutField
     Private Function field_draw_text(ByVal g As System.Drawing.Graphics) As Boolean
         If Me.mbitmap_buffer Is Nothing OrElse (mdraw_flag And enDrawFlag.Field) <> 0 Then
             Dim ok As Boolean
-            If mtext_draw_gdi Then
+            If mtext_column > 0 Then
+                ok = field_draw_text_table(g)
+            ElseIf mtext_draw_gdi Then
                 ok = field_draw_text_type1_GDI_DrawText(g)
             Else
                 ok = field_draw_text_type1_GDI_Outline(g)
@@ -22,6 +24,84 @@ Partial Public Class clsLayoutField
             End If
         End If
         Return draw_bitmap_buffer(g, mfield_size, System.Drawing.PointF.Empty, enDrawOrgin.orgLeftBottom)
+    End Function
+
+    ''' <summary>
+    ''' カラム指定の文字(表)。行は改行、列はタブで分ける。列の書体・揃え・書式・幅は TabFormat(無ければフィールドの書体と測った幅)、
+    ''' TextGridLine なら罫線で囲む。左上を原点に回転してバッファに描く。
+    ''' </summary>
+    Private Function field_draw_text_table(ByVal g As System.Drawing.Graphics) As Boolean
+        PreProcessedText()
+        If mtext_matrix Is Nothing OrElse mtext_matrix.Length = 0 Then Return False
+        Dim rows As Integer = mtext_matrix.GetLength(0), cols As Integer = mtext_matrix.GetLength(1)
+        Dim tabs() As Single = tab_stops_pixel()
+        Dim cu As System.Globalization.CultureInfo = mdraw_layout.Culture
+        Dim cells(rows - 1, cols - 1) As String
+        Dim fmts(cols - 1) As clsLayoutFormat
+        Dim widths(cols - 1) As Integer, heights(rows - 1) As Integer
+        For c As Integer = 0 To cols - 1
+            If mtext_tabs_format IsNot Nothing AndAlso c < mtext_tabs_format.Length Then fmts(c) = mtext_tabs_format(c)
+            If c < tabs.Length Then widths(c) = CInt(tabs(c))
+        Next
+        For r As Integer = 0 To rows - 1
+            For c As Integer = 0 To cols - 1
+                cells(r, c) = If(mtext_matrix(r, c), "")
+                If fmts(c) IsNot Nothing Then cells(r, c) = fmts(c).Format(cells(r, c), False, cu, mparent_label)
+                Dim sz As Size = table_cell_measure(g, fmts(c), cells(r, c))
+                If c >= tabs.Length OrElse tabs(c) <= 0 Then widths(c) = Math.Max(widths(c), sz.Width)
+                heights(r) = Math.Max(heights(r), sz.Height)
+            Next
+        Next
+        Dim bmp As Bitmap
+        Try
+            bmp = New Bitmap(widths.Sum + 1, heights.Sum + 1)
+        Catch ex As System.Exception
+            Return False
+        End Try
+        Using gr As Graphics = Graphics.FromImage(bmp)
+            gr.Clear(RawBackColor)
+            Dim y As Integer = 0
+            For r As Integer = 0 To rows - 1
+                Dim x As Integer = 0
+                For c As Integer = 0 To cols - 1
+                    Dim rc As New System.Drawing.Rectangle(x, y, widths(c), heights(r))
+                    If cells(r, c).Length > 0 Then
+                        If fmts(c) Is Nothing OrElse fmts(c).FontName Is Nothing OrElse fmts(c).FontName.Length = 0 Then
+                            gdi_draw_string(gr, cells(r, c), mfont_name, mfont_size, mfont_style, rc, StringFormatFlags.MeasureTrailingSpaces, mtext_alignment)
+                        Else
+                            gdi_draw_string(gr, cells(r, c), fmts(c).FontName, fmts(c).FontSize, fmts(c).FontStyle, rc, StringFormatFlags.MeasureTrailingSpaces, fmts(c).TextAlignment)
+                        End If
+                    End If
+                    If mtext_grid_line Then
+                        Using pen As New Pen(RawForeColor, Math.Max(1.0F, ScaleXtoPixel(mtext_grid_bold)))
+                            gr.DrawRectangle(pen, rc)
+                        End Using
+                    End If
+                    x += widths(c)
+                Next
+                y += heights(r)
+            Next
+        End Using
+        Dim pt0 As System.Drawing.Point
+        calculate_rotate(pt0, bmp.Size, System.Drawing.PointF.Empty, enDrawOrgin.orgLeftTop)
+        If Me.mbitmap_buffer IsNot Nothing Then Me.mbitmap_buffer.Dispose()
+        Me.mbitmap_buffer = New Bitmap(Math.Max(1, marea_o.Width), Math.Max(1, marea_o.Height))
+        Using gr2 As Graphics = Graphics.FromImage(Me.mbitmap_buffer)
+            gr2.Clear(RawBackColor)
+            gr2.TranslateTransform(pt0.X, pt0.Y)
+            gr2.RotateTransform(mangle)
+            gr2.DrawImage(bmp, New System.Drawing.Rectangle(0, 0, bmp.Width, bmp.Height))
+        End Using
+        bmp.Dispose()
+        Return True
+    End Function
+
+    Private Function table_cell_measure(ByVal g As Graphics, ByVal fmt As clsLayoutFormat, ByVal txt As String) As Size
+        If txt.Length = 0 Then Return System.Drawing.Size.Empty
+        If fmt Is Nothing OrElse fmt.FontName Is Nothing OrElse fmt.FontName.Length = 0 Then
+            Return gdi_measure_text_2(g, txt, mfont_name, mfont_size, mfont_style, mtext_alignment, System.Drawing.Size.Empty)
+        End If
+        Return gdi_measure_text_2(g, txt, fmt.FontName, fmt.FontSize, fmt.FontStyle, fmt.TextAlignment, System.Drawing.Size.Empty)
     End Function
 
     ''' <summary>

@@ -643,8 +643,8 @@ Partial Public Class clsLayoutField
             Return mblock_name
         End Get
         Set(ByVal value As String)
-            ' 名前を付け直したらフルパスは探し直す
-            If value <> mblock_name Then mblock_fullname = ""
+            ' 別のブロック名になったらフルパスは探し直す
+            If clsFileName.GetFileNameWithoutExtension(mblock_fullname, "") <> value Then mblock_fullname = ""
             mblock_name = value
             mblock = Nothing
         End Set
