@@ -576,6 +576,18 @@ Partial Public Class clsLayoutField
             If barcode_control4 Is Nothing Then barcode_control4 = New clsVbBarcodeExt
             With barcode_control4
                 .TypeExt = mbarcode_type
+                Select Case mbarcode_type
+                    Case enFieldBarcodeType.JAN : .BarType = If(txt.Length <= 8, AdvanceSoftware.VBBarCode4.BarType.JAN8, AdvanceSoftware.VBBarCode4.BarType.JAN13)
+                    Case enFieldBarcodeType.UPC : .BarType = If(txt.Length <= 8, AdvanceSoftware.VBBarCode4.BarType.UPCE, AdvanceSoftware.VBBarCode4.BarType.UPCA)
+                    Case enFieldBarcodeType.CodeBar : .BarType = AdvanceSoftware.VBBarCode4.BarType.NW7
+                    Case enFieldBarcodeType.Code39 : .BarType = AdvanceSoftware.VBBarCode4.BarType.Code39
+                    Case enFieldBarcodeType.Code128 : .BarType = AdvanceSoftware.VBBarCode4.BarType.Code128
+                    Case enFieldBarcodeType.ITF : .BarType = AdvanceSoftware.VBBarCode4.BarType.ITF
+                    Case enFieldBarcodeType.PDF : .BarType = AdvanceSoftware.VBBarCode4.BarType.PDF417
+                    Case enFieldBarcodeType.QR : .BarType = AdvanceSoftware.VBBarCode4.BarType.QR
+                End Select
+                .QRVersion = mbarcode_qr_type
+                .QRErrorLevel = mbarcode_qr_level
                 .Type2of5 = _Barcode2of5Type
                 .TypeDataBar = _BarcodeDataBarType
                 .TypeSub3 = If(mbarcode_check, ":", "")
