@@ -321,14 +321,13 @@ Public Class clsCsvFile
   ''' <param name="keyvalue">検索キー</param>
   ''' <param name="fields">セット項目</param>
   Private Function read_file(ByVal keycol As String, ByVal keyvalue As String, ByVal fields() As String, Optional ByVal linecount As Integer = 0) As DataTable
-    ' Key and field positions come from csv_data_field, which only ReadTable or ColumnNames(sort)
-    ' fill. One of them must run first, or the key column is reported missing. Keys match by
-    ' exact, case-sensitive string equality.
+    ' Keys match by exact, case-sensitive string equality.
     Dim outdata As DataTable = Nothing
     Using indata As DataTable = read_file(linecount)
       If indata Is Nothing Then
         Return outdata
       End If
+      csv_data_field = indata.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName.Trim).ToList
       Dim key_pos As Integer = csv_data_field.IndexOf(keycol)
       If key_pos < 0 Then
         ErrorListAdd(True, clsMessage.Text("キーのカラムがありません"))
@@ -365,6 +364,7 @@ Public Class clsCsvFile
         Return outdata
       End If
       outdata = New DataTable
+      csv_data_field = indata.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName.Trim).ToList
       Dim data_pos(fields.Length - 1) As Integer
       For i As Integer = 0 To fields.Length - 1
         data_pos(i) = csv_data_field.IndexOf(fields(i))

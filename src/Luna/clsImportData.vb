@@ -327,7 +327,14 @@ Public Class clsImportData
                     ' Without a header row, the captions become F1, F2…, matching the names the
                     ' OLE DB provider gives with HDR=NO.
                     GridPostProcess(grd, Not Me.use_header, True)
-                    data_table = .DataSource
+                    ' LoadExcel leaves the grid unbound, so the table is built from its cells.
+                    data_table = New DataTable
+                    For j As Integer = 1 To .Cols.Count - 1
+                        data_table.Columns.Add(CStr(grd(0, j)))
+                    Next
+                    For i As Integer = 1 To .Rows.Count - 1
+                        data_table.Rows.Add(Enumerable.Range(1, .Cols.Count - 1).Select(Function(j) grd(i, j)).ToArray)
+                    Next
                 Catch ex As Exception
                     ' On failure the grid is unbound and data_table cleared, so the call returns
                     ' False.

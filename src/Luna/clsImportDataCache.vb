@@ -152,7 +152,7 @@ Namespace Luna
                         .RemoveAt(0)
                     Loop
                 End With
-                m_data_cache = Nothing
+                m_data_cache.Clear()
             End If
         End Sub
         Public Shared Function Search(ByVal fn As String, ByVal sheet As String, ByVal key As String) As clsCacheInfo

@@ -277,7 +277,7 @@ Public Class clsLabelMap
                 ' blank or non-numeric count reads as 0, so such rows are removed too. Negative
                 ' counts stay. An exception ends the pass and keeps the removals made so far.
                 For r As Integer = mdata_table.Rows.Count - 1 To 0 Step -1
-                    c = get_record_item_integer(r, .ImportFieldPrintCount)
+                    c = get_record_item_integer(r, .ImportFieldPrintCount, If(.ImportFieldPrintCount = "", 1, 0))
                     If c = 0 Then
                         mdata_table.Rows.RemoveAt(r)
                     End If
@@ -339,7 +339,7 @@ Public Class clsLabelMap
                     mmap_info(i).label_info.label_name = get_record_item_string(dt_idx, mprint_info.ImportFieldLabelName, "")
                     mmap_info(i).label_info.label_save_name = get_record_item_string(dt_idx, mprint_info.ImportFieldLabelSaveName, "")
                     mmap_info(i).label_info.label_face = face
-                    mmap_info(i).label_info.label_print_count = get_record_item_integer(dt_idx, mprint_info.ImportFieldPrintCount)
+                    mmap_info(i).label_info.label_print_count = get_record_item_integer(dt_idx, mprint_info.ImportFieldPrintCount, If(mprint_info.ImportFieldPrintCount = "", 1, 0))
                     ' The total is the sum of the kept rows' counts.
                     mtotal_count += mmap_info(i).label_info.label_print_count
                 End With

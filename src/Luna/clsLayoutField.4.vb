@@ -603,7 +603,7 @@ Partial Public Class clsLayoutField
                     If ff Is Nothing Then
                         mselect_sheet_names = .TableNames.ToArray
                         mselect_column_names = .ColumnNames(mtable_sheet, False).ToArray
-                        mselect_key_values = .ColumnValues(mtable_sheet, mtable_key_column)
+                        mselect_key_values = .ColumnValues(mtable_sheet, {mtable_key_column})
                         Array.Sort(mselect_key_values)
                         clsImportDataCache.Add(fname, Me)
                     Else
@@ -685,6 +685,8 @@ Partial Public Class clsLayoutField
                                 If .ReadTableRecord(GetType(DataTable), mtable_sheet, mtable_key_column, sk, col_key_fmt) Then
                                     key_table = .GetDataTable
                                     srcflg = True
+                                Else
+                                    .ErrorListAdd(False, String.Format(clsMessage.Text("キー<{0}>の行がありません"), sk))
                                 End If
                             End If
                             If key_table IsNot Nothing Then

@@ -944,7 +944,7 @@ lb_exit:
 				prt_info.Peel = info.Peel / 10
 				prt_info.CutAdjust = info.CutAdjust / 10
 				prt_info.CutCount = info.CutCount
-				prt_info.CutAdjust = info.CutFeed
+				prt_info.CutFeedBLP = info.CutFeed
 				prt_info.HeadCountFront = dcnt(0)
 				prt_info.HeadCountBack = dcnt(1)
 				hedsift = 1
@@ -1419,11 +1419,11 @@ lb_exit:
 				b_txt = ""
 			End Try
 			Select Case Chr(old.SubType1)
-				Case "4"c
+				Case "4"c, "5"c
 					b_typ = Luna.clsLayoutField.enFieldBarcodeType.JAN
 					.BarcodeZoom = 80
 					.BarcodeJanSize = Luna.clsLayoutField.enFieldBarcodeJanSize.Reduction
-				Case "6"c
+				Case "6"c, "7"c
 					b_typ = Luna.clsLayoutField.enFieldBarcodeType.JAN
 					.BarcodeJanSize = Luna.clsLayoutField.enFieldBarcodeJanSize.Normal
 				Case "8"c
@@ -1440,15 +1440,18 @@ lb_exit:
 					.BarcodeStartChar = b_txt.First()
 					.BarcodeStopChar = b_txt.Last()
 					b_txt = b_txt.Substring(1, b_txt.Length - 2)
-				Case "B"c
+				Case "B"c, "C"c
 					b_typ = Luna.clsLayoutField.enFieldBarcodeType.UPC
 					.BarcodeZoom = 80
 					.BarcodeJanSize = Luna.clsLayoutField.enFieldBarcodeJanSize.Reduction
-				Case "D"c
+				Case "D"c, "E"c
 					b_typ = Luna.clsLayoutField.enFieldBarcodeType.UPC
 					.BarcodeJanSize = Luna.clsLayoutField.enFieldBarcodeJanSize.Normal
 				Case "="c
 					b_typ = Luna.clsLayoutField.enFieldBarcodeType.Code93
+				Case ";"c
+					b_typ = Luna.clsLayoutField.enFieldBarcodeType.Code128
+					.BarcodeCodeSet = Luna.clsLayoutField.enFieldBarcodeCodeSets.CodeSetA
 				Case ":"c
 					b_typ = Luna.clsLayoutField.enFieldBarcodeType.Code128
 					.BarcodeCodeSet = Luna.clsLayoutField.enFieldBarcodeCodeSets.CodeSetB
@@ -1591,8 +1594,8 @@ lb_exit:
 			.GridItemSpaceCut = False
 			img_array = Split(old.SubStr1, vbCrLf)
 			key_sb = New Text.StringBuilder()
-			' SubStr1 holds three key lines.
-			For w_cnt = 0 To 2
+			' SubStr1 holds up to three key lines.
+			For w_cnt = 0 To Math.Min(2, img_array.Length - 1)
 				item_array = Split(img_array(w_cnt), ",")
 				item_sb = New Text.StringBuilder()
 				item_cnt = 0
