@@ -159,7 +159,7 @@ Public Class clsWingsLabel
 		<VBFixedArray(15)> Dim PadS1() As String
 
 		Friend Sub Initialize() ' Redim any fixed length arrays
-			ReDim HedAdjust(3), XposAdjust(3), Direction(1), HedEnergy(3), HedHistry(3), MarkPos(2), PadOpt(3), BgColor(3), FgColor(3), JobDef(3), PadN1(10), Macro(7), PadN2(15), PadS1(15)
+			ReDim HedAdjust(3), XposAdjust(3), Direction(1), HedEnergy(3), HedHistry(3), MarkPos(2), PadOpt(3), BgColor(3), FgColor(3), JobDef(3), PadN1(8), Macro(7), PadN2(15), PadS1(15)
 		End Sub
 	End Structure
 	' Label Info
