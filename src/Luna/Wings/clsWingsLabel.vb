@@ -1332,9 +1332,9 @@ lb_exit:
 		Dim head As Single
 		Dim fname, care_name As String
 		Dim careArray() As String
-		Dim careSb As Text.StringBuilder
+		Dim careSb As System.Text.StringBuilder
 		Dim digitAry() As Char
-		Dim digitSb As Text.StringBuilder
+		Dim digitSb As System.Text.StringBuilder
 		Dim cnt, i, no As Integer
 		Dim idx As Integer
 		Dim val_str As String
@@ -1364,10 +1364,10 @@ lb_exit:
 			.GridGap = New PointF(CSng(old.SpaceW) / 10, CSng(old.SpaceH) / 10)
 			.GridItemSpaceCut = False
 			careArray = Split(old.FieldString, vbCrLf)
-			careSb = New Text.StringBuilder()
+			careSb = New System.Text.StringBuilder()
 			For i = 0 To careArray.Length - 1
 				digitAry = careArray(i).ToCharArray()
-				digitSb = New Text.StringBuilder()
+				digitSb = New System.Text.StringBuilder()
 				cnt = 0
 				For no = 0 To digitAry.Length - 1
 					val_str = ""
@@ -1580,9 +1580,9 @@ lb_exit:
 	End Sub
 	Private Sub field_img_to_luna(ByRef old As T_LABEL_FIELD, ByRef fld As Luna.clsLayoutField)
 		Dim img_array() As String
-		Dim key_sb As Text.StringBuilder
+		Dim key_sb As System.Text.StringBuilder
 		Dim item_array() As String
-		Dim item_sb As Text.StringBuilder
+		Dim item_sb As System.Text.StringBuilder
 		Dim item_cnt, w_cnt, w1_cnt As Integer
 		Dim item_val As String
 
@@ -1593,11 +1593,11 @@ lb_exit:
 			.GridGap = New PointF(CSng(old.SpaceW) / 10, CSng(old.SpaceH) / 10)
 			.GridItemSpaceCut = False
 			img_array = Split(old.SubStr1, vbCrLf)
-			key_sb = New Text.StringBuilder()
+			key_sb = New System.Text.StringBuilder()
 			' SubStr1 holds up to three key lines.
 			For w_cnt = 0 To Math.Min(2, img_array.Length - 1)
 				item_array = Split(img_array(w_cnt), ",")
-				item_sb = New Text.StringBuilder()
+				item_sb = New System.Text.StringBuilder()
 				item_cnt = 0
 				w1_cnt = 0
 				' Every other comma item is used: indexes 0, 2 … 22, so at most 12 cells. Quotes
