@@ -1,4 +1,19 @@
+Friend Module TestSettings
+    ' 起動時に読む設定(clsPrinterInfo の既定値)を、まだ読んでいなければ読む
+    Sub EnsureLoaded()
+        Try
+            Dim s As String = LunaSetting.ItemString("taxRate")
+        Catch ex As NullReferenceException
+            LunaSetting.SettingLoad()
+        End Try
+    End Sub
+End Module
+
 Public Class ImportDataTests
+    Public Sub New()
+        TestSettings.EnsureLoaded()
+    End Sub
+
     Private Shared Function TempFile(name As String, text As String, enc As Text.Encoding) As String
         Dim dir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
         Directory.CreateDirectory(dir)

@@ -32,6 +32,7 @@ Public Class WingsTests
     Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
 
     Public Sub New()
+        TestSettings.EnsureLoaded()
         Directory.CreateDirectory(dir)
     End Sub
 

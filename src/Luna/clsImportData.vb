@@ -246,9 +246,10 @@ Public Class clsImportData
     Public Function OpenDataFile(ByVal fn As String) As Boolean
         Dim fl As Boolean = False
         Me.file_name = fn
-        Me.db_connection = New OleDbConnectionStringBuilder
         Me.db_tables = New List(Of String)
         Me.file_type = ImportFileTypeExt(Me.file_name)
+        ' Text files need no OLE DB, which Mono does not have.
+        If Not IsTextFile() Then Me.db_connection = New OleDbConnectionStringBuilder
         Select Case Me.file_type
             Case enDataFileType.XLS ' Microsoft Excel 97-2003
                 ' IntPtr.Size is 8 in a 64-bit process, where the Jet 4.0 provider is not
