@@ -9,6 +9,13 @@ Friend Module TestSettings
     End Sub
 End Module
 
+' Mono の PrintDocument(clsLabel が作る)は並行して初めて作ると失敗し、設定の読み込みは他のテストと競合するので、
+' clsLabel を使うテストはこのコレクションに入れて他と並行させない
+<CollectionDefinition("clsLabel", DisableParallelization:=True)>
+Public Class LabelCollection
+End Class
+
+<Collection("clsLabel")>
 Public Class ImportDataTests
     Public Sub New()
         TestSettings.EnsureLoaded()

@@ -1,3 +1,4 @@
+<Collection("clsLabel")>
 Public Class WingsTests
     Implements IDisposable
     ' CmmPrinter.JPP の機種ヘッダー(clsPrinterCmmDef.stPrtDef と同じ並び)
