@@ -685,6 +685,8 @@ Partial Public Class clsLayoutField
                                 If .ReadTableRecord(GetType(DataTable), mtable_sheet, mtable_key_column, sk, col_key_fmt) Then
                                     key_table = .GetDataTable
                                     srcflg = True
+                                Else
+                                    .ErrorListAdd(False, String.Format(clsMessage.Text("キー<{0}>の行がありません"), sk))
                                 End If
                             End If
                             If key_table IsNot Nothing Then

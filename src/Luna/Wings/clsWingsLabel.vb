@@ -159,7 +159,7 @@ Public Class clsWingsLabel
 		<VBFixedArray(15)> Dim PadS1() As String
 
 		Friend Sub Initialize() ' Redim any fixed length arrays
-			ReDim HedAdjust(3), XposAdjust(3), Direction(1), HedEnergy(3), HedHistry(3), MarkPos(2), PadOpt(3), BgColor(3), FgColor(3), JobDef(3), PadN1(10), Macro(7), PadN2(15), PadS1(15)
+			ReDim HedAdjust(3), XposAdjust(3), Direction(1), HedEnergy(3), HedHistry(3), MarkPos(2), PadOpt(3), BgColor(3), FgColor(3), JobDef(3), PadN1(8), Macro(7), PadN2(15), PadS1(15)
 		End Sub
 	End Structure
 	' Label Info
@@ -944,7 +944,7 @@ lb_exit:
 				prt_info.Peel = info.Peel / 10
 				prt_info.CutAdjust = info.CutAdjust / 10
 				prt_info.CutCount = info.CutCount
-				prt_info.CutAdjust = info.CutFeed
+				prt_info.CutFeedBLP = info.CutFeed
 				prt_info.HeadCountFront = dcnt(0)
 				prt_info.HeadCountBack = dcnt(1)
 				hedsift = 1
@@ -1332,9 +1332,9 @@ lb_exit:
 		Dim head As Single
 		Dim fname, care_name As String
 		Dim careArray() As String
-		Dim careSb As Text.StringBuilder
+		Dim careSb As System.Text.StringBuilder
 		Dim digitAry() As Char
-		Dim digitSb As Text.StringBuilder
+		Dim digitSb As System.Text.StringBuilder
 		Dim cnt, i, no As Integer
 		Dim idx As Integer
 		Dim val_str As String
@@ -1364,10 +1364,10 @@ lb_exit:
 			.GridGap = New PointF(CSng(old.SpaceW) / 10, CSng(old.SpaceH) / 10)
 			.GridItemSpaceCut = False
 			careArray = Split(old.FieldString, vbCrLf)
-			careSb = New Text.StringBuilder()
+			careSb = New System.Text.StringBuilder()
 			For i = 0 To careArray.Length - 1
 				digitAry = careArray(i).ToCharArray()
-				digitSb = New Text.StringBuilder()
+				digitSb = New System.Text.StringBuilder()
 				cnt = 0
 				For no = 0 To digitAry.Length - 1
 					val_str = ""
@@ -1419,11 +1419,11 @@ lb_exit:
 				b_txt = ""
 			End Try
 			Select Case Chr(old.SubType1)
-				Case "4"c
+				Case "4"c, "5"c
 					b_typ = Luna.clsLayoutField.enFieldBarcodeType.JAN
 					.BarcodeZoom = 80
 					.BarcodeJanSize = Luna.clsLayoutField.enFieldBarcodeJanSize.Reduction
-				Case "6"c
+				Case "6"c, "7"c
 					b_typ = Luna.clsLayoutField.enFieldBarcodeType.JAN
 					.BarcodeJanSize = Luna.clsLayoutField.enFieldBarcodeJanSize.Normal
 				Case "8"c
@@ -1440,15 +1440,18 @@ lb_exit:
 					.BarcodeStartChar = b_txt.First()
 					.BarcodeStopChar = b_txt.Last()
 					b_txt = b_txt.Substring(1, b_txt.Length - 2)
-				Case "B"c
+				Case "B"c, "C"c
 					b_typ = Luna.clsLayoutField.enFieldBarcodeType.UPC
 					.BarcodeZoom = 80
 					.BarcodeJanSize = Luna.clsLayoutField.enFieldBarcodeJanSize.Reduction
-				Case "D"c
+				Case "D"c, "E"c
 					b_typ = Luna.clsLayoutField.enFieldBarcodeType.UPC
 					.BarcodeJanSize = Luna.clsLayoutField.enFieldBarcodeJanSize.Normal
 				Case "="c
 					b_typ = Luna.clsLayoutField.enFieldBarcodeType.Code93
+				Case ";"c
+					b_typ = Luna.clsLayoutField.enFieldBarcodeType.Code128
+					.BarcodeCodeSet = Luna.clsLayoutField.enFieldBarcodeCodeSets.CodeSetA
 				Case ":"c
 					b_typ = Luna.clsLayoutField.enFieldBarcodeType.Code128
 					.BarcodeCodeSet = Luna.clsLayoutField.enFieldBarcodeCodeSets.CodeSetB
@@ -1577,9 +1580,9 @@ lb_exit:
 	End Sub
 	Private Sub field_img_to_luna(ByRef old As T_LABEL_FIELD, ByRef fld As Luna.clsLayoutField)
 		Dim img_array() As String
-		Dim key_sb As Text.StringBuilder
+		Dim key_sb As System.Text.StringBuilder
 		Dim item_array() As String
-		Dim item_sb As Text.StringBuilder
+		Dim item_sb As System.Text.StringBuilder
 		Dim item_cnt, w_cnt, w1_cnt As Integer
 		Dim item_val As String
 
@@ -1590,11 +1593,11 @@ lb_exit:
 			.GridGap = New PointF(CSng(old.SpaceW) / 10, CSng(old.SpaceH) / 10)
 			.GridItemSpaceCut = False
 			img_array = Split(old.SubStr1, vbCrLf)
-			key_sb = New Text.StringBuilder()
-			' SubStr1 holds three key lines.
-			For w_cnt = 0 To 2
+			key_sb = New System.Text.StringBuilder()
+			' SubStr1 holds up to three key lines.
+			For w_cnt = 0 To Math.Min(2, img_array.Length - 1)
 				item_array = Split(img_array(w_cnt), ",")
-				item_sb = New Text.StringBuilder()
+				item_sb = New System.Text.StringBuilder()
 				item_cnt = 0
 				w1_cnt = 0
 				' Every other comma item is used: indexes 0, 2 … 22, so at most 12 cells. Quotes
