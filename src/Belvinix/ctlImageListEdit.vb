@@ -288,6 +288,33 @@ Public Class ctlImageListEdit
         End If
     End Sub
 
+    ' ドラッグ開始位置と元のセルを覚える（在庫側からは元のセルなし）
+    Private Sub grdImageList_MouseDown(sender As Object, e As System.Windows.Forms.MouseEventArgs)
+        Dim g As C1FlexGrid = CType(sender, C1FlexGrid)
+        Dim hti As HitTestInfo = g.HitTest(e.Location)
+        drag_start_position = Point.Empty
+        drag_object = Nothing
+        drag_source = g
+        drag_cell_row = -1
+        drag_cell_col = -1
+        If e.Button <> MouseButtons.Left OrElse hti.Row < 0 OrElse hti.Column < 0 Then Exit Sub
+        Dim s As String = TryCast(g.GetData(hti.Row, hti.Column), String)
+        If s Is Nothing OrElse s.Length = 0 Then Exit Sub
+        If g Is grdImageList Then
+            drag_cell_row = hti.Row
+            drag_cell_col = hti.Column
+        End If
+        drag_object = s
+        drag_start_position = e.Location
+        Dim ds As Size = SystemInformation.DragSize
+        drag_start_rectangle = New Rectangle(New Point(e.X - ds.Width \ 2, e.Y - ds.Height \ 2), ds)
+    End Sub
+
+    ' ボタンを離したらドラッグしない
+    Private Sub grdImageList_MouseUp(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles grdImageList.MouseUp, grdImageStock.MouseUp
+        drag_start_position = Point.Empty
+    End Sub
+
     Private Sub grdImageList_MouseMove(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles grdImageList.MouseMove, grdImageStock.MouseMove
         Dim g As C1FlexGrid = CType(sender, C1FlexGrid)
         If Not Me.drag_start_position.IsEmpty Then
