@@ -444,7 +444,7 @@ Partial Public Class clsLabelPrint : Implements IDisposable
             Dim np As Integer = Runtime.InteropServices.Marshal.OffsetOf(GetType(GDI.DEVMODE), "dmCopies").ToInt32
             ' dmCopies is a 16-bit field, so count is narrowed to Short, and a count outside the
             ' Int16 range raises an overflow.
-            Runtime.InteropServices.Marshal.WriteInt16(devMode, np, count)
+            Runtime.InteropServices.Marshal.WriteInt16(devMode, np, CShort(count))
             np = Runtime.InteropServices.Marshal.OffsetOf(GetType(GDI.DEVMODE), "dmFields").ToInt32
             Runtime.InteropServices.Marshal.WriteInt32(devMode, np, dmFields)
 

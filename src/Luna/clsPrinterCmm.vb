@@ -596,7 +596,7 @@ Public Class clsPrinterCmm
             sv_offset.X = sv_offset.X + (prt_def.PrtAreaX(1) - label_rect.Width) / 2
         End If
 
-        For laynum As clsLabel.enLayer = clsLabel.enLayer.Layout To clsLabel.enLayer.Note
+        For laynum As clsLabel.enLayer = clsLabel.enLayer.Layout To clsLabel.enLayer.Layout4
             prt_flist = New List(Of cls_print_field)
             For Each lab_field In mlayout(fidx).ActiveFace()(laynum).Fields
 

@@ -888,7 +888,7 @@ Namespace Luna
         End Function
 
         Public Overloads Overrides Function GetStandardValues(ByVal context As System.ComponentModel.ITypeDescriptorContext) As System.ComponentModel.TypeConverter.StandardValuesCollection
-            Dim cpi_values() As String = clsPrinterCmm.CmmPrinterNames()
+            Dim cpi_values() As String = clsPrinterCmm.CmmPrinterNames().ToArray
             Dim values As New System.ComponentModel.TypeConverter.StandardValuesCollection(cpi_values)
             Return values
         End Function
