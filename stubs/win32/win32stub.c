@@ -92,6 +92,15 @@ static WCHAR *u8to16(const char *s, int max, int *len)
 	return w;
 }
 
+/* A VB Declare passes its String ByRef (VBByRefStr): Mono copies back the first n bytes of the UTF-8
+ * buffer, n being the string's length, and throws on a cut multi-byte character. The callers pass
+ * temporaries, so the copied-back text is made plain ASCII of that length. */
+static void vb_copy_back(const char *s, int n)
+{
+	for (int i = 0; i < n && s[i]; i++)
+		if ((unsigned char)s[i] >= 0x80) ((char *)s)[i] = '?';
+}
+
 static char *u16to8(const WCHAR *w)
 {
 	int n = 0, o = 0;
@@ -344,6 +353,7 @@ BOOL TextOut(void *hdc, int x, int y, const char *s, int n)
 	int len;
 	if (!d || !s) return 0;
 	WCHAR *w = u8to16(s, n, &len);
+	vb_copy_back(s, n);
 	BOOL r = text_out(d, x, y, w, len);
 	free(w);
 	return r;
@@ -507,6 +517,7 @@ int ScriptStringAnalyse(void *hdc, const char *s, int n, int glyphs, int charset
 	if (!pssa || !s || n <= 0 || !f) return 0x80070057;   /* E_INVALIDARG */
 	SSA *a = calloc(1, sizeof(SSA));
 	WCHAR *w = u8to16(s, n, &len);
+	vb_copy_back(s, n);
 	a->n = len;
 	a->x = char_xs(f, w, len);
 	a->attr = calloc(len + 1, 1);
