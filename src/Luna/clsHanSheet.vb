@@ -32,6 +32,13 @@ Partial Public Class clsHanSheet
     '--- 印刷用
     Private mprint_cancel As Boolean
     Private mprint_pause As Boolean
+    '--- 面（HanPrint の face と LabelPrintFace の添字）
+    Public Enum arySide
+        Preview = -1
+        Front = 0
+        Rear = 1
+        Title = 2
+    End Enum
 
     Public Sub New(ByVal dpi As Single)
         mhan_info = New clsHanSheetInfo(dpi)
@@ -167,6 +174,75 @@ Partial Public Class clsHanSheet
         End While
         Return New Size(szCount.X, szCount.Y)
     End Function
+    ''' <summary>
+    ''' 版設定から配置（mhan_bound, mhan_psize, mhan_count, mhan_gap, mhan_cgap）を計算
+    ''' </summary>
+    Public Sub HanLayout()
+        With mhan_info
+            Dim page As SizeF = .SizeInfo.Size
+            mhan_psize = .LabelSize
+            If Not .LabelSizeOverride AndAlso .LabelFullName.Length > 0 Then
+                Using lbl As New clsLabel(.LabelSize, Color.White, 2)
+                    If lbl.LoadAll(.LabelFullName, "", False, False) Then mhan_psize = lbl.LabelInfo.Size
+                End Using
+            End If
+            mhan_bound = New RectangleF(.Margine.X, .Margine.Y, _
+                page.Width - .Margine.X - .Margine.Width, page.Height - .Margine.Y - .Margine.Height)
+            mhan_gap = New SizeF(.ColGap, .RowGap)
+            mhan_cgap = New SizeF(.CenterColGap, .CenterRowGap)
+            mhan_count = Size.Empty
+            If mhan_psize.Width <= 0 OrElse mhan_psize.Height <= 0 Then Return
+            Dim max As Size = LayoutMaxCount()
+            mhan_count = max
+            If Not .RowColAuto Then
+                mhan_count = New Size(Math.Min(.Col, max.Width), Math.Min(.Row, max.Height))
+            End If
+            '中央間隔は偶数個配置時のみ
+            If (mhan_count.Width And 1) <> 0 Then mhan_cgap.Width = 0
+            If (mhan_count.Height And 1) <> 0 Then mhan_cgap.Height = 0
+            If .GapAuto Then
+                If mhan_count.Width > 1 Then mhan_gap.Width = _
+                    (mhan_bound.Width - mhan_count.Width * mhan_psize.Width - mhan_cgap.Width) / (mhan_count.Width - 1)
+                If mhan_count.Height > 1 Then mhan_gap.Height = _
+                    (mhan_bound.Height - mhan_count.Height * mhan_psize.Height - mhan_cgap.Height) / (mhan_count.Height - 1)
+            End If
+            If .MargineAuto Then
+                '配置全体を用紙の中央に合わせる
+                Dim w As Single = mhan_count.Width * mhan_psize.Width + _
+                    Math.Max(mhan_count.Width - 1, 0) * mhan_gap.Width + mhan_cgap.Width
+                Dim h As Single = mhan_count.Height * mhan_psize.Height + _
+                    Math.Max(mhan_count.Height - 1, 0) * mhan_gap.Height + mhan_cgap.Height
+                mhan_bound = New RectangleF((page.Width - w) / 2, (page.Height - h) / 2, w, h)
+            End If
+        End With
+    End Sub
+    ''' <summary>
+    ''' 配置順 index のパターン位置（ppos: 列,行）と左上座標（pos: ピクセル）を求める
+    ''' </summary>
+    Private Sub label_position(ByVal face As Integer, ByVal pbound As Rectangle, _
+                               ByVal item_size As Size, ByVal gap As Size, ByVal cgap As Size, _
+                               ByVal index As Integer, ByRef ppos As Point, ByRef pos As Point)
+        Dim cols As Integer = mhan_count.Width
+        Dim rows As Integer = mhan_count.Height
+        Dim dir As clsHanSheetInfo.enHanMapDirection = _
+            mhan_info.MapDirections(If(face = arySide.Rear, 1, 0))
+        Select Case dir
+            Case clsHanSheetInfo.enHanMapDirection.Dir1
+                ppos = New Point(cols - 1 - index Mod cols, index \ cols)
+            Case clsHanSheetInfo.enHanMapDirection.Dir2
+                ppos = New Point(index \ rows, index Mod rows)
+            Case clsHanSheetInfo.enHanMapDirection.Dir3
+                ppos = New Point(cols - 1 - index \ rows, index Mod rows)
+            Case Else
+                ppos = New Point(index Mod cols, index \ cols)
+        End Select
+        '版の印刷可能領域の左上（用紙サイズとの比でピクセルに換算）
+        Dim page As SizeF = mhan_info.SizeInfo.Size
+        pos.X = pbound.Left + CInt(mhan_bound.Left * pbound.Width / page.Width) + _
+            ppos.X * (item_size.Width + gap.Width) + If(ppos.X >= cols \ 2, cgap.Width, 0)
+        pos.Y = pbound.Top + CInt(mhan_bound.Top * pbound.Height / page.Height) + _
+            ppos.Y * (item_size.Height + gap.Height) + If(ppos.Y >= rows \ 2, cgap.Height, 0)
+    End Sub
 #End Region
 #Region "bmp/tiff"
     ''' <summary>
@@ -3092,6 +3168,50 @@ Partial Public Class clsHanSheet
         Public Sub New(ByVal dpi As Single)
             Me.New(dpi, dpi)
             init_header()
+        End Sub
+        Public Sub New(ByVal dpix As Single, ByVal dpiy As Single)
+            Me.New()
+            Dpi = New SizeF(dpix, dpiy)
+        End Sub
+        Public Sub New()
+            mfile_name = ""
+            mmap_direction = New enHanMapDirection() {enHanMapDirection.Dir0, enHanMapDirection.Dir0}
+            mlabel_fullname = ""
+            mlabel_size = New SizeF(50, 30)
+            mlabel_print_face = New Integer() {0, 1, -1}
+            mlabel_direction = New enHanLabelDirection() {enHanLabelDirection.Dir0, enHanLabelDirection.Dir0}
+            mlabel_mirror = New enHanLabelMirror() {enHanLabelMirror.Mirror0, enHanLabelMirror.Mirror0}
+            mlabel_layer_flag = New Boolean() {True, True, True, True}
+            mimport_name_actual = ""
+            mimport_name = ""
+            mimport_table = ""
+            mimport_header = True
+            ImportFileCodePage = 932
+            mimport_quotes = True
+            mimport_field_label = ""
+            mimport_field_face_index = New String() {"", ""}
+            mimport_field_face_name = New String() {"", ""}
+            mimport_field_count = ""
+            mimport_field_label_save_name = ""
+            mhan_style = enHanStyle.Pattern0
+            mrowcol_auto = True
+            mgap_auto = False
+            mtrm_length = 5
+            mtrm_distance = 2
+            mheader_color = Color.Black
+            mheader_margine = New PointF(5, 5)
+            mheader_ftext = New String() {"", "", "", ""}
+            msize_info = New clsPaperInfo()
+            msize_info.Code = clsPaper.enSize.A4
+            mback_color = Color.White
+            mformat = Imaging.PixelFormat.Format24bppRgb
+            mimage_file_name = ""
+            mtiff_compression = enTiffCompression.CCITT4
+            mtiff_bwthresh = 0.5
+            mprinter_name = ""
+            _PrinterCopies = 1
+            merror_list = New List(Of String)
+            Dpi = New SizeF(300, 300)
         End Sub
         Private Sub init_header()
             mheader_font = _
