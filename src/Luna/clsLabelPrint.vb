@@ -419,6 +419,16 @@ Partial Public Class clsLabelPrint : Implements IDisposable
         End Try
         Return (success)
     End Function
+    ''' <summary>
+    ''' 1ページに1面(mfaces の順)を描く。部数はプリンター設定(Copies)で印刷される
+    ''' </summary>
+    Private Sub print_page(ByVal sender As Object, ByVal e As Printing.PrintPageEventArgs)
+        ' 解像度が分かるときはその解像度でイメージを作成しているのでピクセル単位で描く
+        If mprint_raw_dpi <> SizeF.Empty Then e.Graphics.PageUnit = GraphicsUnit.Pixel
+        DrawFields(e.Graphics, mfaces(mface_index), 0)
+        mface_index = (mface_index + 1) Mod mfaces.Length
+        e.HasMorePages = mface_index > 0
+    End Sub
     'CMMドライバから直接の印刷
     Private Function print_cmm_driver(ByVal parent As Form, ByVal count As Integer) As Boolean
         Dim devMode As IntPtr
@@ -547,7 +557,7 @@ Partial Public Class clsLabelPrint : Implements IDisposable
 
         Try
             With mprint_info.Document
-                tdevmode = Runtime.InteropServices.Marshal.AllocHGlobal(.PrinterSettings.GetHdevmode)
+                tdevmode = Runtime.InteropServices.Marshal.AllocHGlobal(If(mprint_info.Label.PrinterInfo.Devmode Is Nothing, 0, mprint_info.Label.PrinterInfo.Devmode.Length))
                 If Not mprint_info.Label.PrinterInfo.Devmode Is Nothing Then
                     If mprint_info.PrinterInfo.IsCmm Then
                         devmode = mprint_info.Label.PrinterInfo.GetDevMode()
@@ -556,7 +566,7 @@ Partial Public Class clsLabelPrint : Implements IDisposable
                         Runtime.InteropServices.Marshal.Copy(mprint_info.Label.PrinterInfo.Devmode, 0, tdevmode, mprint_info.Label.PrinterInfo.Devmode.Length)
                         .PrinterSettings.SetHdevmode(tdevmode)
                         .PrinterSettings.DefaultPageSettings.SetHdevmode(tdevmode)
-                        devmode = Runtime.InteropServices.Marshal.AllocHGlobal(.PrinterSettings.GetHdevmode)
+                        devmode = .PrinterSettings.GetHdevmode
                     End If
                 Else
                     Dim devtemp As New GDI.DEVMODE
@@ -564,7 +574,7 @@ Partial Public Class clsLabelPrint : Implements IDisposable
                         If mprint_info.PrinterInfo.IsCmm Then
                             devmode = mprint_info.Label.PrinterInfo.GetDevMode()
                         Else
-                            devmode = Runtime.InteropServices.Marshal.AllocHGlobal(.PrinterSettings.GetHdevmode)
+                            devmode = mprint_info.Label.PrinterInfo.GetDevMode()
                         End If
                     End If
                 End If
@@ -1402,6 +1412,24 @@ Partial Public Class clsLabelPrint : Implements IDisposable
         Return (success)
     End Function
 
+    Private mpage_more As Boolean = False
+    ''' <summary>
+    ''' パターンの最初の面で PageUpdate を発生させ(呼び出し側がそのページのパターンと HasMorePages を
+    ''' 決める)、表面・裏面を1ページずつ描く
+    ''' </summary>
+    Private Sub print_page_ex(ByVal sender As Object, ByVal e As Printing.PrintPageEventArgs)
+        If mface_index = 0 Then
+            RaiseEvent PageUpdate(Me, e)
+            If e.Cancel Then Return
+            mpage_more = e.HasMorePages
+            mfaces = If(face_convert(1) < 0, {0}, {0, 1})
+            ' PrintPage の単位(1/100インチ)に合わせて 100dpi で作成
+            If MakeImage(New SizeF(100, 100), mprint_area) <= 0 Then Return
+        End If
+        DrawFields(e.Graphics, mfaces(mface_index), 0)
+        mface_index = (mface_index + 1) Mod mfaces.Length
+        e.HasMorePages = mface_index > 0 OrElse mpage_more
+    End Sub
     ''' <summary>
     ''' Rebuilds the images with the resolution and area of the last DoPrint. Zero valid faces are
     ''' ignored without notice.

@@ -596,7 +596,7 @@ Public Class clsPrinterCmm
             sv_offset.X = sv_offset.X + (prt_def.PrtAreaX(1) - label_rect.Width) / 2
         End If
 
-        For laynum As clsLabel.enLayer = clsLabel.enLayer.Layout To clsLabel.enLayer.Note
+        For laynum As clsLabel.enLayer = clsLabel.enLayer.Layout To clsLabel.enLayer.Layout4
             prt_flist = New List(Of cls_print_field)
             For Each lab_field In mlayout(fidx).ActiveFace()(laynum).Fields
 
@@ -903,11 +903,11 @@ jan_size:
                     End Select
                     If .BarcodeText.Length <> 18 Then
                         Label.ErrorListAdd(True, String.Format(clsMessage.Text("{0} の内容は18桁固定です"), .BarcodeDataBarType), .BarcodeText)
-                        mlabel_print.Info.ErrorListAdd(0, Label.ErrorList)
+                        mlabel_print.Info.ErrorListAdd(0, Label.ErrorList.GetRange(Label.ErrorList.Count - 1, 1))
                     End If
                     If .BarcodeText.Length < 4 OrElse .BarcodeText.Substring(0, 4) <> "(01)" Then
                         Label.ErrorListAdd(True, String.Format(clsMessage.Text("{0} のアプリケーション識別子は(01)のみ使用できます"), .BarcodeDataBarType), .BarcodeText)
-                        mlabel_print.Info.ErrorListAdd(0, Label.ErrorList)
+                        mlabel_print.Info.ErrorListAdd(0, Label.ErrorList.GetRange(Label.ErrorList.Count - 1, 1))
                     End If
 bar_end:
                 Case clsLayoutField.enFieldBarcodeType.DataMatrix
@@ -1094,7 +1094,7 @@ bar_end:
             ' bitmap.
             If data_matrix_idx >= 5 Then
                 Label.ErrorListAdd(True, clsMessage.Text("DataMatrixが5件を超えています"))
-                mlabel_print.Info.ErrorListAdd(0, Label.ErrorList)
+                mlabel_print.Info.ErrorListAdd(0, Label.ErrorList.GetRange(Label.ErrorList.Count - 1, 1))
                 Return ret
             End If
             dblock = .BarcodeDataMatrixLength
@@ -1140,7 +1140,7 @@ bar_end:
             ' The same limit of 5 per job applies to composite symbols.
             If synthetic_symbol_idx >= 5 Then
                 Label.ErrorListAdd(True, clsMessage.Text("合成シンボルが5件を超えています"))
-                mlabel_print.Info.ErrorListAdd(0, Label.ErrorList)
+                mlabel_print.Info.ErrorListAdd(0, Label.ErrorList.GetRange(Label.ErrorList.Count - 1, 1))
                 Return ret
             End If
             dblock = .SyntheticSymbolLength
@@ -1322,7 +1322,7 @@ bar_end:
             pdef.bw = bwidth
 
             send_image_buf(pdef, bimage)
-            flg = True
+            ret = True
         End If
         Return ret
     End Function

@@ -669,13 +669,13 @@ Namespace Luna
             System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
             With mprint_doc
                 .PrinterSettings.PrinterName = Me.mprinter_name
-                hDevModeIn = AllocHGlobal(.PrinterSettings.GetHdevmode)
+                hDevModeIn = AllocHGlobal(DevModeSize(Me.mprinter_name))
                 ' Seeds the dialog with the previously saved settings, so the user edits from the
                 ' last state instead of the driver defaults.
                 If Me.mdevmode_raw IsNot Nothing Then
                     Copy(mdevmode_raw, 0, hDevModeIn, mdevmode_raw.Length)
                 End If
-                hDevModeOut = AllocHGlobal(.PrinterSettings.GetHdevmode)
+                hDevModeOut = AllocHGlobal(DevModeSize(Me.mprinter_name))
             End With
 
             If API.OpenPrinter(Me.mprinter_name, hPrinter, IntPtr.Zero) = False Then
@@ -745,11 +745,11 @@ Namespace Luna
         Try
             With mprint_doc
                 .PrinterSettings.PrinterName = Me.mprinter_name
-                hDevModeIn = AllocHGlobal(.PrinterSettings.GetHdevmode)
+                hDevModeIn = AllocHGlobal(DevModeSize(Me.mprinter_name))
                 If Me.mdevmode_raw IsNot Nothing Then
                     Copy(mdevmode_raw, 0, hDevModeIn, mdevmode_raw.Length)
                 End If
-                hDevModeOut = AllocHGlobal(.PrinterSettings.GetHdevmode)
+                hDevModeOut = AllocHGlobal(DevModeSize(Me.mprinter_name))
             End With
 
             If API.OpenPrinter(Me.mprinter_name, hPrinter, IntPtr.Zero) = False Then
@@ -769,6 +769,14 @@ Namespace Luna
         ' The output buffer is returned whether or not DocumentProperties succeeded, and this
         ' method never frees it. The caller owns the returned memory.
         Return hDevModeOut
+    End Function
+
+    ''' <summary>プリンターの DEVMODE のバイト数(ドライバー固有部分を含む)、取得できないときは 0</summary>
+    Public Shared Function DevModeSize(ByVal printerName As String) As Integer
+        Dim hPrinter As IntPtr = IntPtr.Zero
+        If Not API.OpenPrinter(printerName, hPrinter, IntPtr.Zero) Then Return 0
+        DevModeSize = API.DocumentProperties(IntPtr.Zero, hPrinter, printerName, IntPtr.Zero, IntPtr.Zero, 0)
+        API.ClosePrinter(hPrinter)
     End Function
 
     ''' <summary>

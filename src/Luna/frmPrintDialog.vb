@@ -123,6 +123,11 @@ Public Class frmPrintDialog
         End If
         setting = Nothing
     End Sub
+    Private Sub rbPage_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles rbPage.CheckedChanged
+        ' ページ指定のときだけ範囲を入力できる
+        numUDFrom.Enabled = rbPage.Checked
+        numUDTo.Enabled = rbPage.Checked
+    End Sub
     Private Sub cmdProperty_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdProperty.Click
         '設定ウインドウを開いてPrinterSettingsに反映
 
@@ -136,10 +141,10 @@ Public Class frmPrintDialog
             Dim deviceName As String = _printDoc.PrinterSettings.PrinterName
             devMode = LoadPrinterSetting(deviceName)
             If devMode = IntPtr.Zero Then
-                devMode = Marshal.AllocHGlobal(_printDoc.PrinterSettings.GetHdevmode)
+                devMode = Marshal.AllocHGlobal(clsPrinterInfo.DevModeSize(deviceName))
             End If
 
-            newDevMode = Marshal.AllocHGlobal(_printDoc.PrinterSettings.GetHdevmode)
+            newDevMode = Marshal.AllocHGlobal(clsPrinterInfo.DevModeSize(deviceName))
 
             If Not API.OpenPrinter(deviceName, hPrinter, IntPtr.Zero) Then
                 Exit Sub
