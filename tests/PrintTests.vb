@@ -1,0 +1,118 @@
+Imports System.Drawing
+Imports System.Windows.Forms
+
+Public Class PrintTests : Implements IDisposable
+    Private ReadOnly mdir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
+
+    Public Sub New()
+        Directory.CreateDirectory(mdir)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(mdir, True)
+    End Sub
+
+    ' A 60 x 40 mm label with a text field and a JAN barcode (12 digits, check digit added when printed).
+    Private Shared Function make_label(ByVal text As String) As clsLabel
+        Dim lab As New clsLabel(New SizeF(60, 40), Color.White)
+        Dim txt As New clsLayoutField(lab, clsLayoutField.enFieldType.Text, 0)
+        txt.ValueString = text
+        txt.Location = New PointF(5, 5)
+        txt.Size = New SizeF(50, 10)
+        txt.ImportItemName = "name"
+        Dim bar As New clsLayoutField(lab, clsLayoutField.enFieldType.Barcode, 0)
+        bar.BarcodeType = clsLayoutField.enFieldBarcodeType.JAN
+        bar.BarcodeText = "490123456789"
+        bar.BarcodeCmm = "1"
+        bar.Location = New PointF(5, 18)
+        bar.Size = New SizeF(40, 15)
+        lab.Label(0)(clsLabel.enLayer.Layout).Fields.Add(txt)
+        lab.Label(0)(clsLabel.enLayer.Layout).Fields.Add(bar)
+        lab.PrinterInfo.PrinterName = "PDF"
+        lab.PrinterInfo.PrinterProperty = "A4"
+        Return lab
+    End Function
+
+    Private Shared Function xml(ByVal info As clsLabelPrint.clsLabelPrintInfo) As String
+        Using sw As New StringWriter
+            Dim ser As New Xml.Serialization.XmlSerializer(GetType(clsLabelPrint.clsLabelPrintInfo))
+            ser.Serialize(sw, info)
+            Return sw.ToString
+        End Using
+    End Function
+
+    <Fact> Public Sub PrintToFileThroughPrintDocument()
+        Using frm As New Form, lp As New clsLabelPrint
+            lp.Label = make_label("ラベル印刷")
+            lp.Info.OutputFileName = Path.Combine(mdir, "label.txt")
+            Assert.True(lp.DoPrint(frm, 1, Nothing, False))
+            Assert.True(New FileInfo(Path.Combine(mdir, "label.PRN")).Length > 0)
+        End Using
+    End Sub
+
+    <Fact> Public Sub MergePrintPrintsTheCountOfEachRow()
+        Dim csv As String = Path.Combine(mdir, "data.csv")
+        File.WriteAllText(csv, "name,count" & vbCrLf & "りんご,2" & vbCrLf & "みかん,1" & vbCrLf & "ぶどう,3" & vbCrLf)
+        Using frm As New Form, lp As New clsLabelPrint
+            lp.Label = make_label("")
+            lp.Info.ImportFile = csv
+            lp.Info.ImportFieldPrintCount = "count"
+            Dim pages As Integer = 0
+            AddHandler lp.Info.Document.PrintPage, Sub(s, e) pages += e.PageSettings.PrinterSettings.Copies
+            Using map As New clsLabelMap(lp)
+                Assert.Equal(3, map.PageCount)
+                Assert.Equal(6, map.TotalPrintCount)
+                For i As Integer = 0 To map.PageCount - 1
+                    map.PageIndex = i
+                    Assert.True(map.LabelImport(lp.Label, False))
+                    lp.Info.OutputFileName = Path.Combine(mdir, "row" & i & ".txt")
+                    Assert.True(lp.DoPrint(frm, map.LabelImportCount, map.LabelImportFace, False))
+                    Assert.True(New FileInfo(Path.Combine(mdir, "row" & i & ".PRN")).Length > 0)
+                Next
+                Assert.Equal("ぶどう", lp.Label.Label(0)(clsLabel.enLayer.Layout).Fields(0).ValueString)
+            End Using
+            Assert.Equal(6, pages)
+        End Using
+    End Sub
+
+    <Fact> Public Sub PrintSettingsSavedAsLnpxLoadBackEqual()
+        Using lp As New clsLabelPrint, back As New clsLabelPrint
+            lp.Label = make_label("設定")
+            With lp.Info
+                .ImportFile = Path.Combine(mdir, "data.csv")
+                .ImportFieldPrintCount = "count"
+                .PrintCount = 5
+                .PrintComment = "印刷ジョブ"
+                .StartPageIndex = 2
+                .EndPageIndex = 4
+                .OutputFileName = Path.Combine(mdir, "out.txt")
+            End With
+            Dim fn As String = Path.Combine(mdir, "job.LNPX")
+            Assert.True(lp.SaveAll(fn))
+            Assert.Equal(CByte(&H1F), File.ReadAllBytes(fn)(0))
+            Assert.True(back.LoadAll(fn))
+            Assert.Equal(5, back.Info.PrintCount)
+            Assert.Equal("印刷ジョブ", back.Info.PrintComment)
+            Assert.Equal(xml(lp.Info), xml(back.Info))
+        End Using
+    End Sub
+
+    <Fact> Public Sub DirectCommandsGoToTheDeviceFile()
+        Dim dev As String = Path.Combine(mdir, "cmm.prn")
+        Using frm As New Form, lp As New clsLabelPrint
+            Dim lab As clsLabel = make_label("直接出力")
+            lab.PrinterInfo.CmmDirect = True
+            lab.PrinterInfo.CmmPrinterName = "VP-3000W(12)"
+            lab.PrinterInfo.CmmDeviceName = dev
+            lp.Label = lab
+            Assert.True(lp.DoPrint(frm, 1, Nothing, False))
+        End Using
+        Dim sjis As Text.Encoding = Text.Encoding.GetEncoding("Shift_JIS")
+        Dim stream As String = sjis.GetString(File.ReadAllBytes(dev))
+        Assert.StartsWith(Chr(2) & "F00", stream)
+        ' the JAN barcode with its check digit (4), as field 01
+        Assert.Contains("D014901234567894" & Chr(3), stream)
+        ' the text goes out as an image (M header, I rows)
+        Assert.Contains(Chr(2) & "M01", stream)
+    End Sub
+End Class
