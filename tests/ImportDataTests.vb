@@ -1,21 +1,3 @@
-Friend Module TestSettings
-    ' 起動時に読む設定(clsPrinterInfo の既定値)を、まだ読んでいなければ読む
-    Sub EnsureLoaded()
-        Try
-            Dim s As String = LunaSetting.ItemString("taxRate")
-        Catch ex As NullReferenceException
-            LunaSetting.SettingLoad()
-        End Try
-    End Sub
-End Module
-
-' Mono の PrintDocument(clsLabel が作る)は並行して初めて作ると失敗し、設定の読み込みは他のテストと競合するので、
-' clsLabel を使うテストはこのコレクションに入れて他と並行させない
-<CollectionDefinition("clsLabel", DisableParallelization:=True)>
-Public Class LabelCollection
-End Class
-
-<Collection("clsLabel")>
 Public Class ImportDataTests
     Public Sub New()
         TestSettings.EnsureLoaded()

@@ -1,4 +1,3 @@
-<Collection("clsLabel")>
 Public Class WingsTests
     Implements IDisposable
     ' CmmPrinter.JPP の機種ヘッダー(clsPrinterCmmDef.stPrtDef と同じ並び)
