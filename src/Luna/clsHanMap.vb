@@ -358,6 +358,12 @@ Public Class clsHanMap
         Catch ex As Exception
         End Try
     End Function
+    ''' <summary>
+    ''' 処理中の紙面の先頭アイテムのデータ行
+    ''' </summary>
+    Public Function PageImportRow() As Integer
+        Return mmap_info(mpage_index).label_info(0).data_table_index
+    End Function
     Public Function PageFinishedCount() As Integer
         PageFinishedCount = 0
         With mmap_info(mpage_index)

@@ -135,18 +135,17 @@ Partial Public Class clsHanSheet
                                Fix(mhan_bound.Height / mhan_psize.Height))
         szCount = szMax
         Dim step_count As New Point(1, 1)
-        ' With a center gap the count steps down by two. This branch also lowers an odd mhan_count
-        ' width or height by one, which changes the grid used by later drawing.
+        ' With a center gap the count steps down by two from an even start.
         If mhan_cgap.Width <> 0 Then
             step_count.X = 2
-            If (mhan_count.Width And 1) <> 0 Then
-                mhan_count.Width -= 1
+            If (szCount.X And 1) <> 0 Then
+                szCount.X -= 1
             End If
         End If
         If mhan_cgap.Height <> 0 Then
             step_count.Y = 2
-            If (mhan_count.Height And 1) <> 0 Then
-                mhan_count.Height -= 1
+            If (szCount.Y And 1) <> 0 Then
+                szCount.Y -= 1
             End If
         End If
         ' The width used is n patterns, n - 1 gaps and one center gap. With a 200 bound, 60
@@ -181,10 +180,10 @@ Partial Public Class clsHanSheet
         With mhan_info
             Dim page As SizeF = .SizeInfo.Size
             mhan_psize = .LabelSize
-            If Not .LabelSizeOverride AndAlso .LabelFullName.Length > 0 Then
-                Using lbl As New clsLabel(.LabelSize, Color.White, 2)
-                    If lbl.LoadAll(.LabelFullName, "", False, False) Then mhan_psize = lbl.LabelInfo.Size
-                End Using
+            '版のパターン（差込マップが面の名前と数を参照する）
+            .Label = New clsLabel(.LabelSize, Color.White, 2)
+            If .LabelFullName.Length > 0 AndAlso .Label.LoadAll(.LabelFullName, "", False, False) Then
+                If Not .LabelSizeOverride Then mhan_psize = .Label.LabelInfo.Size
             End If
             mhan_bound = New RectangleF(.Margine.X, .Margine.Y, _
                 page.Width - .Margine.X - .Margine.Width, page.Height - .Margine.Y - .Margine.Height)
@@ -375,7 +374,7 @@ Partial Public Class clsHanSheet
                             If Not hmap Is Nothing Then
                                 With hmap
                                     outfile_base = _
-                                        .ReplaceImportItem(.PageIndex, mhan_info.ImageFileName)
+                                        .ReplaceImportItem(.PageImportRow, mhan_info.ImageFileName)
                                     ' Forward slashes become full-width throughout the name. For a
                                     ' rooted path only the file part goes through
                                     ' ReplaceInvalidCharToWide, so the drive and the folder
@@ -438,16 +437,14 @@ Partial Public Class clsHanSheet
                             If ea.Cancel Then
                                 Throw New Exception(clsMessage.Text("画像出力中止"))
                             End If
-                            ' The extra BMP is skipped for multi-page TIFF. The whole name is
-                            ' upper-cased before .TIF is swapped for .BMP, so C:\out\a_001.tif is
-                            ' joined by C:\OUT\A_001.BMP. Windows paths ignore case, so both land
-                            ' in the same folder. The same bitmap and the same black and white
-                            ' setting are used.
+                            ' The extra BMP is skipped for multi-page TIFF. Only the extension
+                            ' changes, so a_001.tif is joined by a_001.bmp. The same bitmap and
+                            ' the same black and white setting are used.
                             If outfile_tiffmulti = False AndAlso _
                                 .TiffAndBmp AndAlso _
                                 ea.FileName.ToUpper.Contains(".TIF") Then
                                 ea.FileName = _
-                                    ea.FileName.ToUpper.Replace(".TIF", ".BMP")
+                                    IO.Path.ChangeExtension(ea.FileName, ".bmp")
                                 If Not output_image_file(ea.FileName, bmp) Then
                                     Throw New Exception( _
                                         String.Format(clsMessage.Text( _
@@ -961,7 +958,7 @@ Partial Public Class clsHanSheet
                     Else
                         With hmap
                             s = _
-                                .ReplaceImportItem(.PageIndex, s)
+                                .ReplaceImportItem(.PageImportRow, s)
                         End With
                     End If
                     ftext(flist_pos) = s
