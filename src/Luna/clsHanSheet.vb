@@ -191,12 +191,15 @@ Partial Public Class clsHanSheet
             mhan_cgap = New SizeF(.CenterColGap, .CenterRowGap)
             mhan_count = Size.Empty
             If mhan_psize.Width <= 0 OrElse mhan_psize.Height <= 0 Then Return
-            Dim max As Size = LayoutMaxCount()
-            mhan_count = max
-            If Not .RowColAuto Then
+            If .RowColAuto Then
+                mhan_count = LayoutMaxCount()
+            Else
+                '中央間隔は偶数個配置時のみ
+                If (.Col And 1) <> 0 Then mhan_cgap.Width = 0
+                If (.Row And 1) <> 0 Then mhan_cgap.Height = 0
+                Dim max As Size = LayoutMaxCount()
                 mhan_count = New Size(Math.Min(.Col, max.Width), Math.Min(.Row, max.Height))
             End If
-            '中央間隔は偶数個配置時のみ
             If (mhan_count.Width And 1) <> 0 Then mhan_cgap.Width = 0
             If (mhan_count.Height And 1) <> 0 Then mhan_cgap.Height = 0
             If .GapAuto Then
