@@ -6,6 +6,8 @@ Public Class PrintTests : Implements IDisposable
 
     Public Sub New()
         Directory.CreateDirectory(mdir)
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", mdir)
+        LunaSetting.SettingLoad()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -107,7 +109,7 @@ Public Class PrintTests : Implements IDisposable
             lp.Label = lab
             Assert.True(lp.DoPrint(frm, 1, Nothing, False))
         End Using
-        Dim sjis As Text.Encoding = Text.Encoding.GetEncoding("Shift_JIS")
+        Dim sjis As System.Text.Encoding = System.Text.Encoding.GetEncoding("Shift_JIS")
         Dim stream As String = sjis.GetString(File.ReadAllBytes(dev))
         Assert.StartsWith(Chr(2) & "F00", stream)
         ' the JAN barcode with its check digit (4), as field 01

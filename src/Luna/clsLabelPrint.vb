@@ -454,7 +454,7 @@ Partial Public Class clsLabelPrint : Implements IDisposable
             Dim np As Integer = Runtime.InteropServices.Marshal.OffsetOf(GetType(GDI.DEVMODE), "dmCopies").ToInt32
             ' dmCopies is a 16-bit field, so count is narrowed to Short, and a count outside the
             ' Int16 range raises an overflow.
-            Runtime.InteropServices.Marshal.WriteInt16(devMode, np, count)
+            Runtime.InteropServices.Marshal.WriteInt16(devMode, np, CShort(count))
             np = Runtime.InteropServices.Marshal.OffsetOf(GetType(GDI.DEVMODE), "dmFields").ToInt32
             Runtime.InteropServices.Marshal.WriteInt32(devMode, np, dmFields)
 
@@ -564,9 +564,14 @@ Partial Public Class clsLabelPrint : Implements IDisposable
                         Runtime.InteropServices.Marshal.Copy(mprint_info.Label.PrinterInfo.Devmode, 0, devmode, mprint_info.Label.PrinterInfo.Devmode.Length)
                     Else
                         Runtime.InteropServices.Marshal.Copy(mprint_info.Label.PrinterInfo.Devmode, 0, tdevmode, mprint_info.Label.PrinterInfo.Devmode.Length)
-                        .PrinterSettings.SetHdevmode(tdevmode)
-                        .PrinterSettings.DefaultPageSettings.SetHdevmode(tdevmode)
-                        devmode = .PrinterSettings.GetHdevmode
+                        Try
+                            .PrinterSettings.SetHdevmode(tdevmode)
+                            .PrinterSettings.DefaultPageSettings.SetHdevmode(tdevmode)
+                            devmode = .PrinterSettings.GetHdevmode
+                        Catch ex As NotImplementedException
+                            ' Mono の PrinterSettings は DEVMODE を扱わない(設定は CUPS のオプションで渡る)
+                            devmode = mprint_info.Label.PrinterInfo.GetDevMode()
+                        End Try
                     End If
                 Else
                     Dim devtemp As New GDI.DEVMODE

@@ -896,7 +896,7 @@ Namespace Luna
         End Function
 
         Public Overloads Overrides Function GetStandardValues(ByVal context As System.ComponentModel.ITypeDescriptorContext) As System.ComponentModel.TypeConverter.StandardValuesCollection
-            Dim cpi_values() As String = clsPrinterCmm.CmmPrinterNames()
+            Dim cpi_values() As String = clsPrinterCmm.CmmPrinterNames().ToArray
             Dim values As New System.ComponentModel.TypeConverter.StandardValuesCollection(cpi_values)
             Return values
         End Function
@@ -1200,7 +1200,7 @@ Namespace Luna
             ' Values outside 70 to 150 are ignored. Others are rounded to the nearest 10 using
             ' integer division: 84 becomes 80, 85 becomes 90, and 150 stays 150.
             If value >= 70 AndAlso value <= 150 Then
-                mcmm_printspeed = (value + 5) \ 10 * 10
+                mcmm_printspeed = ((value + 5) \ 10) * 10
             End If
         End Set
     End Property
