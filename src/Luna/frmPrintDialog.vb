@@ -140,11 +140,6 @@ Public Class frmPrintDialog
         Try
             Dim deviceName As String = _printDoc.PrinterSettings.PrinterName
             devMode = LoadPrinterSetting(deviceName)
-            If devMode = IntPtr.Zero Then
-                devMode = Marshal.AllocHGlobal(clsPrinterInfo.DevModeSize(deviceName))
-            End If
-
-            newDevMode = Marshal.AllocHGlobal(clsPrinterInfo.DevModeSize(deviceName))
 
             If Not API.OpenPrinter(deviceName, hPrinter, IntPtr.Zero) Then
                 Exit Sub
@@ -152,6 +147,13 @@ Public Class frmPrintDialog
 
             'デバイスコンテキストの取得に必要なバイト数を取得
             retDevMode = API.DocumentProperties(Me.Handle, hPrinter, deviceName, IntPtr.Zero, IntPtr.Zero, 0)
+            If devMode = IntPtr.Zero Then
+                ' 保存した設定がないときはドライバーの既定値(DM_OUT_BUFFER)から始める
+                devMode = Marshal.AllocHGlobal(retDevMode)
+                API.DocumentProperties(Me.Handle, hPrinter, deviceName, devMode, IntPtr.Zero, 2)
+            End If
+
+            newDevMode = Marshal.AllocHGlobal(retDevMode)
 
             '概観表示設定ウインドウを開く
             If API.DocumentProperties(Me.Handle, hPrinter, deviceName, newDevMode, devMode, 14) = 1 Then
