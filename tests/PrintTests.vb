@@ -59,6 +59,7 @@ Public Class PrintTests : Implements IDisposable
             lp.Label = make_label("")
             lp.Info.ImportFile = csv
             lp.Info.ImportFieldPrintCount = "count"
+            lp.Info.ImportFileCodePage = 65001
             Dim pages As Integer = 0
             AddHandler lp.Info.Document.PrintPage, Sub(s, e) pages += e.PageSettings.PrinterSettings.Copies
             Using map As New clsLabelMap(lp)
