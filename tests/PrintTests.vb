@@ -7,6 +7,8 @@ Public Class PrintTests : Implements IDisposable
     Public Sub New()
         TestSettings.EnsureLoaded()
         Directory.CreateDirectory(mdir)
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", mdir)
+        LunaSetting.SettingLoad()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -58,6 +60,7 @@ Public Class PrintTests : Implements IDisposable
             lp.Label = make_label("")
             lp.Info.ImportFile = csv
             lp.Info.ImportFieldPrintCount = "count"
+            lp.Info.ImportFileCodePage = 65001
             Dim pages As Integer = 0
             AddHandler lp.Info.Document.PrintPage, Sub(s, e) pages += e.PageSettings.PrinterSettings.Copies
             Using map As New clsLabelMap(lp)

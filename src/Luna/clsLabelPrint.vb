@@ -564,9 +564,14 @@ Partial Public Class clsLabelPrint : Implements IDisposable
                         Runtime.InteropServices.Marshal.Copy(mprint_info.Label.PrinterInfo.Devmode, 0, devmode, mprint_info.Label.PrinterInfo.Devmode.Length)
                     Else
                         Runtime.InteropServices.Marshal.Copy(mprint_info.Label.PrinterInfo.Devmode, 0, tdevmode, mprint_info.Label.PrinterInfo.Devmode.Length)
-                        .PrinterSettings.SetHdevmode(tdevmode)
-                        .PrinterSettings.DefaultPageSettings.SetHdevmode(tdevmode)
-                        devmode = .PrinterSettings.GetHdevmode
+                        Try
+                            .PrinterSettings.SetHdevmode(tdevmode)
+                            .PrinterSettings.DefaultPageSettings.SetHdevmode(tdevmode)
+                            devmode = .PrinterSettings.GetHdevmode
+                        Catch ex As NotImplementedException
+                            ' Mono の PrinterSettings は DEVMODE を扱わない(設定は CUPS のオプションで渡る)
+                            devmode = mprint_info.Label.PrinterInfo.GetDevMode()
+                        End Try
                     End If
                 Else
                     Dim devtemp As New GDI.DEVMODE
