@@ -1,33 +1,5 @@
 Public Class WingsTests
     Implements IDisposable
-    ' CmmPrinter.JPP の機種ヘッダー(clsPrinterCmmDef.stPrtDef と同じ並び)
-    Private Structure PrtDefHead
-        Dim Version As Short
-        Dim PrtName As String
-        Dim PrtTypeId As Short
-        Dim PrtDpi As Short
-        Dim PrtDpi2 As Short
-        Dim PrtPaperWidth As Short
-        Dim PrtPaperHeight As Short
-        <VBFixedArray(2)> Dim PrtAreaX() As Short
-        <VBFixedArray(2)> Dim PrtAreaY() As Short
-        Dim PrtVersion As String
-        Dim PrtRemark As String
-        Dim PrtFieldMax As Short
-        Dim PrtFlagCenter As Byte
-        Dim PrtFlagResv As Byte
-        Dim PrtFieldDigit As Short
-        Dim PrtFieldNoType As Short
-        Dim PrtHeadType As Short
-        <VBFixedArray(4)> Dim PrtResvN1() As Short
-        <VBFixedArray(4)> Dim PrtResvS1() As String
-        Dim PrtNameE As String
-        <VBFixedArray(31)> Dim PrtOption1() As Short
-        <VBFixedArray(31)> Dim PrtOption2() As Short
-        Dim PrtCharCount As Short
-        Dim PrtBarCount As Short
-        <VBFixedArray(7)> Dim PrtResvCount() As Short
-    End Structure
 
     Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
 
@@ -61,26 +33,6 @@ Public Class WingsTests
         Return f
     End Function
 
-    ' VP-3000(12) に JAN('6') だけを持つ機種定義。プログラムのフォルダーに無いときだけ書く
-    Private Shared Function WritePrinterDef() As String
-        Dim fn As String = Path.Combine(Path.GetDirectoryName(GetType(clsLabel).Assembly.Location), "CmmPrinter.JPP")
-        If File.Exists(fn) Then Return Nothing
-        Dim hd As New PrtDefHead With {.Version = 21315, .PrtName = "VP-3000", .PrtTypeId = 21, .PrtDpi = 305, .PrtPaperWidth = 1000,
-            .PrtPaperHeight = 1200, .PrtFieldMax = 128, .PrtFieldDigit = 32, .PrtNameE = "VP-3000(12)", .PrtBarCount = 1}
-        ReDim hd.PrtAreaX(2), hd.PrtAreaY(2), hd.PrtResvN1(4), hd.PrtResvS1(4), hd.PrtOption1(31), hd.PrtOption2(31), hd.PrtResvCount(7)
-        Dim bar As New clsPrinterCmmDef.stPrtDefBar
-        bar.Initialize()
-        bar.BarName = "JAN"
-        bar.BarTypeCode = "6"
-        bar.BarDigit = 13
-        bar.BarAtrJan = 1
-        Dim ff As Integer = FreeFile()
-        FileOpen(ff, fn, OpenMode.Binary, OpenAccess.Write)
-        FilePut(ff, hd)
-        FilePut(ff, bar)
-        FileClose(ff)
-        Return fn
-    End Function
 
     <Fact>
     Public Sub LayoutBecomesPattern()
@@ -88,7 +40,7 @@ Public Class WingsTests
         Dim lna As String = Path.Combine(dir, "SAMPLE.LNAX")
         Dim info As New Wings.clsWingsLabel.T_LABEL_INFO
         info.Initialize()
-        info.Printer = "VP-3000"
+        info.Printer = "VP-3000W"
         info.Width = 500
         info.Height = 300
         Dim bar = NewField(2, Wings.clsWingsLabel.enFieldTypeId.FLD_TYPE_BAR, 150, 200, "4901234567894")
@@ -111,12 +63,7 @@ Public Class WingsTests
         FilePut(fno, CShort(1))
         FilePut(fno, map)
         FileClose(fno)
-        Dim jpp As String = WritePrinterDef()
-        Try
-            Assert.True(New Wings.clsWingsLabel().LabelToLuna(jpw, lna))
-        Finally
-            If jpp IsNot Nothing Then File.Delete(jpp)
-        End Try
+        Assert.True(New Wings.clsWingsLabel().LabelToLuna(jpw, lna))
         Using label As New clsLabel()
             Assert.True(label.LoadAll(lna))
             Dim flds = label(0)(clsLabel.enLayer.Layout).Fields

@@ -89,7 +89,7 @@ Public Class clsHanMap
 
         With mimport_data
             .Header = mhan_info.ImportFileHeader
-            .CsvData.Encode = clsEncode.GetEncodingInfo(mhan_info.ImportFileEncode)
+            .CsvData.Encode = clsEncode.GetEncodingInfo(mhan_info.ImportFileCodePage)
             .CsvData.DelimitorType = mhan_info.ImportFileDelimitor
             .CsvData.Quotes = mhan_info.ImportFileQuotes
             .CsvData.TrimSpace = mhan_info.ImportFileTrimSpace

@@ -45,7 +45,7 @@ Public Class clsLabelMap
         mprint_info = labelprint.Info
         With mimport_data
             .Header = mprint_info.ImportFileHeader
-            .CsvData.Encode = clsEncode.GetEncodingInfo(mprint_info.ImportFileEncode)
+            .CsvData.Encode = clsEncode.GetEncodingInfo(mprint_info.ImportFileCodePage)
             '区切設定
             .CsvData.DelimitorType = mprint_info.ImportFileDelimitor
             '区切り文字が空(項目全体:ダブルクォーテーション"で囲まれています)

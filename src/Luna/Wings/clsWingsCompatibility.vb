@@ -6,7 +6,7 @@ Namespace Luna.Wings
 ''' </summary>
 Public Class clsWingsCompatibility
 	''' <summary>
-	''' 定義にある名前はそのまま、解像度の付かない旧名 "VP-3000" は定義名 "VP-3000(12)" にする。
+	''' 定義にある名前はそのまま、解像度の付かない旧名 "VP-3000W" は定義名 "VP-3000W(12)" にする。
 	''' 合うものが無ければ前後の空白と NUL を除いた名前を返す。
 	''' </summary>
 	Public Shared Function PrtNameAlias(ByVal pname As String) As String
