@@ -22,8 +22,8 @@ Public Class ctlFieldToolGrid : Inherits C1FlexGrid
         If img_plus Is Nothing Then
             Dim asm As System.Reflection.Assembly
             asm = System.Reflection.Assembly.GetExecutingAssembly()
-            img_plus = Image.FromStream(asm.GetManifestResourceStream(My.Application.Info.AssemblyName + ".Plus9.bmp"))
-            img_minus = Image.FromStream(asm.GetManifestResourceStream(My.Application.Info.AssemblyName + ".Minus9.bmp"))
+            img_plus = Image.FromStream(asm.GetManifestResourceStream(asm.GetName.Name + ".Plus9.bmp"))
+            img_minus = Image.FromStream(asm.GetManifestResourceStream(asm.GetName.Name + ".Minus9.bmp"))
         End If
     End Sub
     <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
@@ -210,7 +210,7 @@ Public Class ctlFieldToolGrid : Inherits C1FlexGrid
                             ' Copies the preview and restores its stored DPI, so the dragged image
                             ' keeps its physical size.
                             Dim bmp As New Bitmap(.PreviewImage)
-                            bmp.SetResolution(.PreviewImageDPI.Width, .PreviewImageDPI.Height)
+                            If .PreviewImageDPI.Width > 0 AndAlso .PreviewImageDPI.Height > 0 Then bmp.SetResolution(.PreviewImageDPI.Width, .PreviewImageDPI.Height)
                             ' drag_object stays set after the drag, so OnDragDrop can recognise a
                             ' drop back onto this grid.
                             drag_object = New clsDragDropObject(clsDragDropObject.enDdObject.LayoutFields, .FieldsDuplicate, bmp)
@@ -223,6 +223,14 @@ Public Class ctlFieldToolGrid : Inherits C1FlexGrid
             End If
         End If
         MyBase.OnMouseMove(e)
+    End Sub
+
+    Protected Overrides Sub OnMouseDown(e As System.Windows.Forms.MouseEventArgs)
+        MyBase.OnMouseDown(e)
+        If e.Button <> MouseButtons.Left Then Exit Sub
+        drag_object = Nothing
+        drag_start_position = e.Location
+        drag_start_rectangle = New Rectangle(e.X - SystemInformation.DragSize.Width \ 2, e.Y - SystemInformation.DragSize.Height \ 2, SystemInformation.DragSize.Width, SystemInformation.DragSize.Height)
     End Sub
 
     Protected Overrides Sub OnMouseUp(e As System.Windows.Forms.MouseEventArgs)

@@ -399,6 +399,14 @@ Public Class ctlFlexGrid
 		End If
 		MyBase.OnMouseMove(e)
 	End Sub
+	Protected Overrides Sub OnMouseDown(ByVal e As System.Windows.Forms.MouseEventArgs)
+		MyBase.OnMouseDown(e)
+		If mselect_flag Is Nothing Then SelectionClear() ' 最初のクリック・ドラッグ前に選択配列を作る
+		If e.Button <> MouseButtons.Left Then Return
+		drag_start_position = e.Location
+		drag_start_rectangle = New Rectangle(e.X - SystemInformation.DragSize.Width \ 2, e.Y - SystemInformation.DragSize.Height \ 2, SystemInformation.DragSize.Width, SystemInformation.DragSize.Height)
+	End Sub
+
 	Protected Overrides Sub OnMouseUp(ByVal e As System.Windows.Forms.MouseEventArgs)
 		MyBase.OnMouseUp(e)
 		' Releasing the button ends drag tracking for that press.

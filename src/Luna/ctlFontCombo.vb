@@ -62,8 +62,8 @@ Public Class ctlFontCombo
 		' and are then shared.
 		If img_opentype Is Nothing Then
 			Dim asm As Reflection.Assembly = Reflection.Assembly.GetExecutingAssembly
-			img_opentype = Image.FromStream(asm.GetManifestResourceStream(My.Application.Info.AssemblyName & ".OpenType.bmp"))
-			img_truetype = Image.FromStream(asm.GetManifestResourceStream(My.Application.Info.AssemblyName & ".TrueType.bmp"))
+			img_opentype = Image.FromStream(asm.GetManifestResourceStream(asm.GetName.Name & ".OpenType.bmp"))
+			img_truetype = Image.FromStream(asm.GetManifestResourceStream(asm.GetName.Name & ".TrueType.bmp"))
 		End If
 		Dim cmb As ComboBox = CType(sender, ComboBox)
 		Dim fi As clsFont.clsFontInfo = CType(cmb.Items(e.Index), clsFont.clsFontInfo)

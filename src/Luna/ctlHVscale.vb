@@ -8,17 +8,17 @@ Namespace Luna
 ''' </summary>
 Public Class ctlHVscale
     Private mstyle As enScaleStyle
-    Private mlength As Single
+    Private mlength As Single = 80
     Private mscale As Single
     Private mmargin1 As Integer
     Private mmargin2 As Integer
     Private mscroll As Integer
-    Private mstep As Single
-    Private malign As System.Drawing.ContentAlignment
-    Private mlinecolor As System.Drawing.Color
+    Private mstep As Single = 1
+    Private malign As System.Drawing.ContentAlignment = ContentAlignment.BottomCenter
+    Private mlinecolor As System.Drawing.Color = Color.Black
     Private mbackcolor As System.Drawing.Color
     Private mtextcolor As System.Drawing.Color
-    Private mtextalign As System.Drawing.ContentAlignment
+    Private mtextalign As System.Drawing.ContentAlignment = ContentAlignment.MiddleCenter
     Private mtextoffset As System.Drawing.Point
     Private mtextangle As Integer
     Private pic_img As System.Drawing.Image
