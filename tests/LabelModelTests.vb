@@ -110,6 +110,20 @@ Public Class LabelModelTests : Implements IDisposable
         Return n
     End Function
 
+    ' マウスでクリックできるレイアウト表示
+    Private Class ClickLayout : Inherits ctlLayout
+        Sub New(ByVal lab As clsLabel)
+            MyBase.New(lab, 0, New SizeF(DPI, DPI))
+        End Sub
+        Sub Click(ByVal mm As PointF)
+            OnMouseDown(New MouseEventArgs(MouseButtons.Left, 1, CInt(mm.X * DPI / 25.4F), CInt(mm.Y * DPI / 25.4F), 0))
+        End Sub
+    End Class
+
+    Private Shared Function px(ByVal bmp As Bitmap, ByVal x As Single, ByVal y As Single) As Color
+        Return bmp.GetPixel(CInt(x * DPI / 25.4F), CInt(y * DPI / 25.4F))
+    End Function
+
     <Fact> Public Sub PatternWithEveryFieldKindSavedAsLnaAndLnaxLoadsBackEqual()
         Using lab As clsLabel = make_label()
             For Each ext As String In {".LNA", ".LNAX"}
@@ -142,6 +156,108 @@ Public Class LabelModelTests : Implements IDisposable
                 total -= inked(bmp, rc)
             Next
             Assert.Equal(0, total)
+        End Using
+    End Sub
+    ' クリックした点にあるフィールドが選ばれ、何もない点では選択が外れる
+    <Fact> Public Sub ClickSelectsTheFieldUnderThePoint()
+        Using lab As clsLabel = make_label(), ctl As New ClickLayout(lab)
+            ctl.CreateControl()
+            ctl.LayoutMakePrintImage(False)
+            Dim flds As List(Of clsLayoutField) = lab.Label(0)(clsLabel.enLayer.Layout).Fields
+            For Each fld As clsLayoutField In flds
+                Dim rc As RectangleF = fld.AreaOutsideMM
+                ctl.Click(New PointF(rc.X + If(fld.Type = clsLayoutField.enFieldType.Shape, 0.2F, rc.Width / 2), rc.Y + rc.Height / 2))
+                Assert.Equal({fld}, flds.Where(Function(f) f.SelectFlag).ToArray)
+            Next
+            ctl.Click(New PointF(75, 55))
+            Assert.Empty(flds.Where(Function(f) f.SelectFlag))
+        End Using
+    End Sub
+
+    ' 元に戻すと編集の前の状態になる
+    <Fact> Public Sub UndoRestoresTheStateBeforeTheEdit()
+        Using lab As clsLabel = make_label()
+            Dim before As String = xml(lab)
+            Assert.True(lab.SaveForUndo(True, 10))
+            With lab.Label(0)(clsLabel.enLayer.Layout)
+                .Fields(0).ValueString = "変更"
+                .Fields(4).Location = New PointF(50, 50)
+                .Fields.RemoveAt(1)
+            End With
+            Assert.True(lab.SaveForUndo())
+            Assert.True(lab.LoadForUndo())
+            Assert.Equal(before, xml(lab))
+            Assert.Equal("ラベル", lab.Label(0)(clsLabel.enLayer.Layout).Fields(0).ValueString)
+            Assert.False(lab.CanUndo())
+        End Using
+    End Sub
+
+    ' 文字と図形をブロックに保存し(.LNB/.LNBX)、ブロックとして開き、ブロックフィールドが描く
+    <Fact> Public Sub BlockSavedLoadedAndDrawnByABlockField()
+        Using lab As clsLabel = make_label()
+            draw(lab, "source").Dispose()
+            Dim flds As List(Of clsLayoutField) = lab.Label(0)(clsLabel.enLayer.Layout).Fields
+            Dim org As PointF = flds(0).AreaOutsideMM.Location
+            For Each ext As String In {".LNB", ".LNBX"}
+                Dim fn As String = Path.Combine(mdir, "blk" & ext)
+                Assert.True(lab.SaveBlock(fn, New List(Of clsLayoutField) From {flds(0), flds(4)}, False))
+                Using blk As New clsLabel(New SizeF(80, 60), Color.White)
+                    Assert.True(blk.LoadBlock(fn))
+                    Assert.Equal(RectangleF.Union(flds(0).AreaOutsideMM, flds(4).AreaOutsideMM).Size, blk.LabelInfo.Size)
+                    Assert.Equal(New PointF(42 - org.X, 24 - org.Y), blk.Label(0)(clsLabel.enLayer.Layout).Fields(1).Location)
+                End Using
+                Using pat As New clsLabel(New SizeF(80, 60), Color.White)
+                    add(pat, clsLayoutField.enFieldType.Block, 0, New RectangleF(5, 5, 0, 0)).BlockFullName = fn
+                    Using bmp As Bitmap = draw(pat, "block")
+                        Assert.Equal(Color.Blue.ToArgb, px(bmp, 5 + 52 - org.X, 5 + 29 - org.Y).ToArgb)
+                        Assert.True(inked(bmp, New RectangleF(5, 5, 13, 6)) > 50)
+                        Assert.Equal(0, inked(bmp, New RectangleF(5, 5 + 22 - org.Y, 30, 30)))
+                    End Using
+                End Using
+            Next
+        End Using
+    End Sub
+
+    ' 画像リストフィールドはキーの画像を順に並べる: 組画像(.LNGX)、グループ画像(.LNIX)、洗濯絵文字(.LNCX)
+    <Fact> Public Sub ImageGridFieldsShowTheCellsTheirKeysName()
+        Dim grp As String = Path.Combine(mdir, "group.LNIX")
+        Using gi As New clsGroupImage, bmp As Bitmap = cells(10)
+            For i As Integer = 0 To 1
+                Dim itm As New clsGroupImage.clsGroupImageItem(bmp.Clone(New Rectangle(i * 20, 0, 10, 10), bmp.PixelFormat))
+                itm.Group = "g" : itm.Label = {"r", "b"}(i)
+                gi.GroupItemUpdate(itm)
+            Next
+            Assert.True(gi.Save(grp))
+        End Using
+        Dim care As String = Path.Combine(mdir, "care.LNCX")
+        Using cf As New clsCareFontImage
+            cf.CareFontName = "DejaVu Sans"
+            Assert.Equal("033", cf(33))
+            Assert.True(cf.Save(care))
+        End Using
+        Using lab As New clsLabel(New SizeF(80, 60), Color.White)
+            lab.ErrorMessageEnable = False
+            add(lab, clsLayoutField.enFieldType.GridImage, 0, New RectangleF(2, 2, 0, 0)).GridImageFullName = grid_file()
+            add(lab, clsLayoutField.enFieldType.GridImage, 0, New RectangleF(2, 10, 0, 0)).GridImageFullName = grp
+            add(lab, clsLayoutField.enFieldType.GridImage, 0, New RectangleF(2, 30, 0, 0)).GridImageFullName = care
+            With lab.Label(0)(clsLabel.enLayer.Layout)
+                .Fields(0).GridKey = "D,C,B,A"
+                .Fields(1).GridGroupName = "G"
+                .Fields(1).GridKey = "B,R"
+                .Fields(2).GridKey = "033,,033"
+            End With
+            Using bmp As Bitmap = draw(lab, "grids")
+                ' 組画像のセルは 20 ドット / 100 DPI = 5.1mm
+                For i As Integer = 0 To 3
+                    Assert.Equal({Color.Black, Color.Blue, Color.Lime, Color.Red}(i).ToArgb, px(bmp, 4.5F + i * 5.1F, 4.5F).ToArgb)
+                Next
+                ' グループ画像と洗濯絵文字のセルは 12mm
+                Assert.Equal(Color.Blue.ToArgb, px(bmp, 8, 16).ToArgb)
+                Assert.Equal(Color.Red.ToArgb, px(bmp, 20, 16).ToArgb)
+                Assert.True(inked(bmp, New RectangleF(2, 30, 12, 12)) > 50)
+                Assert.Equal(0, inked(bmp, New RectangleF(14, 30, 12, 12)))
+                Assert.Equal(inked(bmp, New RectangleF(2, 30, 12, 12)), inked(bmp, New RectangleF(26, 30, 12, 12)))
+            End Using
         End Using
     End Sub
 End Class
