@@ -94,7 +94,6 @@ Public Class LabelModelTests : Implements IDisposable
         Using ctl As New ctlLayout(lab, 0, New SizeF(DPI, DPI))
             Assert.True(ctl.LayoutThumbnail(fn))
         End Using
-        File.Copy(fn, Path.Combine("/tmp", name & ".png"), True)
         Return New Bitmap(fn)
     End Function
 
