@@ -436,12 +436,12 @@ SkipWidth:
                 End If
             Next
         End If
-        ' The editors are detached from the panel; if a removal throws, the loop stops, because
-        ' the count would no longer fall.
+        ' The editors are disposed (a detached one would still be painted, with the fonts freed
+        ' above); if a disposal throws, the loop stops, because the count would no longer fall.
         With Me.pnEditText
             Do While .Controls.Count > 0
                 Try
-                    .Controls.Remove(.Controls(0))
+                    .Controls(0).Dispose()
                 Catch ex As Exception
                     Exit Do
                 End Try
