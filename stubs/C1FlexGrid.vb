@@ -978,7 +978,7 @@ Namespace C1.Win.C1FlexGrid
 
         Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
             MyBase.OnPaint(e)
-            If mupdate > 0 OrElse Parent Is Nothing Then Return ' 外されたグリッドは描かない
+            If mupdate > 0 Then Return
             Dim g As Graphics = e.Graphics
             Dim clip As Rectangle = e.ClipRectangle
             g.Clear(BackColor)
