@@ -87,6 +87,7 @@ Namespace C1.Win.C1Command
         Implements ISupportInitialize
 
         Private mselected As Integer = -1
+        Private minit As Boolean = False
         Private mitem_size As Size = Size.Empty
         Private ReadOnly mpages As C1DockingTabPageCollection
 
@@ -201,7 +202,14 @@ Namespace C1.Win.C1Command
         Protected Overrides Sub OnControlAdded(ByVal e As ControlEventArgs)
             MyBase.OnControlAdded(e)
             If TypeOf e.Control Is C1DockingTabPage Then
-                If mselected < 0 Then SelectedIndex = 0 Else e.Control.Visible = False
+                If mselected < 0 AndAlso minit Then
+                    mselected = 0
+                    show_selected()
+                ElseIf mselected < 0 Then
+                    SelectedIndex = 0
+                Else
+                    e.Control.Visible = False
+                End If
                 PerformLayout()
                 Invalidate()
             End If
@@ -232,9 +240,12 @@ Namespace C1.Win.C1Command
             Next
         End Sub
 
+        ' 初期化中(BeginInit～EndInit)はページを加えても選択のイベントを出さない
         Public Sub BeginInit() Implements ISupportInitialize.BeginInit
+            minit = True
         End Sub
         Public Sub EndInit() Implements ISupportInitialize.EndInit
+            minit = False
         End Sub
     End Class
 End Namespace
