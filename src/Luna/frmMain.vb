@@ -67,6 +67,11 @@ Public Class frmMain
         zoom_update()
     End Sub
 
+    Private Sub pnView_Resize(ByVal sender As Object, ByVal e As EventArgs) Handles pnView.Resize
+        hsRuler.ScaleSizeChanged()
+        vsRuler.ScaleSizeChanged()
+    End Sub
+
     Private Sub pnScroll_Scroll(ByVal sender As Object, ByVal e As EventArgs) Handles pnScroll.Scroll, pnScroll.MouseWheel
         hsRuler.ScaleScroll = -pnScroll.AutoScrollPosition.X
         vsRuler.ScaleScroll = -pnScroll.AutoScrollPosition.Y
