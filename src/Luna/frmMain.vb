@@ -413,6 +413,7 @@ Public Class frmMain
         If fn.Length = 0 Then Return
         If mimport IsNot Nothing Then mimport.Dispose()
         mimport = New clsImportData
+        mimport.CsvData.Encode = clsEncode.GetEncodingInfo(mprint.Info.ImportFileCodePage)
         If Not mimport.OpenDataFile(fn) Then Return
         grdTable.SelectionType = ctlFlexGrid.enSelectionType.FreeColumn
         grdTable.SelectiontMultiTable = clsMultiTable.enTableType.tblNo
