@@ -67,6 +67,7 @@ GpStatus GdipDeletePen(GpPen *);
 GpStatus GdipCreatePath(int, GpPath **);
 GpStatus GdipAddPathString(GpPath *, const WCHAR *, int, GpFontFamily *, int, float, const RectF *, GpStringFormat *);
 GpStatus GdipAddPathPath(GpPath *, GpPath *, BOOL);
+GpStatus GdipGetPointCount(GpPath *, int *);
 GpStatus GdipTransformPath(GpPath *, GpMatrix *);
 GpStatus GdipDrawPath(GpGraphics *, GpPen *, GpPath *);
 GpStatus GdipDeletePath(GpPath *);
@@ -314,7 +315,7 @@ static BOOL text_out(DC *d, int x, int y, const WCHAR *w, int n)
 		GdipCreatePath(0, &p);
 		GdipAddPathString(p, w, n, f->fam, f->style, f->em, &at, fmt());
 		GdipTransformPath(p, m);
-		GdipAddPathPath(d->path, p, 0);
+		if (GdipGetPointCount(p, &n) == 0 && n > 0) GdipAddPathPath(d->path, p, 0);   /* libgdiplus faults on an empty path (blanks) */
 		GdipDeletePath(p);
 	} else {
 		GpGraphics *g = dc_graphics(d->hdc, f);
