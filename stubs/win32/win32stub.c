@@ -29,6 +29,13 @@ typedef struct { unsigned int d1; unsigned short d2, d3; unsigned char d4[8]; } 
 
 /* GDI+ flat API (libgdiplus) */
 GpStatus GdipCreateFromHDC(void *, GpGraphics **);
+GpStatus GdipGetDC(GpGraphics *, void **);
+GpStatus GdipReleaseDC(GpGraphics *, void *);
+GpStatus GdipSaveGraphics(GpGraphics *, unsigned int *);
+GpStatus GdipRestoreGraphics(GpGraphics *, unsigned int);
+GpStatus GdipResetWorldTransform(GpGraphics *);
+GpStatus GdipGetPageUnit(GpGraphics *, int *);
+GpStatus GdipScaleWorldTransform(GpGraphics *, float, float, int);
 GpStatus GdipDeleteGraphics(GpGraphics *);
 GpStatus GdipGetImageGraphicsContext(GpImage *, GpGraphics **);
 GpStatus GdipCreateBitmapFromScan0(int, int, int, int, unsigned char *, GpImage **);
@@ -281,15 +288,18 @@ int SetMapMode(void *hdc, int mode) { DC *d = dc_get(hdc); int o; if (!d) return
 unsigned int SetTextColor(void *hdc, unsigned int c) { DC *d = dc_get(hdc); unsigned int o; if (!d) return 0xFFFFFFFF; o = d->text_color; d->text_color = c; return o; }
 
 /* A graphics drawing onto the HDC's surface; the printer DC is its own graphics. */
+static unsigned int dc_saved;
 static GpGraphics *dc_graphics(void *hdc, Obj *f)
 {
 	GpGraphics *g = NULL;
 	if (GdipCreateFromHDC(hdc, &g) != 0) return NULL;
+	/* the printer graphics draws nothing while its HDC is out; an HDC draws untransformed */
+	if (g == hdc) { GdipReleaseDC(g, hdc); GdipSaveGraphics(g, &dc_saved); GdipResetWorldTransform(g); }
 	GdipSetTextRenderingHint(g, f && f->lf.lfQuality == 3 ? 1 : 4);
 	GdipSetSmoothingMode(g, 4);
 	return g;
 }
-static void dc_graphics_end(void *hdc, GpGraphics *g) { if (g && g != hdc) GdipDeleteGraphics(g); }
+static void dc_graphics_end(void *hdc, GpGraphics *g) { if (g && g != hdc) GdipDeleteGraphics(g); else if (g) { GdipRestoreGraphics(g, dc_saved); GdipGetDC(g, &hdc); } }
 
 static int is_joined(WCHAR c);
 static float *char_xs(Obj *f, const WCHAR *s, int n);
@@ -581,6 +591,8 @@ int StretchDIBits(void *hdc, int xd, int yd, int wd, int hd, int xs, int ys, int
 	if (g) {
 		GdipSetInterpolationMode(g, 5);
 		GdipSetPixelOffsetMode(g, 4);
+		int u = 0;   /* libgdiplus places images on a printer page in points, not in 1/100 inch */
+		if (g == hdc && GdipGetPageUnit(g, &u) == 0 && u == 1) GdipScaleWorldTransform(g, .72f, .72f, 0);
 		st = GdipDrawImageRectRectI(g, img, xd, yd, wd, hd, xs, top, ws, hs, 2, NULL, NULL, NULL);
 		dc_graphics_end(hdc, g);
 	}
