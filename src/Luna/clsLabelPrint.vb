@@ -368,6 +368,8 @@ Partial Public Class clsLabelPrint : Implements IDisposable
             If devMode <> IntPtr.Zero Then
                 With mprint_info.Document.DefaultPageSettings
                     mprint_area = clsPrinter.InchToMm(.PrintableArea)
+                    ' Mono の PageSettings は印刷可能領域を持たない(空)ので用紙全体とする
+                    If mprint_area.IsEmpty Then mprint_area = clsPrinter.InchToMm(New RectangleF(0, 0, .PaperSize.Width, .PaperSize.Height))
                     With .PrinterResolution
                         ' Standard resolution kinds (Draft, High and so on) carry no numeric X/Y.
                         ' In that case 100 is used, matching the default PrintPage unit of 1/100
