@@ -161,6 +161,7 @@ Public Class frmMain
     End Sub
 
     Private Sub grdProperty_PropertyValueChanged(ByVal s As Object, ByVal e As PropertyValueChangedEventArgs) Handles grdProperty.PropertyValueChanged
+        If grdProperty.SelectedObject Is mprint.Info OrElse grdProperty.SelectedObject Is msheet.HanInfo Then Return '印刷・版の設定はパターンの編集ではない
         mlabel.FaceUpdate()
         edited()
     End Sub
