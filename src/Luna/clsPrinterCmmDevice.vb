@@ -28,7 +28,7 @@ Public Class clsPrinterCmmDevice
     Public Function Open() As Boolean
         Try
             If is_path() Then
-                mstream = New IO.FileStream(mdevice_name, IO.FileMode.Create, IO.FileAccess.Write)
+                mstream = New IO.FileStream(mdevice_name, IO.FileMode.Append, IO.FileAccess.Write)
             ElseIf Not API.OpenPrinter(mdevice_name, mhprinter, IntPtr.Zero) Then
                 Throw New System.ComponentModel.Win32Exception()
             End If
