@@ -371,6 +371,7 @@ Public Class frmMain
     Private Sub mnuSheetOutput_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuSheetImage.Click, mnuSheetPrint.Click, mnuSheetPreview.Click
         Dim hmap As clsHanMap = Nothing
         Try
+            msheet.HanLayout() '設定の変更を配置に反映
             If msheet.HanInfo.ImportFile.Length > 0 Then hmap = New clsHanMap(msheet)
             Dim faces As Integer() = If(msheet.HanInfo.LabelPrintFace2 >= 0, {0, 1}, {0})
             If sender Is mnuSheetImage Then
