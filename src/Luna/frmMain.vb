@@ -383,6 +383,7 @@ Public Class frmMain
                 Using pd As New Printing.PrintDocument
                     If msheet.HanInfo.PrinterName.Length > 0 Then pd.PrinterSettings.PrinterName = msheet.HanInfo.PrinterName
                     AddHandler pd.PrintPage, Sub(s As Object, ev As Printing.PrintPageEventArgs)
+                                                 ev.Graphics.PageUnit = GraphicsUnit.Pixel 'HanPrint はピクセル(Graphics の dpi)で描く
                                                  msheet.HanPrint(ev, idx \ faces.Length, faces(idx Mod faces.Length), hmap)
                                                  idx += 1
                                                  ev.HasMorePages = idx < count
