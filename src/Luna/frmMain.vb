@@ -161,6 +161,7 @@ Public Class frmMain
     End Sub
 
     Private Sub grdProperty_PropertyValueChanged(ByVal s As Object, ByVal e As PropertyValueChangedEventArgs) Handles grdProperty.PropertyValueChanged
+        If grdProperty.SelectedObject Is mprint.Info OrElse grdProperty.SelectedObject Is msheet.HanInfo Then Return '印刷・版の設定はパターンの編集ではない
         mlabel.FaceUpdate()
         edited()
     End Sub
@@ -370,6 +371,7 @@ Public Class frmMain
     Private Sub mnuSheetOutput_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuSheetImage.Click, mnuSheetPrint.Click, mnuSheetPreview.Click
         Dim hmap As clsHanMap = Nothing
         Try
+            msheet.HanLayout() '設定の変更を配置に反映
             If msheet.HanInfo.ImportFile.Length > 0 Then hmap = New clsHanMap(msheet)
             Dim faces As Integer() = If(msheet.HanInfo.LabelPrintFace2 >= 0, {0, 1}, {0})
             If sender Is mnuSheetImage Then
@@ -381,6 +383,7 @@ Public Class frmMain
                 Using pd As New Printing.PrintDocument
                     If msheet.HanInfo.PrinterName.Length > 0 Then pd.PrinterSettings.PrinterName = msheet.HanInfo.PrinterName
                     AddHandler pd.PrintPage, Sub(s As Object, ev As Printing.PrintPageEventArgs)
+                                                 ev.Graphics.PageUnit = GraphicsUnit.Pixel 'HanPrint はピクセル(Graphics の dpi)で描く
                                                  msheet.HanPrint(ev, idx \ faces.Length, faces(idx Mod faces.Length), hmap)
                                                  idx += 1
                                                  ev.HasMorePages = idx < count
