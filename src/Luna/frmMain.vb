@@ -129,7 +129,6 @@ Public Class frmMain
     ''' </summary>
     Private Sub edited()
         mlabel.EditFlag = True
-        mlabel.SaveForUndo()
         layMain.LayoutUpdate(True)
         select_update()
     End Sub
@@ -148,7 +147,7 @@ Public Class frmMain
 
     Private Sub layMain_DragDrop(ByVal sender As Object, ByVal e As DragEventArgs) Handles layMain.DragDrop
         '追加されたあとで
-        Me.BeginInvoke(New MethodInvoker(AddressOf edited))
+        Me.BeginInvoke(New MethodInvoker(AddressOf select_update)) 'ctlLayout が EditFlag(Undo)を立てる
     End Sub
 
     Private Sub layMain_DoubleClick(ByVal sender As Object, ByVal e As EventArgs) Handles layMain.DoubleClick
