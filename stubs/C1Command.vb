@@ -1,5 +1,6 @@
 ' Stand-in for C1.Win.C1Command (C1DockingTab, C1DockingTabPage): a tab control whose pages are
-' child panels, one visible at a time, with simple tab captions drawn along the top.
+' child panels, one visible at a time, with simple tab captions drawn along the top and, with
+' ShowTabList, a button at the strip's right end listing the pages.
 Imports System.ComponentModel
 
 Namespace C1.Win.C1Command
@@ -231,13 +232,33 @@ Namespace C1.Win.C1Command
                 e.Graphics.DrawRectangle(SystemPens.ControlDark, r.X, r.Y, r.Width - 1, r.Height - 1)
                 TextRenderer.DrawText(e.Graphics, mpages(kv.Key).Text, Font, r, ForeColor, TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.EndEllipsis)
             Next
+            If ShowTabList AndAlso strip_height() > 0 Then
+                Dim r As Rectangle = list_rect()
+                Dim c As New Point(r.X + r.Width \ 2, r.Y + r.Height \ 2)
+                e.Graphics.FillPolygon(SystemBrushes.ControlText, {New Point(c.X - 4, c.Y - 2), New Point(c.X + 4, c.Y - 2), New Point(c.X, c.Y + 2)})
+            End If
         End Sub
+
+        ' タブ一覧のボタン(ShowTabList)：ストリップの右端
+        Private Function list_rect() As Rectangle
+            Return New Rectangle(Width - 16, 0, 16, strip_height())
+        End Function
 
         Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)
             MyBase.OnMouseDown(e)
             For Each kv In tab_rects()
                 If kv.Value.Contains(e.Location) Then SelectedIndex = kv.Key
             Next
+            If ShowTabList AndAlso list_rect().Contains(e.Location) Then
+                Dim menu As New ContextMenuStrip
+                For i As Integer = 0 To TabCount - 1
+                    Dim idx As Integer = i
+                    Dim itm As New ToolStripMenuItem(mpages(i).Text) With {.Checked = (i = mselected)}
+                    AddHandler itm.Click, Sub() SelectedIndex = idx
+                    menu.Items.Add(itm)
+                Next
+                menu.Show(Me, New Point(Width, strip_height()), ToolStripDropDownDirection.BelowLeft)
+            End If
         End Sub
 
         ' 初期化中(BeginInit～EndInit)はページを加えても選択のイベントを出さない
