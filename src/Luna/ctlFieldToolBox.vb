@@ -236,7 +236,9 @@ Public Class ctlFieldToolBox
             .Title = clsMessage.Text("このページの内容をファイルに出力")
             .DefaultExt = clsFileName.DefaultExt(clsFileName.enFileType.FieldToolPage, True)
             If .ShowDialog() <> Windows.Forms.DialogResult.OK Then Exit Sub
+            Dim fn As String = mtool_pages(tabFieldTool.SelectedIndex).FileName ' 出力先をページのファイルにしない
             mtool_pages(tabFieldTool.SelectedIndex).SavePage(.FileName)
+            mtool_pages(tabFieldTool.SelectedIndex).FileName = fn
         End With
     End Sub
     '
@@ -249,6 +251,7 @@ Public Class ctlFieldToolBox
             .DefaultExt = clsFileName.DefaultExt(clsFileName.enFileType.FieldToolPage, True)
             If .ShowDialog() <> Windows.Forms.DialogResult.OK Then Exit Sub
             Dim page As clsFieldToolPage = clsFieldToolPage.LoadPage(.FileName)
+            page.FileName = "" : page.EditFlag = True ' 読込元でなくツールボックスのフォルダに保存
             ' Appended before add_page, which reads the page by the next tab index.
             mtool_pages.Add(page)
             Me.txtPageName.Text = add_page(page).Text
