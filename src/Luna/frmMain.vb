@@ -27,7 +27,7 @@ Public Class frmMain
         tsZoom.TrackBar.Minimum = 5
         tsZoom.TrackBar.Value = 24
         tbxField.LoadToolBox()
-        If My.Application.CommandLineArgs.Count > 0 Then open_label(Path.GetFullPath(My.Application.CommandLineArgs(0)))
+        If My.Application.CommandLineArgs.Count > 0 AndAlso File.Exists(My.Application.CommandLineArgs(0)) Then open_label(Path.GetFullPath(My.Application.CommandLineArgs(0)))
         If mlabel Is Nothing Then mnuNew.PerformClick()
         folder_update(clsFileName.CurrentPath)
     End Sub
