@@ -319,6 +319,8 @@ SkipWidth:
 
     Private Sub frmTextEdit_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Me.Bounds = Me.start_bounds
+        ' A caption drawn although the form has none (Mono) is added to the height, so the editors stay in view.
+        Me.Height += (Me.Height - Me.ClientSize.Height) - (Me.Width - Me.ClientSize.Width)
     End Sub
 
     Private Sub frmFieldEdit_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
