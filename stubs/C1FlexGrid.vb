@@ -623,7 +623,15 @@ Namespace C1.Win.C1FlexGrid
         Public Property AutoResize As Boolean
         Public Property BorderStyle As Util.BaseControls.BorderStyleEnum
         Public Property DragMode As DragModeEnum
+        ''' <summary>Manual lets the grid take drops (DragOver/DragDrop come to the owner).</summary>
         Public Property DropMode As DropModeEnum
+            Get
+                Return If(AllowDrop, DropModeEnum.Manual, DropModeEnum.None)
+            End Get
+            Set(ByVal value As DropModeEnum)
+                AllowDrop = (value = DropModeEnum.Manual)
+            End Set
+        End Property
         Public Property DrawMode As DrawModeEnum
         Public Property EditOptions As EditFlags
         Public Property ExtendLastCol As Boolean

@@ -55,6 +55,36 @@ Public Class ImportDataTests
         Directory.Delete(Path.GetDirectoryName(fn), True)
     End Sub
 
+    ' マスター表を見出しなしで表に読み、セルをマスター項目としてドロップする: 画像リストを指すセルは画像リストフィールド
+    <Fact>
+    Public Sub MasterGridCellsDropAsFields()
+        Dim fn As String = TempFile("master.csv", "Code,Name,Pict" & vbCrLf & "A01,Apple,""fruit.LNIX" & vbCrLf & "FRUIT" & vbCrLf & "RED,GOLD""" & vbCrLf, Text.Encoding.UTF8)
+        Using gi As New clsGroupImage
+            For Each lab As String In {"RED", "GOLD"}
+                gi.GroupItemUpdate(New clsGroupImage.clsGroupImageItem(New Drawing.Bitmap(8, 8)) With {.Group = "FRUIT", .Label = lab})
+            Next
+            Assert.True(gi.Save(Path.Combine(Path.GetDirectoryName(fn), "fruit.LNIX")))
+        End Using
+        Using imp As New clsImportData, frm As New Windows.Forms.Form, grd As New C1.Win.C1FlexGrid.C1FlexGrid, label As New clsLabel(New Drawing.SizeF(50, 30), Drawing.Color.White, 1)
+            imp.CsvData.Encode = clsEncode.GetEncodingInfo(65001)
+            frm.Controls.Add(grd)
+            imp.Header = False
+            Assert.True(imp.OpenDataFile(fn))
+            Assert.True(imp.ReadTable(grd, ""))
+            Dim drop = Function(c As Integer) New clsDragDropObject(clsDragDropObject.enDdObject.MasterItem, New clsMasterItem(fn, "", grd, 2, c)).ToFields(label)(0)
+            Dim txt As clsLayoutField = drop(2)
+            Assert.Equal(clsLayoutField.enFieldType.Text, txt.Type)
+            Assert.Equal("Apple", txt.ValueString)
+            Assert.Equal({"Code", "Name", "A01"}, {txt.MasterTableKeyColumn, txt.MasterTableColumn, txt.MasterTableKey})
+            Dim pict As clsLayoutField = drop(3)
+            Assert.Equal(clsLayoutField.enFieldType.GridImage, pict.Type)
+            Assert.Equal({"RED", "GOLD"}, pict.GridKeyEdit(0))
+            Assert.Equal(2, pict.GridImageList.ItemKeys("FRUIT").Length)
+        End Using
+        clsImageList.ImageListCacheClear()
+        Directory.Delete(Path.GetDirectoryName(fn), True)
+    End Sub
+
     <Fact>
     Public Sub ColumnTemplateBuildsTextFromRow()
         Dim fn As String = TempFile("items.txt", "Code" & vbTab & "Name" & vbCrLf & "A001" & vbTab & "Apple" & vbCrLf & "B123" & vbTab & "Orange" & vbCrLf, Text.Encoding.UTF8)

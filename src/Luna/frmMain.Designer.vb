@@ -66,6 +66,7 @@ Partial Class frmMain
         Me.mnuData = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuImport = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuMaster = New System.Windows.Forms.ToolStripMenuItem()
+        Me.mnuMasterGrid = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuMultiTable = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuErrorList = New System.Windows.Forms.ToolStripMenuItem()
         Me.tsMain = New Luna.ctlToolStrip()
@@ -201,13 +202,15 @@ Partial Class frmMain
         '
         'mnuData
         '
-        Me.mnuData.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuImport, Me.mnuMaster, Me.mnuMultiTable, New System.Windows.Forms.ToolStripSeparator(), Me.mnuErrorList})
+        Me.mnuData.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuImport, Me.mnuMaster, Me.mnuMasterGrid, Me.mnuMultiTable, New System.Windows.Forms.ToolStripSeparator(), Me.mnuErrorList})
         Me.mnuData.Name = "mnuData"
         Me.mnuData.Text = "データ(&D)"
         Me.mnuImport.Name = "mnuImport"
         Me.mnuImport.Text = "差込データを開く..."
         Me.mnuMaster.Name = "mnuMaster"
         Me.mnuMaster.Text = "マスター表を参照..."
+        Me.mnuMasterGrid.Name = "mnuMasterGrid"
+        Me.mnuMasterGrid.Text = "マスター表を開く..."
         Me.mnuMultiTable.Name = "mnuMultiTable"
         Me.mnuMultiTable.Text = "マルチテーブルを開く..."
         Me.mnuErrorList.Name = "mnuErrorList"
@@ -361,6 +364,7 @@ Partial Class frmMain
     Friend WithEvents mnuData As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents mnuImport As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents mnuMaster As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuMasterGrid As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents mnuMultiTable As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents mnuErrorList As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents tsMain As Luna.ctlToolStrip

@@ -9,6 +9,8 @@ Public Class frmMain
     Private mprint As clsLabelPrint = Nothing
     Private msheet As clsHanSheet = Nothing
     Private mimport As clsImportData = Nothing
+    Private mmaster_file As String = Nothing
+    Private mmaster_sheet As String = ""
 
 #Region "起動と終了"
     Private Sub frmMain_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
@@ -26,6 +28,7 @@ Public Class frmMain
         AddHandler CType(tsColor.Control, ctlColorDropDown).cbxColor.SelectionChangeCommitted, AddressOf tsColor_Changed
         tsZoom.TrackBar.Minimum = 5
         tsZoom.TrackBar.Value = 24
+        ctlImageListEdit.ItemSize = New Size(32, 32) '画像リストの編集で使う前に決める
         tbxField.LoadToolBox()
         If My.Application.CommandLineArgs.Count > 0 AndAlso File.Exists(My.Application.CommandLineArgs(0)) Then open_label(Path.GetFullPath(My.Application.CommandLineArgs(0)))
         If mlabel Is Nothing Then mnuNew.PerformClick()
@@ -434,7 +437,32 @@ Public Class frmMain
         table_show()
     End Sub
 
-    Private Sub table_show()
+    ''' <summary>
+    ''' マスター表をそのままグリッドに表示(1行目が列名、1列目がキー。セルをレイアウトへドラッグできる)
+    ''' </summary>
+    Private Sub mnuMasterGrid_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuMasterGrid.Click
+        Dim fn As String = file_name(False, clsFileName.enFileType.MasterTable)
+        If fn.Length = 0 Then Return
+        Dim master As New clsImportData
+        master.CsvData.Encode = clsEncode.GetEncodingInfo(mprint.Info.ImportFileCodePage)
+        master.Header = False
+        If Not master.OpenDataFile(fn) Then Return
+        grdTable.SelectionType = ctlFlexGrid.enSelectionType.FreeCell
+        grdTable.SelectiontMultiTable = clsMultiTable.enTableType.tblNo
+        mmaster_sheet = If(master.TableNames.Count > 0, master.TableNames(0), "")
+        If master.ReadTable(grdTable, mmaster_sheet) Then table_show(fn)
+    End Sub
+
+    Private Sub grdTable_MouseMove(ByVal sender As Object, ByVal e As MouseEventArgs) Handles grdTable.MouseMove
+        If mmaster_file Is Nothing OrElse e.Button <> MouseButtons.Left Then Return
+        Dim ht As C1.Win.C1FlexGrid.HitTestInfo = grdTable.HitTest(e.X, e.Y)
+        If ht.Row < 2 OrElse ht.Column < 1 Then Return '列名の行
+        Dim item As New clsMasterItem(mmaster_file, mmaster_sheet, grdTable, ht.Row, ht.Column)
+        If item.Type <> clsMasterItem.enMasterItemType.Null Then grdTable.DoDragDrop(New clsDragDropObject(clsDragDropObject.enDdObject.MasterItem, item), DragDropEffects.Copy)
+    End Sub
+
+    Private Sub table_show(Optional ByVal master As String = Nothing)
+        mmaster_file = master '表示中のマスター表(セルのドラッグが clsMasterItem になる)
         grdTable.SelectionClear()
         grdTable.Visible = True
     End Sub
