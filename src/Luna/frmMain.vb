@@ -164,8 +164,11 @@ Public Class frmMain
 
     Private Sub grdProperty_PropertyValueChanged(ByVal s As Object, ByVal e As PropertyValueChangedEventArgs) Handles grdProperty.PropertyValueChanged
         If grdProperty.SelectedObject Is mprint.Info OrElse grdProperty.SelectedObject Is msheet.HanInfo Then Return '印刷・版の設定はパターンの編集ではない
+        Dim fld As clsLayoutField = TryCast(grdProperty.SelectedObject, clsLayoutField)
+        If fld IsNot Nothing Then fld.UpdateFlag = True '描画のバッファを作り直す(種別の変更など)
         mlabel.FaceUpdate()
         edited()
+        grdProperty.Refresh() '種別が変わると表示する項目も変わる
     End Sub
 
     Private Sub tsFont_SelectionChangeCommitted(ByVal sender As Object, ByVal e As EventArgs) Handles tsFont.SelectionChangeCommitted
