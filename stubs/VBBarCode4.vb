@@ -89,11 +89,8 @@ Namespace AdvanceSoftware.VBBarCode4
                     QrCode.Internal.ErrorCorrectionLevel.Q, QrCode.Internal.ErrorCorrectionLevel.H}(Math.Min(Math.Max(QRErrorLevel, 1), 4) - 1)
                 If QRVersion > 0 Then hints(EncodeHintType.QR_VERSION) = QRVersion
             End If
-            Try
-                Return New MultiFormatWriter().encode(InternalValue, fmt, 0, 0, hints)
-            Catch ex As Exception
-                Return Nothing
-            End Try
+            ' 符号化できない値(JAN に英字など)は例外になり、呼び出し側がエラー一覧に載せる
+            Return New MultiFormatWriter().encode(InternalValue, fmt, 0, 0, hints)
         End Function
 
         ' 1 次元: バー／スペースの幅（mm）を左から順に返す
@@ -136,10 +133,9 @@ Namespace AdvanceSoftware.VBBarCode4
             Return New BarCodeSizeD(sz.Width, sz.Height)
         End Function
 
-        ' resolution が True なら DpiX/DpiY、False なら 96dpi で描く。符号化できないときは Nothing
+        ' resolution が True なら DpiX/DpiY、False なら 96dpi で描く。符号化できない値は例外
         Public Function GetBarCodeImage(ByVal format As ImageFormat, ByVal resolution As Boolean) As Image
             Dim bm As BitMatrix = encode()
-            If bm Is Nothing Then Return Nothing
             Dim sz As SizeF = size_mm(bm)
             Dim dx As Single = If(resolution, DpiX, 96.0F), dy As Single = If(resolution, DpiY, 96.0F)
             Dim px As Double = dx / 25.4, py As Double = dy / 25.4
