@@ -419,14 +419,23 @@ Public Class frmMain
     Private Sub mnuImport_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuImport.Click
         Dim fn As String = file_name(False, clsFileName.enFileType.Import)
         If fn.Length = 0 Then Return
+        If show_first_table(fn, True, ctlFlexGrid.enSelectionType.FreeColumn) IsNot Nothing Then table_show()
+    End Sub
+
+    ''' <summary>
+    ''' 差込データ・マスター表の最初の表をグリッドに表示(header: 1行目が列名)。表の名前を返す(読めないときは Nothing)
+    ''' </summary>
+    Private Function show_first_table(ByVal fn As String, ByVal header As Boolean, ByVal sel As ctlFlexGrid.enSelectionType) As String
         If mimport IsNot Nothing Then mimport.Dispose()
         mimport = New clsImportData
         mimport.CsvData.Encode = clsEncode.GetEncodingInfo(mprint.Info.ImportFileCodePage)
-        If Not mimport.OpenDataFile(fn) Then Return
-        grdTable.SelectionType = ctlFlexGrid.enSelectionType.FreeColumn
+        mimport.Header = header
+        If Not mimport.OpenDataFile(fn) Then Return Nothing
+        grdTable.SelectionType = sel
         grdTable.SelectiontMultiTable = clsMultiTable.enTableType.tblNo
-        If mimport.ReadTable(grdTable, If(mimport.TableNames.Count > 0, mimport.TableNames(0), "")) Then table_show()
-    End Sub
+        Dim tbl As String = If(mimport.TableNames.Count > 0, mimport.TableNames(0), "")
+        Return If(mimport.ReadTable(grdTable, tbl), tbl, Nothing)
+    End Function
 
     ''' <summary>
     ''' フィールドの一覧をグリッドに表示(行をレイアウトへドラッグできる)
@@ -446,14 +455,10 @@ Public Class frmMain
     Private Sub mnuMasterGrid_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuMasterGrid.Click
         Dim fn As String = file_name(False, clsFileName.enFileType.MasterTable)
         If fn.Length = 0 Then Return
-        Dim master As New clsImportData
-        master.CsvData.Encode = clsEncode.GetEncodingInfo(mprint.Info.ImportFileCodePage)
-        master.Header = False
-        If Not master.OpenDataFile(fn) Then Return
-        grdTable.SelectionType = ctlFlexGrid.enSelectionType.FreeCell
-        grdTable.SelectiontMultiTable = clsMultiTable.enTableType.tblNo
-        mmaster_sheet = If(master.TableNames.Count > 0, master.TableNames(0), "")
-        If master.ReadTable(grdTable, mmaster_sheet) Then table_show(fn)
+        Dim tbl As String = show_first_table(fn, False, ctlFlexGrid.enSelectionType.FreeCell)
+        If tbl Is Nothing Then Return
+        mmaster_sheet = tbl
+        table_show(fn)
     End Sub
 
     Private Sub grdTable_MouseMove(ByVal sender As Object, ByVal e As MouseEventArgs) Handles grdTable.MouseMove
