@@ -46,10 +46,13 @@ Partial Class frmMain
         Me.mnuAlignTop = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuAlignMiddle = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuAlignBottom = New System.Windows.Forms.ToolStripMenuItem()
+        Me.mnuSpaceV = New System.Windows.Forms.ToolStripMenuItem()
+        Me.mnuSpaceH = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuView = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuPropLabel = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuPropFace = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuPropPrinter = New System.Windows.Forms.ToolStripMenuItem()
+        Me.mnuPrinterDefault = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuPrintMenu = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuPrint = New System.Windows.Forms.ToolStripMenuItem()
         Me.mnuPrintDirect = New System.Windows.Forms.ToolStripMenuItem()
@@ -124,7 +127,7 @@ Partial Class frmMain
         '
         'mnuEdit
         '
-        Me.mnuEdit.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuUndo, New System.Windows.Forms.ToolStripSeparator(), Me.mnuSelectAll, Me.mnuSelectRev, Me.mnuDelete, New System.Windows.Forms.ToolStripSeparator(), Me.mnuAlignLeft, Me.mnuAlignCenter, Me.mnuAlignRight, Me.mnuAlignTop, Me.mnuAlignMiddle, Me.mnuAlignBottom})
+        Me.mnuEdit.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuUndo, New System.Windows.Forms.ToolStripSeparator(), Me.mnuSelectAll, Me.mnuSelectRev, Me.mnuDelete, New System.Windows.Forms.ToolStripSeparator(), Me.mnuAlignLeft, Me.mnuAlignCenter, Me.mnuAlignRight, Me.mnuAlignTop, Me.mnuAlignMiddle, Me.mnuAlignBottom, New System.Windows.Forms.ToolStripSeparator(), Me.mnuSpaceV, Me.mnuSpaceH})
         Me.mnuEdit.Name = "mnuEdit"
         Me.mnuEdit.Text = "編集(&E)"
         Me.mnuUndo.Name = "mnuUndo"
@@ -153,10 +156,14 @@ Partial Class frmMain
         Me.mnuAlignBottom.Name = "mnuAlignBottom"
         Me.mnuAlignBottom.Tag = Luna.clsLayoutFormat.enAlignment.CenterBottom
         Me.mnuAlignBottom.Text = "下揃え"
+        Me.mnuSpaceV.Name = "mnuSpaceV"
+        Me.mnuSpaceV.Text = "縦間隔揃え..."
+        Me.mnuSpaceH.Name = "mnuSpaceH"
+        Me.mnuSpaceH.Text = "横間隔揃え..."
         '
         'mnuView
         '
-        Me.mnuView.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuPropLabel, Me.mnuPropFace, Me.mnuPropPrinter})
+        Me.mnuView.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuPropLabel, Me.mnuPropFace, Me.mnuPropPrinter, New System.Windows.Forms.ToolStripSeparator(), Me.mnuPrinterDefault})
         Me.mnuView.Name = "mnuView"
         Me.mnuView.Text = "プロパティ(&R)"
         Me.mnuPropLabel.Name = "mnuPropLabel"
@@ -165,6 +172,8 @@ Partial Class frmMain
         Me.mnuPropFace.Text = "面"
         Me.mnuPropPrinter.Name = "mnuPropPrinter"
         Me.mnuPropPrinter.Text = "プリンター"
+        Me.mnuPrinterDefault.Name = "mnuPrinterDefault"
+        Me.mnuPrinterDefault.Text = "プリンター設定を既定にする"
         '
         'mnuPrintMenu
         '
@@ -344,10 +353,13 @@ Partial Class frmMain
     Friend WithEvents mnuAlignTop As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents mnuAlignMiddle As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents mnuAlignBottom As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuSpaceV As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuSpaceH As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents mnuView As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents mnuPropLabel As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents mnuPropFace As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents mnuPropPrinter As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuPrinterDefault As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents mnuPrintMenu As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents mnuPrint As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents mnuPrintDirect As System.Windows.Forms.ToolStripMenuItem

@@ -11,6 +11,7 @@ Public Class frmMain
     Private mimport As clsImportData = Nothing
     Private mmaster_file As String = Nothing
     Private mmaster_sheet As String = ""
+    Private mprint_file As String = Nothing '印刷に渡したパターンのファイル(注釈はパターンが変わるまで残す)
 
 #Region "起動と終了"
     Private Sub frmMain_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
@@ -20,6 +21,7 @@ Public Class frmMain
         Directory.CreateDirectory(clsFileName.CurrentPath)
         Dim fi As LunaSetting.tFormInfo
         If LunaSetting.LoadFormInfo(Me.Name, fi) Then
+            Me.StartPosition = FormStartPosition.Manual '保存した位置に出す(中央に寄せない)
             Me.Bounds = fi.rect
             Me.WindowState = fi.state
         End If
@@ -102,6 +104,7 @@ Public Class frmMain
     End Sub
 
     Private Sub lvPattern_ItemActivate(ByVal sender As Object, ByVal e As EventArgs) Handles lvPattern.ItemActivate
+        If lvPattern.SelectedItems.Count = 0 Then Return '空白のダブルクリック
         open_label(CStr(lvPattern.SelectedItems(0).Tag))
     End Sub
 
@@ -130,10 +133,10 @@ Public Class frmMain
     ''' <summary>
     ''' 編集の後：Undoに保存して再描画
     ''' </summary>
-    Private Sub edited()
+    Private Sub edited(Optional ByVal reselect As Boolean = True)
         mlabel.EditFlag = True
         layMain.LayoutUpdate(True)
-        select_update()
+        If reselect Then select_update()
     End Sub
 
     Private Sub layMain_MouseUp(ByVal sender As Object, ByVal e As MouseEventArgs) Handles layMain.MouseUp
@@ -167,7 +170,7 @@ Public Class frmMain
         Dim fld As clsLayoutField = TryCast(grdProperty.SelectedObject, clsLayoutField)
         If fld IsNot Nothing Then fld.UpdateFlag = True '描画のバッファを作り直す(種別の変更など)
         mlabel.FaceUpdate()
-        edited()
+        edited(fld IsNot Nothing) 'パターン・面・プリンターの設定はそのまま表示する
         grdProperty.Refresh() '種別が変わると表示する項目も変わる
     End Sub
 
@@ -190,10 +193,17 @@ Public Class frmMain
         If sender Is mnuPropFace Then grdProperty.SelectedObjectUpdate = layMain.ActiveFace
         If sender Is mnuPropPrinter Then grdProperty.SelectedObjectUpdate = mlabel.PrinterInfo
         If sender Is mnuPrintSetting Then
-            mprint.Label = mlabel
+            print_label()
             grdProperty.SelectedObjectUpdate = mprint.Info
         End If
         If sender Is mnuSheetSetting Then grdProperty.SelectedObjectUpdate = msheet.HanInfo
+    End Sub
+
+    ''' <summary>
+    ''' このパターンのプリンター設定を新しいパターンの既定にする
+    ''' </summary>
+    Private Sub mnuPrinterDefault_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuPrinterDefault.Click
+        mlabel.PrinterInfo.SaveDefaultValue()
     End Sub
 #End Region
 
@@ -307,16 +317,39 @@ Public Class frmMain
         Next
         edited()
     End Sub
+
+    ''' <summary>
+    ''' 選択したフィールドを指定の間隔(mm)で縦・横に並べる
+    ''' </summary>
+    Private Sub mnuSpace_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuSpaceV.Click, mnuSpaceH.Click
+        Dim s As String = InputBox(clsMessage.Text("間隔(mm)"), CType(sender, ToolStripItem).Text.TrimEnd("."c), "0")
+        If Not IsNumeric(s) Then Return
+        Dim cnt As Integer = 0
+        For layer As clsLabel.enLayer = clsLabel.enLayer.Layout To clsLabel.enLayer.Layout4
+            cnt += If(sender Is mnuSpaceV, layMain(layer).AdjustSpaceV(CSng(s)), layMain(layer).AdjustSpaceH(CSng(s)))
+        Next
+        If cnt > 0 Then edited()
+    End Sub
 #End Region
 
 #Region "印刷"
-    Private Sub mnuPrint_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuPrint.Click, tsPrint.Click
+    ''' <summary>
+    ''' 印刷にパターンを渡す(Label の設定は注釈をファイル名に戻すので、同じパターンの間は注釈を残す)
+    ''' </summary>
+    Private Sub print_label()
+        Dim comment As String = mprint.Info.PrintComment
         mprint.Label = mlabel
+        If mprint_file = mlabel.LabelFile Then mprint.Info.PrintComment = comment
+        mprint_file = mlabel.LabelFile
+    End Sub
+
+    Private Sub mnuPrint_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuPrint.Click, tsPrint.Click
+        print_label()
         Using dlg As New frmPrintDialog
             dlg.Document = mprint.Info.Document
             If dlg.ShowDialog(Me) <> DialogResult.OK Then Return
             With mprint.Label.PrinterInfo
-                If .PrinterName <> dlg.Document.PrinterSettings.PrinterName Then
+                If .PrinterName <> dlg.Document.PrinterSettings.PrinterName OrElse .PrinterProperty.Length = 0 Then '既定のプリンターには用紙が無い
                     .PrinterName = dlg.Document.PrinterSettings.PrinterName
                     .PrinterProperty = dlg.Document.DefaultPageSettings.PaperSize.PaperName
                 End If
@@ -327,30 +360,48 @@ Public Class frmMain
     End Sub
 
     Private Sub mnuPrintDirect_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuPrintDirect.Click
-        mprint.Label = mlabel
+        print_label()
         mprint.Label.PrinterInfo.CmmDirect = True
         do_print()
     End Sub
 
     ''' <summary>
-    ''' 差込データがあれば1行ずつ差し込んで印刷
+    ''' 差込データがあれば1行ずつ差し込んで印刷(開始・終了ページまたはダイアログのページ指定、予備枚数、一時停止、パターン保存)
     ''' </summary>
     Private Sub do_print()
         If mprint.Info.ImportFile.Length = 0 Then
             mprint.DoPrint(Me, mprint.Info.PrintCount, Nothing, False)
             Return
         End If
-        Using map As New clsLabelMap(mprint)
-            For i As Integer = 0 To map.PageCount - 1
-                map.PageIndex = i
-                If map.LabelImport(mprint.Label, False) Then mprint.DoPrint(Me, map.LabelImportCount, map.LabelImportFace, False)
-            Next
-        End Using
+        Try
+            Using map As New clsLabelMap(mprint)
+                Dim first As Integer = Math.Max(mprint.Info.StartPageIndex, 1) '1～、0は全ページ
+                Dim last As Integer = If(mprint.Info.EndPageIndex > 0, mprint.Info.EndPageIndex, map.PageCount)
+                With mprint.Info.Document.PrinterSettings
+                    If .PrintRange = Printing.PrintRange.SomePages Then first = .FromPage : last = .ToPage
+                End With
+                For i As Integer = first - 1 To Math.Min(last, map.PageCount) - 1
+                    map.PageIndex = i
+                    If Not map.LabelImport(mprint.Label, False) Then Continue For
+                    If mprint.Info.PrintPause AndAlso MsgBox(String.Format(clsMessage.Text("{0} / {1} ページを出力します"), i + 1, map.PageCount), MsgBoxStyle.OkCancel Or MsgBoxStyle.Information) <> MsgBoxResult.Ok Then Exit For
+                    If mprint.Info.ImportFieldLabelSaveName.Length > 0 Then
+                        Dim cancel As Boolean = False
+                        map.LabelImportSave(mprint.Label, "", cancel)
+                        If cancel Then Exit For
+                    End If
+                    mprint.DoPrint(Me, map.LabelImportCount + mprint.Info.PrintAddCount, map.LabelImportFace, False)
+                Next
+            End Using
+        Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Critical)
+        End Try
     End Sub
 
     Private Sub mnuPrintSettingOpen_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuPrintSettingOpen.Click
         Dim fn As String = file_name(False, clsFileName.enFileType.Print)
-        If fn.Length > 0 AndAlso mprint.LoadAll(fn) Then mnuPrintSetting.PerformClick()
+        If fn.Length = 0 OrElse Not mprint.LoadAll(fn) Then Return
+        mprint_file = mlabel.LabelFile '読み込んだ注釈はこのパターンのもの
+        mnuPrintSetting.PerformClick()
     End Sub
 
     Private Sub mnuPrintSettingSave_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuPrintSettingSave.Click
@@ -378,7 +429,7 @@ Public Class frmMain
         Try
             msheet.HanLayout() '設定の変更を配置に反映
             If msheet.HanInfo.ImportFile.Length > 0 Then hmap = New clsHanMap(msheet)
-            Dim faces As Integer() = If(msheet.HanInfo.LabelPrintFace2 >= 0, {0, 1}, {0})
+            Dim faces As Integer() = sheet_faces()
             If sender Is mnuSheetImage Then
                 msheet.HanInfo.ImageFileName = file_name(True, clsFileName.enFileType.ImageBitmap, msheet.HanInfo.ImageFileName)
                 msheet.OutputImage(hmap, faces)
@@ -410,6 +461,15 @@ Public Class frmMain
             If hmap IsNot Nothing Then hmap.Dispose()
         End Try
     End Sub
+
+    ''' <summary>
+    ''' 版に出力する面(裏面はパターンにあるときだけ)
+    ''' </summary>
+    Friend Function sheet_faces() As Integer()
+        With msheet.HanInfo
+            Return If(.LabelPrintFace2 >= 0 AndAlso .LabelPrintFace2 < .Label.LabelFaceCount, {0, 1}, {0})
+        End With
+    End Function
 #End Region
 
 #Region "データ"
@@ -419,16 +479,16 @@ Public Class frmMain
     Private Sub mnuImport_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuImport.Click
         Dim fn As String = file_name(False, clsFileName.enFileType.Import)
         If fn.Length = 0 Then Return
-        If show_first_table(fn, True, ctlFlexGrid.enSelectionType.FreeColumn) IsNot Nothing Then table_show()
+        If show_first_table(fn, True, ctlFlexGrid.enSelectionType.FreeColumn, mprint.Info.ImportFileCodePage) IsNot Nothing Then table_show()
     End Sub
 
     ''' <summary>
     ''' 差込データ・マスター表の最初の表をグリッドに表示(header: 1行目が列名)。表の名前を返す(読めないときは Nothing)
     ''' </summary>
-    Private Function show_first_table(ByVal fn As String, ByVal header As Boolean, ByVal sel As ctlFlexGrid.enSelectionType) As String
+    Private Function show_first_table(ByVal fn As String, ByVal header As Boolean, ByVal sel As ctlFlexGrid.enSelectionType, ByVal codepage As Integer) As String
         If mimport IsNot Nothing Then mimport.Dispose()
         mimport = New clsImportData
-        mimport.CsvData.Encode = clsEncode.GetEncodingInfo(mprint.Info.ImportFileCodePage)
+        mimport.CsvData.Encode = clsEncode.GetEncodingInfo(codepage)
         mimport.Header = header
         If Not mimport.OpenDataFile(fn) Then Return Nothing
         grdTable.SelectionType = sel
@@ -455,7 +515,7 @@ Public Class frmMain
     Private Sub mnuMasterGrid_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuMasterGrid.Click
         Dim fn As String = file_name(False, clsFileName.enFileType.MasterTable)
         If fn.Length = 0 Then Return
-        Dim tbl As String = show_first_table(fn, False, ctlFlexGrid.enSelectionType.FreeCell)
+        Dim tbl As String = show_first_table(fn, False, ctlFlexGrid.enSelectionType.FreeCell, New clsLayoutField().MasterTableCodePage) 'フィールドのマスター参照と同じ文字コード
         If tbl Is Nothing Then Return
         mmaster_sheet = tbl
         table_show(fn)
