@@ -66,6 +66,7 @@ Public Class WingsTests
         Assert.True(New Wings.clsWingsLabel().LabelToLuna(jpw, lna))
         Using label As New clsLabel()
             Assert.True(label.LoadAll(lna))
+            Assert.Equal(New Drawing.SizeF(50, 30), label(0).Size)
             Dim flds = label(0)(clsLabel.enLayer.Layout).Fields
             Assert.Equal(2, flds.Count)
             Assert.Equal(clsLayoutField.enFieldType.Text, flds(0).Type)

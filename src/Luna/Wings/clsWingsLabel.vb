@@ -934,7 +934,7 @@ lb_exit:
 		End Select
 		' The label gets a second face only when there is at least one back head.
 		hcnt = If(dcnt(1) > 0, 2, 1)
-		l_size = New SizeF(CSng(info.Width), CSng(info.Height))
+		l_size = New SizeF(CSng(info.Width) / 10, CSng(info.Height) / 10)
 		Using label As New Luna.clsLabel(l_size, Color.White, hcnt)
 			With label
 				'	印字情報
