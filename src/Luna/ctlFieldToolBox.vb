@@ -64,8 +64,8 @@ Public Class ctlFieldToolBox
         Dim tab As C1.Win.C1Command.C1DockingTab = CType(sender, C1.Win.C1Command.C1DockingTab)
         Dim tabname As String = txtPageName.Text
         With tab
-            ' Stores the typed name on the page being left. TextChanged only updates the tab
-            ' caption and sets EditFlag; page.Text is changed only here.
+            ' Stores the typed name on the page being left. TextChanged already sets the tab
+            ' caption, page.Text and EditFlag as the name is typed.
             If .SelectedIndex >= 0 AndAlso mtool_pages.Count > .SelectedIndex AndAlso mtool_pages(.SelectedIndex).Text <> tabname Then
                 mtool_pages(.SelectedIndex).Text = tabname
                 .TabPages(.SelectedIndex).Text = tabname
@@ -101,6 +101,7 @@ Public Class ctlFieldToolBox
             Dim page As clsFieldToolPage = mtool_pages(index)
             If page.Text <> ns.Text Then
                 .TabPages(index).Text = ns.Text
+                page.Text = ns.Text
                 page.EditFlag = True    ' 編集中
             End If
         End With
