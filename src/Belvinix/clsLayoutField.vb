@@ -421,6 +421,10 @@ EnableByTypeAttribute(enFieldType.Barcode)> _
         ' mm の外接矩形(Location と同じ原点)
         Dim org As Point = If(parent Is Nothing, mdraw_bounds.Location, Point.Empty)
         marea_outside_mm = New RectangleF(ScaleXfromPixel(marea_o.X - org.X), ScaleYfromPixel(marea_o.Y - org.Y), ScaleXfromPixel(marea_o.Width), ScaleYfromPixel(marea_o.Height))
+        ' 範囲外検査: 面からはみ出したフィールドをパターンのエラーに追加
+        If mover AndAlso parent Is Nothing AndAlso mparent_label IsNot Nothing AndAlso Not New RectangleF(PointF.Empty, mparent_label(layout.FaceIndex).Size).Contains(marea_outside_mm) Then
+            mparent_label.ErrorListAdd(False, Me, clsMessage.Text("フィールドがパターンの範囲外にあります"))
+        End If
         If (mdraw_flag And (enDrawFlag.Printing Or enDrawFlag.NoHandle)) = 0 Then draw_attribute(g)
         Return ret
     End Function
