@@ -26,6 +26,10 @@ Public Class ctlLayout
     Private mautosize As Boolean = True
     Private minfo As New ctlLayoutInfo
     Private mredraw As Boolean = True      '次の描画でフィールドを描き直す
+    Private mdrag As Boolean = False       '選択フィールドを押している(ドラッグで移動)
+    Private mdrag_start As Point            'ドラッグの開始位置
+    Private mdrag_ofs As SizeF = SizeF.Empty    '移動した量(mm)
+    Private mdrag_hit As clsLayoutField = Nothing   '選択済みで押したフィールド(動かさずに離せばこれだけを選択)
 
 #Region "構築"
     Public Sub New()
@@ -274,7 +278,7 @@ Public Class ctlLayout
 
 #Region "選択とドロップ"
     ''' <summary>
-    ''' クリックしたフィールドを選択(Ctrlで追加・解除)
+    ''' クリックしたフィールドを選択(Ctrlで追加・解除)、選択済みのフィールドを押したときは選択のままドラッグで移動
     ''' </summary>
     Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)
         MyBase.OnMouseDown(e)
@@ -287,14 +291,88 @@ Public Class ctlLayout
                 If hit IsNot Nothing Then Exit For
             Next
         End Using
-        If Not ctrl Then
+        mdrag_hit = If(Not ctrl AndAlso hit IsNot Nothing AndAlso hit.SelectFlag, hit, Nothing)
+        If Not ctrl AndAlso mdrag_hit Is Nothing Then
             For layer As clsLabel.enLayer = clsLabel.enLayer.Layout To clsLabel.enLayer.Layout4
                 Me(layer).SelectAll(False)
             Next
         End If
         If hit IsNot Nothing Then hit.SelectFlag = Not (ctrl AndAlso hit.SelectFlag)
+        mdrag = hit IsNot Nothing AndAlso hit.SelectFlag
+        mdrag_start = e.Location
+        mdrag_ofs = SizeF.Empty
         Invalidate()
     End Sub
+
+    ''' <summary>
+    ''' ドラッグ：選択フィールド(ロックされていないもの)をポインタの移動量(mm)だけ動かす。
+    ''' 見えているレイアウトの外に出たら元の位置に戻し、選択フィールドのコピーをドラッグする(ツールボックスへ)
+    ''' </summary>
+    Protected Overrides Sub OnMouseMove(ByVal e As MouseEventArgs)
+        MyBase.OnMouseMove(e)
+        If Not mdrag OrElse e.Button <> MouseButtons.Left Then Return
+        Dim vis As Rectangle = If(Parent Is Nothing, ClientRectangle, Rectangle.Intersect(ClientRectangle, RectangleToClient(Parent.RectangleToScreen(Parent.ClientRectangle))))
+        Dim ofs As New SizeF((e.X - mdrag_start.X) * 25.4F / mdpi.Width, (e.Y - mdrag_start.Y) * 25.4F / mdpi.Height)
+        If Not vis.Contains(e.Location) Then ofs = SizeF.Empty
+        For layer As clsLabel.enLayer = clsLabel.enLayer.Layout To clsLabel.enLayer.Layout4
+            For Each fld As clsLayoutField In Me(layer).SelectedFields(False)
+                fld.Location = PointF.Add(fld.Location, ofs - mdrag_ofs)
+            Next
+        Next
+        mdrag_ofs = ofs
+        Invalidate()
+        If vis.Contains(e.Location) Then Return
+        mdrag = False
+        mdrag_hit = Nothing
+        DoDragDrop(SelectedDragObject(), DragDropEffects.Copy)
+    End Sub
+
+    ''' <summary>
+    ''' 動かしたら1回のUndoに保存、動かさずに離したら押したフィールドだけを選択
+    ''' </summary>
+    Protected Overrides Sub OnMouseUp(ByVal e As MouseEventArgs)
+        If mdrag AndAlso Not mdrag_ofs.IsEmpty Then
+            mlabel.EditFlag = True
+        ElseIf mdrag_hit IsNot Nothing Then
+            For layer As clsLabel.enLayer = clsLabel.enLayer.Layout To clsLabel.enLayer.Layout4
+                Me(layer).SelectAll(False)
+            Next
+            mdrag_hit.SelectFlag = True
+            Invalidate()
+        End If
+        mdrag = False
+        mdrag_hit = Nothing
+        MyBase.OnMouseUp(e)     'この後でプロパティに新しい位置を表示
+    End Sub
+
+    ''' <summary>
+    ''' 選択フィールドのコピー(外接矩形の左上を原点に)とそのプレビュー画像(表示の解像度)をドラッグするオブジェクトにする
+    ''' </summary>
+    Public Function SelectedDragObject() As clsDragDropObject
+        Dim sel As New List(Of clsLayoutField)
+        For layer As clsLabel.enLayer = clsLabel.enLayer.Layout To clsLabel.enLayer.Layout4
+            sel.AddRange(Me(layer).SelectedFields())
+        Next
+        Dim rc As RectangleF = Me(clsLabel.enLayer.Layout).FieldsAreaMM(sel)
+        Dim flds As New List(Of clsLayoutField)
+        For layer As clsLabel.enLayer = clsLabel.enLayer.Layout To clsLabel.enLayer.Layout4
+            flds.AddRange(Me(layer).SelectedFields(False, New SizeF(-rc.X, -rc.Y)))
+            flds.AddRange(Me(layer).SelectedFields(True, New SizeF(-rc.X, -rc.Y)))
+        Next
+        Dim bmp As New Bitmap(Math.Max(CInt(rc.Width * mdpi.Width / 25.4F), 1), Math.Max(CInt(rc.Height * mdpi.Height / 25.4F), 1))
+        bmp.SetResolution(mdpi.Width, mdpi.Height)
+        Using g As Graphics = Graphics.FromImage(bmp)
+            g.SmoothingMode = minfo.SmoothingMode
+            g.TextRenderingHint = minfo.TextRenderingHint
+            g.Clear(ActiveFace().BackColor)
+            LayerSetup(New Rectangle(Point.Empty, bmp.Size), DRAW_IMAGE)
+            For Each fld As clsLayoutField In flds
+                fld.Draw(Me(clsLabel.enLayer.Layout), g, Nothing)
+            Next
+        End Using
+        mredraw = True
+        Return New clsDragDropObject(clsDragDropObject.enDdObject.LayoutFields, flds, bmp)
+    End Function
 
     Protected Overrides Sub OnDragEnter(ByVal e As DragEventArgs)
         MyBase.OnDragEnter(e)
