@@ -66,12 +66,15 @@ Public Class LayoutDragTests : Implements IDisposable
         End Using
     End Sub
 
-    ' レイアウトが渡すドラッグの中身(選択フィールドのコピーとプレビュー)をツールボックスのグリッドが新しい項目にし、ページと一緒に保存される
+    ' 動かした後でレイアウトが渡すドラッグの中身(選択フィールドのコピーとプレビュー)をツールボックスのグリッドが新しい項目にし、ページと一緒に保存される
     <Fact> Public Sub ToolboxGridTakesTheSelectedFieldsTheLayoutHandsOut()
         Using lab As New clsLabel(New SizeF(80, 50), Color.White), ctl As New MouseLayout(lab), grd As New DropGrid
             Dim a As clsLayoutField = box(lab, New RectangleF(20, 10, 10, 10))
+            a.FillColor = Color.Blue
             ctl.CreateControl()
             ctl.LayoutMakePrintImage(False)
+            Dim pt As New Point(CInt(25 * DPI / 25.4F), CInt(15 * DPI / 25.4F))
+            ctl.Drag(pt, pt + New Size(40, 0))
             Dim page As New clsFieldToolPage
             grd.Cols.Count = 2
             grd.ToolPage = page
@@ -85,8 +88,9 @@ Public Class LayoutDragTests : Implements IDisposable
             Assert.Equal(clsFieldToolItem.enToolItemType.Fields, itm.Type)
             Assert.Equal(a.Size, itm.Fields(0).Size)
             Assert.True(itm.Fields(0).Location.X < 1 AndAlso itm.Fields(0).Location.Y < 1)
-            Assert.True(itm.PreviewImage.Width >= CInt(10 * DPI / 25.4F))
-            Assert.Equal(New PointF(20, 10), a.Location)
+            Using bmp As New Bitmap(itm.PreviewImage)
+                Assert.Equal(Color.Blue.ToArgb, bmp.GetPixel(bmp.Width \ 2, bmp.Height \ 2).ToArgb)
+            End Using
         End Using
     End Sub
 End Class

@@ -349,6 +349,7 @@ Public Class ctlLayout
     ''' 選択フィールドのコピー(外接矩形の左上を原点に)とそのプレビュー画像(表示の解像度)をドラッグするオブジェクトにする
     ''' </summary>
     Public Function SelectedDragObject() As clsDragDropObject
+        make_image(DRAW_IMAGE).Dispose()    '外接矩形(AreaOutsideMM)を今の位置で測り直す(動かした後はまだ描かれていない)
         Dim sel As New List(Of clsLayoutField)
         For layer As clsLabel.enLayer = clsLabel.enLayer.Layout To clsLabel.enLayer.Layout4
             sel.AddRange(Me(layer).SelectedFields())
