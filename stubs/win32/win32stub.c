@@ -35,6 +35,8 @@ GpStatus GdipSaveGraphics(GpGraphics *, unsigned int *);
 GpStatus GdipRestoreGraphics(GpGraphics *, unsigned int);
 GpStatus GdipResetWorldTransform(GpGraphics *);
 GpStatus GdipGetPageUnit(GpGraphics *, int *);
+GpStatus GdipGetDpiX(GpGraphics *, float *);
+GpStatus GdipGetDpiY(GpGraphics *, float *);
 GpStatus GdipScaleWorldTransform(GpGraphics *, float, float, int);
 GpStatus GdipDeleteGraphics(GpGraphics *);
 GpStatus GdipGetImageGraphicsContext(GpImage *, GpGraphics **);
@@ -592,8 +594,10 @@ int StretchDIBits(void *hdc, int xd, int yd, int wd, int hd, int xs, int ys, int
 	if (g) {
 		GdipSetInterpolationMode(g, 5);
 		GdipSetPixelOffsetMode(g, 4);
-		int u = 0;   /* libgdiplus places images on a printer page in points, not in 1/100 inch */
+		int u = 0;   /* libgdiplus places images on a printer page in points, not in 1/100 inch or pixels */
+		float dx = 0, dy = 0;
 		if (g == hdc && GdipGetPageUnit(g, &u) == 0 && u == 1) GdipScaleWorldTransform(g, .72f, .72f, 0);
+		else if (u == 2 && GdipGetDpiX(g, &dx) == 0 && GdipGetDpiY(g, &dy) == 0) GdipScaleWorldTransform(g, 72 / dx, 72 / dy, 0);
 		st = GdipDrawImageRectRectI(g, img, xd, yd, wd, hd, xs, top, ws, hs, 2, NULL, NULL, NULL);
 		dc_graphics_end(hdc, g);
 	}
@@ -623,6 +627,22 @@ static const char *dest_opt(cups_dest_t *d, const char *key)
 	return NULL;
 }
 
+/* The queue's Resolution: the user's lpoptions, else its PPD's default (as Mono reads it). */
+static int ppd_dpi(cups_dest_t *dest, const char *name)
+{
+	const char *(*get)(const char *) = cups("cupsGetPPD"), *res = dest_opt(dest, "Resolution");
+	void *(*open)(const char *) = cups("ppdOpenFile"), (*close)(void *) = cups("ppdClose");
+	const char *(*find)(void *, const char *) = cups("ppdFindOption");
+	if (res || !get || !open || !close || !find) return res ? atoi(res) : 0;
+	const char *file = get(name);
+	void *ppd = file ? open(file) : NULL;
+	const char *opt = ppd ? find(ppd, "Resolution") : NULL;
+	int dpi = opt ? atoi(opt + 42) : 0;   /* ppd_option_t: conflicted, keyword[41], defchoice[41] */
+	if (ppd) close(ppd);
+	if (file) remove(file);   /* cupsGetPPD's copy (or link) in the temporary folder */
+	return dpi;
+}
+
 /* DEVMODEW as GDI.DEVMODE lays it out (220 bytes) + a private area holding the full printer name. */
 #define DM_SIZE 220
 #define DM_EXTRA 64
@@ -641,6 +661,7 @@ static void devmode_make(cups_dest_t *dest, const char *name, unsigned char *dm)
 		pw *= 25.4f; ph *= 25.4f;
 	}
 	if (res) dpi = atoi(res) > 0 ? atoi(res) : dpi;
+	else { int q = ppd_dpi(dest, name); dpi = q > 0 ? q : dpi; }
 	dm16set(dm, 64, 0x401); dm16set(dm, 68, DM_SIZE); dm16set(dm, 70, DM_EXTRA);
 	memcpy(dm + 72, &fields, 4);
 	dm16set(dm, 76, 1); dm16set(dm, 80, (int)lroundf(ph * 10)); dm16set(dm, 82, (int)lroundf(pw * 10));
