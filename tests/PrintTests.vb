@@ -48,8 +48,13 @@ Public Class PrintTests : Implements IDisposable
         Using frm As New Form, lp As New clsLabelPrint
             lp.Label = make_label("ラベル印刷")
             lp.Info.OutputFileName = Path.Combine(mdir, "label.txt")
+            Dim res As Printing.PrinterResolution = Nothing
+            AddHandler lp.Info.Document.PrintPage, Sub(s, e) res = e.PageSettings.PrinterResolution
             Assert.True(lp.DoPrint(frm, 1, Nothing, False))
             Assert.True(New FileInfo(Path.Combine(mdir, "label.PRN")).Length > 0)
+            ' drawn at the queue's own resolution (its PPD's 300 dpi), not Mono's placeholder kind (100 dpi)
+            Assert.Equal(Printing.PrinterResolutionKind.Custom, res.Kind)
+            Assert.Equal(300, res.X)
         End Using
     End Sub
 

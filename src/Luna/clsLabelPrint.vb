@@ -592,6 +592,13 @@ Partial Public Class clsLabelPrint : Implements IDisposable
             Runtime.InteropServices.Marshal.FreeHGlobal(tdevmode)
         End Try
 
+        ' Mono は PPD の既定解像度をプリンターを最初に読んだ PrinterSettings にしか入れず、ほかの
+        ' PageSettings は仮の Medium(標準の種類)のままなので、解像度は DEVMODE から渡す
+        ' (Mono ではどの経路でも devmode は GetDevMode の DEVMODE)
+        If devmode <> IntPtr.Zero AndAlso Type.GetType("Mono.Runtime") IsNot Nothing Then
+            Dim dm As GDI.DEVMODE = CType(Runtime.InteropServices.Marshal.PtrToStructure(devmode, GetType(GDI.DEVMODE)), GDI.DEVMODE)
+            mprint_info.Document.DefaultPageSettings.PrinterResolution = New Printing.PrinterResolution With {.Kind = Printing.PrinterResolutionKind.Custom, .X = dm.dmYResolution, .Y = dm.dmYResolution}
+        End If
         Return (devmode)
     End Function
 
