@@ -346,15 +346,22 @@ Public Class ctlLayout
     End Sub
 
     ''' <summary>
-    ''' 選択フィールドのコピー(外接矩形の左上を原点に)とそのプレビュー画像(表示の解像度)をドラッグするオブジェクトにする
+    ''' すべてのレイヤーの選択フィールド
     ''' </summary>
-    Public Function SelectedDragObject() As clsDragDropObject
-        make_image(DRAW_IMAGE).Dispose()    '外接矩形(AreaOutsideMM)を今の位置で測り直す(動かした後はまだ描かれていない)
+    Public Function SelectedFields() As List(Of clsLayoutField)
         Dim sel As New List(Of clsLayoutField)
         For layer As clsLabel.enLayer = clsLabel.enLayer.Layout To clsLabel.enLayer.Layout4
             sel.AddRange(Me(layer).SelectedFields())
         Next
-        Dim rc As RectangleF = Me(clsLabel.enLayer.Layout).FieldsAreaMM(sel)
+        Return sel
+    End Function
+
+    ''' <summary>
+    ''' 選択フィールドのコピー(外接矩形の左上を原点に)とそのプレビュー画像(表示の解像度)をドラッグするオブジェクトにする
+    ''' </summary>
+    Public Function SelectedDragObject() As clsDragDropObject
+        make_image(DRAW_IMAGE).Dispose()    '外接矩形(AreaOutsideMM)を今の位置で測り直す(動かした後はまだ描かれていない)
+        Dim rc As RectangleF = Me(clsLabel.enLayer.Layout).FieldsAreaMM(SelectedFields())
         Dim flds As New List(Of clsLayoutField)
         For layer As clsLabel.enLayer = clsLabel.enLayer.Layout To clsLabel.enLayer.Layout4
             flds.AddRange(Me(layer).SelectedFields(False, New SizeF(-rc.X, -rc.Y)))

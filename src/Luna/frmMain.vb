@@ -109,11 +109,7 @@ Public Class frmMain
     End Sub
 
     Private Function selected_fields() As List(Of clsLayoutField)
-        Dim flds As New List(Of clsLayoutField)
-        For layer As clsLabel.enLayer = clsLabel.enLayer.Layout To clsLabel.enLayer.Layout4
-            flds.AddRange(layMain(layer).SelectedFields())
-        Next
-        Return flds
+        Return layMain.SelectedFields()
     End Function
 
     ''' <summary>
