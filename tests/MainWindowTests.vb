@@ -96,6 +96,32 @@ Public Class MainWindowTests
                 lp.Info.PrintComment = "出荷分"
                 frm.mnuPrintSetting.PerformClick()
                 Assert.Equal("出荷分", lp.Info.PrintComment)
+                frm.mnuNew.PerformClick() '新しいパターンは自分の注釈(ファイル名)から
+                frm.mnuPrintSetting.PerformClick()
+                Assert.Equal("", lp.Info.PrintComment)
+            End Sub)
+    End Sub
+
+    ' 差込の行が指定するパターンは、差込ファイルとは別の、今のパターンのフォルダからも探す
+    <Fact> Public Sub MergeRowFindsThePatternBesideTheCurrentOne()
+        with_main(
+            Sub(frm, home)
+                Dim pat As String = Directory.CreateDirectory(Path.Combine(home, "pat")).FullName
+                Dim data As String = Directory.CreateDirectory(Path.Combine(home, "data")).FullName
+                Dim other As New clsLabel(New SizeF(30, 20), Color.White)
+                Assert.True(other.SaveAll(Path.Combine(pat, "b.LNAX")))
+                Assert.True(frm.layMain.Label.SaveAll(Path.Combine(pat, "a.LNAX")))
+                File.WriteAllText(Path.Combine(data, "data.csv"), "pattern" & vbCrLf & "b.LNAX" & vbCrLf)
+                GetType(frmMain).GetMethod("open_label", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(frm, {Path.Combine(pat, "a.LNAX")})
+                frm.mnuPrintSetting.PerformClick()
+                Dim lp As clsLabelPrint = CType(member(frm, "mprint"), clsLabelPrint)
+                Assert.Equal(Path.Combine(pat, "a.LNAX"), lp.Info.LabelFullName)
+                lp.Info.ImportFile = Path.Combine(data, "data.csv")
+                lp.Info.ImportFieldLabelName = "pattern"
+                Using map As New clsLabelMap(lp)
+                    Assert.True(map.LabelImport(lp.Label, False))
+                End Using
+                Assert.Equal(New SizeF(30, 20), lp.Label.Label(0).Size)
             End Sub)
     End Sub
 

@@ -16,4 +16,25 @@ Public Class SettingTests
         Assert.Equal(New Drawing.Rectangle(10, 20, 300, 200), back.rect)
         Directory.Delete(home, True)
     End Sub
+
+    ' 初回の起動でもプリンター設定の既定は設定フォルダを作って保存され、新しい設定に読み込まれる
+    <Fact> Public Sub PrinterDefaultIsSavedOnAFreshHome()
+        Dim home As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", home)
+        Try
+            Using info As New clsPrinterInfo
+                info.OffsetX = 2.5F
+                info.OffsetY = 1.5F
+                info.SaveDefaultValue()
+            End Using
+            Using back As New clsPrinterInfo
+                back.LoadDefaultValue()
+                Assert.Equal(2.5F, back.OffsetX)
+                Assert.Equal(1.5F, back.OffsetY)
+            End Using
+        Finally
+            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Nothing)
+            If Directory.Exists(home) Then Directory.Delete(home, True)
+        End Try
+    End Sub
 End Class

@@ -153,6 +153,7 @@ Namespace Luna
         ' already stored even if the file cannot be written.
         Try
             Dim file_name As String = IO.Path.Combine(LunaSetting.UserFolderName(), DefaultSettingFileName)
+            IO.Directory.CreateDirectory(LunaSetting.UserFolderName()) '初回はまだ無い
             Using s As New clsSettingSerializer(Of clsPrinterInfo)
                 s.Save(file_name, Me)
             End Using

@@ -11,7 +11,7 @@ Public Class frmMain
     Private mimport As clsImportData = Nothing
     Private mmaster_file As String = Nothing
     Private mmaster_sheet As String = ""
-    Private mprint_file As String = Nothing '印刷に渡したパターンのファイル(注釈はパターンが変わるまで残す)
+    Private mprint_label As clsLabel = Nothing '印刷に渡したパターン(注釈はパターンが変わるまで残す)
 
 #Region "起動と終了"
     Private Sub frmMain_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
@@ -335,8 +335,9 @@ Public Class frmMain
     Private Sub print_label()
         Dim comment As String = mprint.Info.PrintComment
         mprint.Label = mlabel
-        If mprint_file = mlabel.LabelFile Then mprint.Info.PrintComment = comment
-        mprint_file = mlabel.LabelFile
+        If mprint_label Is mlabel Then mprint.Info.PrintComment = comment
+        mprint_label = mlabel
+        mprint.Info.LabelFullName = mlabel.LabelFile
     End Sub
 
     Private Sub mnuPrint_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuPrint.Click, tsPrint.Click
@@ -396,7 +397,7 @@ Public Class frmMain
     Private Sub mnuPrintSettingOpen_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuPrintSettingOpen.Click
         Dim fn As String = file_name(False, clsFileName.enFileType.Print)
         If fn.Length = 0 OrElse Not mprint.LoadAll(fn) Then Return
-        mprint_file = mlabel.LabelFile '読み込んだ注釈はこのパターンのもの
+        mprint_label = mlabel '読み込んだ注釈はこのパターンのもの
         mnuPrintSetting.PerformClick()
     End Sub
 
