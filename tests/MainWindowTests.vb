@@ -99,6 +99,11 @@ Public Class MainWindowTests
                 frm.mnuNew.PerformClick() '新しいパターンは自分の注釈(ファイル名)から
                 frm.mnuPrintSetting.PerformClick()
                 Assert.Equal("", lp.Info.PrintComment)
+                For Each name As String In {"a", "b"} '別の名前で保存すると、その名前が注釈
+                    Assert.True(frm.layMain.Label.SaveAll(Path.Combine(home, name & ".LNAX")))
+                    frm.mnuPrintSetting.PerformClick()
+                    Assert.Equal(name, lp.Info.PrintComment)
+                Next
             End Sub)
     End Sub
 

@@ -11,7 +11,7 @@ Public Class frmMain
     Private mimport As clsImportData = Nothing
     Private mmaster_file As String = Nothing
     Private mmaster_sheet As String = ""
-    Private mprint_label As clsLabel = Nothing '印刷に渡したパターン(注釈はパターンが変わるまで残す)
+    Private mprint_label As clsLabel = Nothing '印刷に渡したパターン(ファイル名は印刷設定の LabelFullName。注釈はどちらかが変わるまで残す)
 
 #Region "起動と終了"
     Private Sub frmMain_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
@@ -330,12 +330,13 @@ Public Class frmMain
 
 #Region "印刷"
     ''' <summary>
-    ''' 印刷にパターンを渡す(Label の設定は注釈をファイル名に戻すので、同じパターンの間は注釈を残す)
+    ''' 印刷にパターンを渡す(Label の設定は注釈をファイル名に戻すので、同じパターンが同じファイル名の間は注釈を残す)
     ''' </summary>
     Private Sub print_label()
         Dim comment As String = mprint.Info.PrintComment
+        Dim same As Boolean = mprint_label Is mlabel AndAlso mprint.Info.LabelFullName = mlabel.LabelFile
         mprint.Label = mlabel
-        If mprint_label Is mlabel Then mprint.Info.PrintComment = comment
+        If same Then mprint.Info.PrintComment = comment
         mprint_label = mlabel
         mprint.Info.LabelFullName = mlabel.LabelFile
     End Sub
@@ -397,7 +398,7 @@ Public Class frmMain
     Private Sub mnuPrintSettingOpen_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuPrintSettingOpen.Click
         Dim fn As String = file_name(False, clsFileName.enFileType.Print)
         If fn.Length = 0 OrElse Not mprint.LoadAll(fn) Then Return
-        mprint_label = mlabel '読み込んだ注釈はこのパターンのもの
+        mprint_label = mlabel : mprint.Info.LabelFullName = mlabel.LabelFile '読み込んだ注釈はこのパターンのもの
         mnuPrintSetting.PerformClick()
     End Sub
 
