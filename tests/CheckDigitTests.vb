@@ -32,5 +32,8 @@ Public Class CheckDigitTests
         Dim luhn As String = "7992739871?"
         CheckDigit.CheckDigitM10w2Sp(luhn, 11)
         Assert.Equal("79927398713", luhn)
+        Dim luhn_even As String = "123456789?"
+        CheckDigit.CheckDigitM10w2Sp(luhn_even, 10)
+        Assert.Equal("1234567897", luhn_even)
     End Sub
 End Class

@@ -203,7 +203,7 @@ Module CheckDigit
 			Select Case ch
 				Case "0" To "9"
 					val_Renamed = Asc(ch) - 48
-					If (i And 1) = 0 Then val_Renamed = val_Renamed * 2
+					If ((dig - i) And 1) = 1 Then val_Renamed = val_Renamed * 2
 					' Doubled values add their digits, so 7 gives 14, which counts as 1+4=5.
 					w(i And 1) = w(i And 1) + (val_Renamed \ 10) + (val_Renamed Mod 10)
 			End Select
