@@ -632,7 +632,7 @@ EnableByTypeAttribute(enFieldType.Barcode)> _
         g.TranslateTransform(offset.X, offset.Y)
         g.RotateTransform(mangle)
 
-        g.DrawImage(img, offset)
+        g.DrawImage(img, New RectangleF(PointF.Empty, ScaleSizetoPixel(siz)))
 
         g.Restore(stt)
 
