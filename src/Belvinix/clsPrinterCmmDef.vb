@@ -377,7 +377,7 @@ Public Class clsPrinterCmmDef
     '=======================================================================
     ' Print Char Def MAG
     '=======================================================================
-    Private Sub char_mag_convert(def As stPrtDefChar)
+    Private Sub char_mag_convert(ByRef def As stPrtDefChar)
 
         Dim sstr = def.CharMagDef
         Dim findx As Integer
@@ -471,7 +471,7 @@ Public Class clsPrinterCmmDef
         Else
             fmm = 25.4 * fdot / 200
         End If
-        Return fmm * 10
+        Return CInt(Fix(fmm * 10))
     End Function
     ''' <summary>
     ''' Millimetres to one decimal: 101 dots at 200 dpi gives 12.8.
@@ -548,6 +548,9 @@ Public Class clsPrinterCmmDef
         ' A value under 3 characters is taken as a row number of char_def_mag; a longer one is
         ' parsed as definition text. When no type matches, 16 x 16 stays as the result.
         If Len(mag) < 3 Then
+            If char_def_mag Is Nothing Then
+                Exit Sub
+            End If
             idx = Val(mag)      '3=32dot 
             For ifund = 0 To CHARDEF_MAX_MAGSIZE - 1
                 If typ = char_def_mag(idx, ifund).type Then
