@@ -161,7 +161,7 @@ Public Class ctlImageListEdit
             .ResumeLayout()
         End With
 
-        Me.Width = (grdImageList.Cols(0).WidthDisplay * spPanel.Panel1.Padding.Left * 2) + 4 + 8
+        Me.Width = (grdImageList.Cols(0).WidthDisplay * grdImageList.Cols.Count) + spPanel.Panel1.Padding.Left * 2 + 4 + 8
         Me.Height = (grdImageList.Rows(0).HeightDisplay * 6) + spPanel.Panel1.Padding.Top * 2 + spPanel.SplitterWidth + 4 + 8
         ' The splitter sits two rows down. With 20 px rows it is at 48.
         spPanel.SplitterDistance = grdImageList.Rows(0).HeightDisplay * 2 + 8
@@ -349,9 +349,9 @@ Public Class ctlImageListEdit
                 Dim img As Image = mimage_list.ItemImage(mimage_group, s, rct_draw.Size)
                 If img IsNot Nothing Then
                     Dim rct As Rectangle = New Rectangle(0, 0, rct_draw.Width + 2, rct_draw.Height + 2)
-                    bmp = New Bitmap(rct.Width, rct.Height)
-
                     If e.Measuring Then Exit Sub
+
+                    bmp = New Bitmap(rct.Width, rct.Height)
 
                     gr = Graphics.FromImage(bmp)
                     With gr
@@ -361,6 +361,10 @@ Public Class ctlImageListEdit
                         .Dispose()
                     End With
                     e.Image = bmp
+                    e.DrawCell(DrawCellFlags.All)
+                    e.Handled = True
+                    e.Image = Nothing
+                    bmp.Dispose()
                 Else
                     ' A key with no image is marked with a green cross over the whole cell.
                     e.Graphics.DrawLine(Pens.Green, e.Bounds.X, e.Bounds.Y, e.Bounds.Right, e.Bounds.Bottom)
