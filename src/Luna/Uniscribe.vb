@@ -150,6 +150,9 @@ ByRef iCh As Integer, ByRef iTrailing As Integer) As Integer
     ' A space is appended so the last real character also has a following character stop, from
     ' which its width is measured. The same padded string is used for Substring below, so indices
     ' match. The glyph buffer is sized at twice the character count.
+    If m_ssa <> IntPtr.Zero Then
+      Uniscribe.ScriptStringFree(m_ssa)
+    End If
     Dim ret As Integer = Uniscribe.ScriptStringAnalyse(hdc, src + " ", (src + " ").Length, (src + " ").Length * 2, -1, _
   SSA_BREAK Or SSA_FALLBACK Or SSA_GLYPHS, 0, _
   state0, state1, IntPtr.Zero, IntPtr.Zero, IntPtr.Zero, m_ssa)
@@ -225,7 +228,7 @@ ByRef iCh As Integer, ByRef iTrailing As Integer) As Integer
           ' gives 26.
           xpos_t = ex + CInt(ccnt * m_format_info.char_gap) - fold_fix
         Else
-          xpos_t = CInt(ccnt * m_format_info.char_pitch) + fold_add
+          xpos_t = CInt(ccnt * m_format_info.char_pitch)
           ' Fixed pitch centres the cluster in its cell. Example: pitch 20 and glyph width 14 give
           ' hadd 3.
           hadd = (m_format_info.char_pitch - llen) / 2
@@ -307,7 +310,7 @@ ByRef iCh As Integer, ByRef iTrailing As Integer) As Integer
           ccnt += 1
         End If
         If reverse_chk = False Then
-          Dim ct As enLogAttributes = m_char_attr(cidx)
+          Dim ct As enLogAttributes = m_char_attr(sidx)
           Dim r As Rectangle = New Rectangle(xpos_t, CInt(ybase), llen, m_area_size.Height)
           Dim ci As New strUniscribeCharInfo(sidx, [cstr], ct, r, hadd)
           m_char_info.Add(ci)
