@@ -45,7 +45,11 @@ Public Class clsGridImage
   ''' <summary> イメージをリソース解放 </summary>
   Protected Overridable Overloads Sub Dispose(ByVal disposing As Boolean)
     If Me.disposedValue Then Return
-    ' Only the byte buffer is dropped here, and repeated calls return early.
+    ' The image and the byte buffer are released here, and repeated calls return early.
+    If (Me.mimage IsNot Nothing) Then
+      Me.mimage.Dispose()
+      Me.mimage = Nothing
+    End If
     If (Me.mimage_memory IsNot Nothing) Then
       Me.mimage_memory = New Byte(0) {}
       Me.mimage_memory = Nothing
@@ -427,7 +431,9 @@ Public Class clsGridImage
           medit_flag = False
           mimage_file = .mimage_file
           mimage_memory = .mimage_memory
-          mimage = ImageFromByte(.mimage_memory)
+          If mimage IsNot Nothing Then mimage.Dispose()
+          mimage = .mimage
+          .mimage = Nothing
           mdot = .mdot
           mdpi = .mdpi
           mmargine = .mmargine
@@ -836,17 +842,24 @@ Public Class clsGroupImage
     Try
       Dim fn = clsFileName.SearchFile(clsFileName.enFileType.GroupImage, fname, fpath, SearchOption.AllDirectories, False)
       If fn.Length = 0 Then Throw New Exception(clsMessage.Text("ファイルがありません"))
+      Dim items As List(Of clsGroupImageItem)
       Using fs As New FileStream(fn, FileMode.Open, FileAccess.Read)
         Dim xs = New Xml.Serialization.XmlSerializer(GetType(List(Of clsGroupImageItem)))
         If clsFileName.IsCompressType(clsFileName.enFileType.GroupImage, fn) Then
           Using zip As New IO.Compression.GZipStream(fs, Compression.CompressionMode.Decompress)
             ' The whole list is replaced by the file's contents.
-            mimage_items = xs.Deserialize(zip)
+            items = xs.Deserialize(zip)
           End Using
         Else
-          mimage_items = xs.Deserialize(fs)
+          items = xs.Deserialize(fs)
         End If
       End Using
+      If mimage_items IsNot Nothing Then
+        For Each itm As clsGroupImageItem In mimage_items
+          itm.Dispose()
+        Next
+      End If
+      mimage_items = items
       mfile_name = fn
       ret = True
     Catch ex As Exception
