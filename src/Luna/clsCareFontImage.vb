@@ -127,6 +127,7 @@ Public Class clsCareFontImage
 		End Get
 		Set(ByVal Value As String)
 			' Names are stored in upper case because Item(nm) looks them up with nm.ToUpper.
+			If (Me.mlabel Is Nothing) Then init_label()
 			Me.mlabel(idx) = Value.ToUpper
 			Me.medit_flag = True
 		End Set
@@ -227,6 +228,9 @@ Public Class clsCareFontImage
 
 				If (fontOld <> IntPtr.Zero) Then
 					GDI.SelectObject(hdc, fontOld)
+				End If
+				If (font <> IntPtr.Zero) Then
+					GDI.DeleteObject(font)
 				End If
 				gr.ReleaseHdc(hdc)
 			Catch ex As Exception
