@@ -341,7 +341,7 @@ Public Class clsCsvFile
         outdata.Columns.Add(fields(i))
       Next
       For i As Integer = 0 To indata.Rows.Count - 1
-        If CStr(indata.Rows(i)(key_pos)) = keyvalue Then
+        If Not indata.Rows(i).IsNull(key_pos) AndAlso CStr(indata.Rows(i)(key_pos)) = keyvalue Then
           Dim outrow As DataRow = outdata.NewRow
           For j As Integer = 0 To data_pos.Length - 1
             Dim p As Int32 = data_pos(j)
