@@ -47,6 +47,7 @@ Public Class clsDragDropObject
     Set(value As Image)
       ' The backing field is a Bitmap, so the assigned image has to be one.
       mbitmap = value
+      If value IsNot Nothing Then mbitmap_dpi = New SizeF(value.HorizontalResolution, value.VerticalResolution) Else mbitmap_dpi = SizeF.Empty
     End Set
   End Property
 
