@@ -109,6 +109,7 @@ Public Class clsFieldToolItem
         End Set
     End Property
 
+    <Xml.Serialization.XmlIgnore()> _
     Public Property Image() As Image
         Get
             Return mimage
