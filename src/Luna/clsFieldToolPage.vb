@@ -86,8 +86,10 @@ Public Class clsFieldToolPage
     Public Function SavePage(ByVal fn As String) As Boolean
         Dim ret As Boolean = False
         Try
-            ' FileMode.Create truncates any existing file before the XML is written.
-            Using fs As New FileStream(fn, System.IO.FileMode.Create)
+            ' The XML is written to a temporary file first, so an existing file stays intact
+            ' until the write has completed.
+            Dim tmp As String = fn + ".tmp"
+            Using fs As New FileStream(tmp, System.IO.FileMode.Create)
                 Dim xser As New XmlSerializer(GetType(clsFieldToolPage))
                 ' The file name decides compression. LoadPage applies the same rule, so a file is
                 ' read back in the form it was written.
@@ -99,6 +101,11 @@ Public Class clsFieldToolPage
                     xser.Serialize(fs, Me)
                 End If
             End Using
+            If File.Exists(fn) Then
+                File.Replace(tmp, fn, Nothing)
+            Else
+                File.Move(tmp, fn)
+            End If
             ' FileName changes only after a complete write. Because FileName is serialized, the
             ' file itself holds the name the page had before this save.
             mfile_name = fn
