@@ -334,25 +334,29 @@ Public Class clsFileName
         Dim fnames = New List(Of String)
         Try
             For Each sdir In rpath.Split(";"c)
-                Dim dirinf = New IO.DirectoryInfo(sdir)
-                Dim finf = get_file_info(typ)
-                Dim fts = finf.Extentions
-                ' Types with per-extension names are listed by their compressed extension only,
-                ' e.g. Pattern lists only *.LNAX files.
-                If finf.TypeNames.Count > 1 Then
-                    fts = {DefaultExt(typ)}
-                End If
-                For Each fext In fts
-                    For Each fi In dirinf.GetFiles("*." & fext)
-                        fnames.Add(GetFileNameWithoutExtension(fi.Name))
+                Try
+                    Dim dirinf = New IO.DirectoryInfo(sdir)
+                    Dim finf = get_file_info(typ)
+                    Dim fts = finf.Extentions
+                    ' Types with per-extension names are listed by their compressed extension only,
+                    ' e.g. Pattern lists only *.LNAX files.
+                    If finf.TypeNames.Count > 1 Then
+                        fts = {DefaultExt(typ)}
+                    End If
+                    For Each fext In fts
+                        For Each fi In dirinf.GetFiles("*." & fext)
+                            fnames.Add(GetFileNameWithoutExtension(fi.Name))
+                        Next
                     Next
-                Next
+                Catch ex As Exception
+
+                End Try
             Next
         Catch ex As Exception
 
         End Try
-        ' Any failure, including an unknown type or a missing folder, ends the scan, and the names
-        ' gathered so far are returned. Duplicates across folders are kept.
+        ' A failure on one folder, such as a missing folder or an unknown type, skips that folder
+        ' and the scan goes on with the next. Duplicates across folders are kept.
         Return fnames.ToArray
     End Function
     Public Shared Function SearchFile(typ As enFileType, fname As String, Optional rpath As String = "", Optional search As IO.SearchOption = IO.SearchOption.AllDirectories,
@@ -663,9 +667,10 @@ Public Class clsFileName
             Return clsFileName.FormatExt(mtype, enStyle.Filter)
         End Function
         Public Function FilterIndex() As Integer
-            If clsFileName.IsLunaFile(mtype) Then
+            If clsFileName.IsLunaFile(mtype) AndAlso clsFileName.TypeNames(mtype).Length > 1 Then
                 ' FileDialog.FilterIndex is 1-based, and Filter emits one pair per extension for
-                ' Luna types, so 1 selects the plain extension and 2 the compressed one.
+                ' Luna types with several names, so 1 selects the plain extension and 2 the
+                ' compressed one.
                 Return clsFileName.FilterIndex(mtype, mcompress) + 1
             Else
                 Return 1
