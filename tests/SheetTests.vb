@@ -185,5 +185,14 @@ Public Class SheetTests : Implements IDisposable
                 img.Save(Path.Combine(Path.GetTempPath(), "sheet_merge_page2.png"), ImageFormat.Png)
             End Using
         End Using
+        ' a kept row with a count of 0 still takes a face, so it is laid out on a page of its own
+        sh.HanInfo.ImportFile = make_csv("name,count" & vbCrLf & "りんご,4" & vbCrLf & "みかん,0" & vbCrLf)
+        Using map As New clsHanMap(sh), lab As New clsLabel(New SizeF(30, 20), Color.White, 1)
+            Assert.Equal(2, map.PageCount)
+            map.PageIndex = 1
+            map.ItemIndex = 0
+            Assert.True(map.LabelImport(lab, 0))
+            Assert.Equal("みかん", lab.Label(0)(clsLabel.enLayer.Layout).Fields(0).ValueString)
+        End Using
     End Sub
 End Class

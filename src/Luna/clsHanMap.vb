@@ -114,14 +114,19 @@ Public Class clsHanMap
                     mhan_info.ImportTableName = ""
                 End If
                 mhan_info.SelectTables = .TableNames.ToArray
-                If .ImportStart(mhan_info.ImportTableName) Then
-                    mdata_table = .GetDataTable
-                    setup_page()
-                Else
-                    Throw New Exception(String.Format(clsMessage.Text("差込データを読み込めません\n{0}({1})", True), mhan_info.ImportFile, mhan_info.ImportTableName))
-                End If
-                ' Set after setup_page, from the columns of the opened table.
-                mhan_info.SelectFields = .ColumnNames.ToArray
+                Try
+                    If .ImportStart(mhan_info.ImportTableName) Then
+                        mdata_table = .GetDataTable
+                        setup_page()
+                    Else
+                        Throw New Exception(String.Format(clsMessage.Text("差込データを読み込めません\n{0}({1})", True), mhan_info.ImportFile, mhan_info.ImportTableName))
+                    End If
+                    ' Set after setup_page, from the columns of the opened table.
+                    mhan_info.SelectFields = .ColumnNames.ToArray
+                Catch
+                    Dispose()
+                    Throw
+                End Try
             Else
                 Throw New Exception(String.Format(clsMessage.Text("差込データファイルがありません\n{0}", True), mhan_info.ImportFile))
             End If
@@ -511,18 +516,16 @@ Public Class clsHanMap
             ' be skipped.
             For row = mdata_table.Rows.Count - 1 To 0 Step -1
                 print_count = get_record_item_integer(row, hansheet.ImportFieldPrintCount, 0)
-                If print_count = 0 Then
-                    If hansheet.HanPurgeCount0 Then
-                        mdata_table.Rows.RemoveAt(row)
-                    End If
+                If print_count = 0 AndAlso hansheet.HanPurgeCount0 Then
+                    mdata_table.Rows.RemoveAt(row)
                 Else
                     ' A fixed count replaces each record's own count in the total. E.g. counts 3
-                    ' and 5 with add count 1 give 4+6=10, while fix count 2 gives 2+2=4. Records
-                    ' with a zero count add nothing, even when they are kept.
+                    ' and 5 with add count 1 give 4+6=10, while fix count 2 gives 2+2=4. Every
+                    ' kept record takes at least one face.
                     If hansheet.HanFixCount > 0 Then
                         mtotal_count += hansheet.HanFixCount
                     Else
-                        mtotal_count += print_count + hansheet.HanAddCount
+                        mtotal_count += Math.Max(print_count + hansheet.HanAddCount, 1)
                     End If
                 End If
             Next
