@@ -4,6 +4,8 @@ Public Class KinsokuTests
         Assert.True(k.IsHeaderChar("。"))
         Assert.True(k.IsHeaderChar("ッ"))
         Assert.False(k.IsHeaderChar("あ"))
+        Assert.True(k.IsHeaderChar(">"))
+        Assert.False(k.IsHeaderChar("<"))
         Assert.True(k.IsTrailerChar("「"))
         Assert.False(k.IsTrailerChar("」"))
         Assert.True(k.IsOverTrailChar("、"))

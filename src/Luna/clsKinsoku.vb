@@ -19,7 +19,7 @@ Namespace Luna
         ''' <summary>
         ''' Characters that may not start a line.
         ''' </summary>
-        Private m_jajp_header As String = ")]}<）」〕］｝〉》』】＞" & ",.、。，" & "?!:;？！：；" & "・ヽヾーァィゥェォッャュョヮヵヶ" & "ぁぃぅぇぉっゃゅょゎゕゖ" & "ㇰㇱㇲㇳㇴㇵㇶㇷㇸㇹㇺㇻㇼㇽㇾㇿ" & "々"
+        Private m_jajp_header As String = ")]}>）」〕］｝〉》』】＞" & ",.、。，" & "?!:;？！：；" & "・ヽヾーァィゥェォッャュョヮヵヶ" & "ぁぃぅぇぉっゃゅょゎゕゖ" & "ㇰㇱㇲㇳㇴㇵㇶㇷㇸㇹㇺㇻㇼㇽㇾㇿ" & "々"
         ''' <summary>
         ''' Characters that may not end a line.
         ''' </summary>
