@@ -62,37 +62,42 @@ Public Class clsLabelMap
                 Throw New Exception((String.Format(clsMessage.Text("差込データファイルがありません\n{0}", True), mprint_info.ImportFile)))
             End If
             If .OpenDataFile(df) = True Then
-                mprint_info.ImportFileActual = df
-                If .TableNames.Count > 0 Then
-                    ' A configured table name is kept. Only an empty one falls back to the first
-                    ' table.
-                    If mprint_info.ImportTableName.Length = 0 Then
-                        mprint_info.ImportTableName = .TableNames(0)
-                    End If
-                Else
-                    mprint_info.ImportTableName = ""
-                End If
-                ' These settings are written to the shared print info before the import, so they
-                ' remain even if the constructor throws below.
-                mprint_info.SelectTables = .TableNames.ToArray
-                If .ImportStart(mprint_info.ImportTableName) = True Then
-                    mdata_table = .GetDataTable
-                    setup_page()
-                    ' Any row error from setup_page stops construction. Only the first error is
-                    ' shown in full, with its tab separators turned into line breaks, and the rest
-                    ' are counted.
-                    If ErrorList.Count > 0 Then
-                        Dim m As String = ErrorList(0).Replace(Chr(9), vbNewLine)
-                        If ErrorList.Count > 1 Then
-                            m &= vbNewLine & String.Format(clsMessage.Text(" ... ほかに {0} 件のエラーがあります"), ErrorList.Count - 1)
+                Try
+                    mprint_info.ImportFileActual = df
+                    If .TableNames.Count > 0 Then
+                        ' A configured table name is kept. Only an empty one falls back to the first
+                        ' table.
+                        If mprint_info.ImportTableName.Length = 0 Then
+                            mprint_info.ImportTableName = .TableNames(0)
                         End If
-                        Throw New Exception(m)
+                    Else
+                        mprint_info.ImportTableName = ""
                     End If
+                    ' These settings are written to the shared print info before the import, so they
+                    ' remain even if the constructor throws below.
+                    mprint_info.SelectTables = .TableNames.ToArray
+                    If .ImportStart(mprint_info.ImportTableName) = True Then
+                        mdata_table = .GetDataTable
+                        setup_page()
+                        ' Any row error from setup_page stops construction. Only the first error is
+                        ' shown in full, with its tab separators turned into line breaks, and the rest
+                        ' are counted.
+                        If ErrorList.Count > 0 Then
+                            Dim m As String = ErrorList(0).Replace(Chr(9), vbNewLine)
+                            If ErrorList.Count > 1 Then
+                                m &= vbNewLine & String.Format(clsMessage.Text(" ... ほかに {0} 件のエラーがあります"), ErrorList.Count - 1)
+                            End If
+                            Throw New Exception(m)
+                        End If
 
-                Else
-                    Throw New Exception((String.Format(clsMessage.Text("差込データを読み込めません\n{0}({1})", True), mprint_info.ImportFile, mprint_info.ImportTableName)))
-                End If
-                mprint_info.SelectFields = .ColumnNames.ToArray
+                    Else
+                        Throw New Exception((String.Format(clsMessage.Text("差込データを読み込めません\n{0}({1})", True), mprint_info.ImportFile, mprint_info.ImportTableName)))
+                    End If
+                    mprint_info.SelectFields = .ColumnNames.ToArray
+                Catch
+                    Dispose()
+                    Throw
+                End Try
             Else
                 Throw New Exception((String.Format(clsMessage.Text("差込データファイルがありません\n{0}", True), mprint_info.ImportFile)))
             End If
@@ -265,7 +270,7 @@ Public Class clsLabelMap
         End With
         'ダイアログ表示無効のエラーの場合は表示しない
         If display_msg AndAlso merror_enable Then
-            MsgBox(Join(msg, Chr(13) & Chr(10)), vbCritical, String.Format(clsMessage.Text("差込エラー 行:{0}"), row))
+            MsgBox(Join(msg, Chr(13) & Chr(10)), vbCritical, String.Format(clsMessage.Text("差込エラー 行:{0}"), row + 1))
         End If
     End Sub
     Public Sub setup_page()
