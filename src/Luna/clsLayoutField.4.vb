@@ -682,6 +682,7 @@ Partial Public Class clsLayoutField
                         Dim search_value() As String = Split(mtable_key_text, vbTab)
                         For Each sk As String In search_value
                             If key_table Is Nothing OrElse search_value.Count > 1 Then
+                                key_table = Nothing
                                 If .ReadTableRecord(GetType(DataTable), mtable_sheet, mtable_key_column, sk, col_key_fmt) Then
                                     key_table = .GetDataTable
                                     srcflg = True
