@@ -490,6 +490,7 @@ Partial Public Class clsLayoutField
 SkipDraw:
         ' Reached on every path, including the jumps to SkipDraw, so the font is always released.
         If fnt IsNot Nothing Then fnt.Dispose()
+        If sf IsNot Nothing Then sf.Dispose()
         Return rslt
     End Function
 
