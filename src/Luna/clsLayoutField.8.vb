@@ -35,14 +35,15 @@ Namespace Luna
 				If hfnt_old <> IntPtr.Zero Then GDI.SelectObject(ghdc, hfnt_old)
 				If mtext_autosize = enTextAutosize.No Then Exit Do
 				If rct.Height < siz.Height Then Exit Do
-				scale *= CSng(TextAutosizeScaleValue / 100.0)
-				' A percentage of 100 or more never shrinks and would loop forever, so scale >= 1
-				' stops it. The scale also stops once it reaches 0.1 or less. Both cases record a
-				' non-fatal error and keep the last measurement.
-				If scale >= 1 OrElse scale <= 0.1 Then
+				Dim next_scale As Single = scale * CSng(TextAutosizeScaleValue / 100.0)
+				' A percentage of 100 or more never shrinks and would loop forever, so a next scale
+				' >= 1 stops it. It also stops once the next scale would be 0.1 or less. Both cases
+				' record a non-fatal error and keep the last measurement and its scale.
+				If next_scale >= 1 OrElse next_scale <= 0.1 Then
 					mparent_label.ErrorListAdd(False, Me, clsMessage.Text("サイズ自動調整(縮小)の限界に達しました"), str)
 					Exit Do
 				End If
+				scale = next_scale
 				' The font is deleted only when another pass follows. Every Exit Do above skips
 				' this, so the font that matches the returned rectangle is kept.
 				If hfnt <> IntPtr.Zero Then
