@@ -33,4 +33,11 @@ Public Class TextLayoutTests
         Dim ja = Layout("あいうえおかきくけこッさ", clsKinsoku.enKinsokuType.JaJp)
         Assert.NotEqual(ja(0).rct.Left, ja(10).rct.Left)
     End Sub
+
+    ' a text field formatted while no layout hands a culture over, as when it is printed
+    <Fact> Public Sub NumericFormatReadsTheTextWithoutAGivenCulture()
+        Dim fmt As New clsLayoutFormat With {.TextFormat = clsLayoutFormat.enFormat.Comma}
+        Assert.Equal("1,235", fmt.Format("1234.5"))
+        Assert.Equal("abc", fmt.Format("abc"))
+    End Sub
 End Class

@@ -794,6 +794,7 @@ Public Class clsLayoutFormat
         ' Blanks around the text are ignored.
         Dim str As String = txt.Trim
         Dim vals As Double = 0
+        If cu Is Nothing Then cu = System.Globalization.CultureInfo.CurrentCulture
         If cu IsNot Nothing Then
             Try
                 ' Full-width digits and signs are narrowed first so they can parse. If the
