@@ -15,9 +15,10 @@ Public Class PrintTests : Implements IDisposable
         Directory.Delete(mdir, True)
     End Sub
 
-    ' A 60 x 40 mm label with a text field and a JAN barcode (12 digits, check digit added when printed).
-    Private Shared Function make_label(ByVal text As String) As clsLabel
-        Dim lab As New clsLabel(New SizeF(60, 40), Color.White)
+    ' A 60 x 40 mm label with a text field and a JAN barcode (12 digits, check digit added when printed),
+    ' and the same barcode again on each further face.
+    Private Shared Function make_label(ByVal text As String, Optional ByVal faces As Integer = 1) As clsLabel
+        Dim lab As New clsLabel(New SizeF(60, 40), Color.White, faces)
         Dim txt As New clsLayoutField(lab, clsLayoutField.enFieldType.Text, 0)
         txt.ValueString = text
         txt.Location = New PointF(5, 5)
@@ -30,7 +31,9 @@ Public Class PrintTests : Implements IDisposable
         bar.Location = New PointF(5, 18)
         bar.Size = New SizeF(40, 15)
         lab.Label(0)(clsLabel.enLayer.Layout).Fields.Add(txt)
-        lab.Label(0)(clsLabel.enLayer.Layout).Fields.Add(bar)
+        For f As Integer = 0 To faces - 1
+            lab.Label(f)(clsLabel.enLayer.Layout).Fields.Add(If(f = 0, bar, bar.Duplicate()))
+        Next
         lab.PrinterInfo.PrinterName = "PDF"
         lab.PrinterInfo.PrinterProperty = "A4"
         Return lab
@@ -109,7 +112,7 @@ Public Class PrintTests : Implements IDisposable
     <Fact> Public Sub DirectCommandsGoToTheDeviceFile()
         Dim dev As String = Path.Combine(mdir, "cmm.prn")
         Using frm As New Form, lp As New clsLabelPrint
-            Dim lab As clsLabel = make_label("直接出力")
+            Dim lab As clsLabel = make_label("直接出力", 2)
             lab.PrinterInfo.CmmDirect = True
             lab.PrinterInfo.CmmPrinterName = "VP-3000W(12)"
             lab.PrinterInfo.CmmDeviceName = dev
@@ -121,6 +124,8 @@ Public Class PrintTests : Implements IDisposable
         Assert.StartsWith(Chr(2) & "F00", stream)
         ' the JAN barcode with its check digit (4), as field 01
         Assert.Contains("D014901234567894" & Chr(3), stream)
+        ' the back face's barcode goes on numbering, as field 02
+        Assert.Contains("D024901234567894" & Chr(3), stream)
         ' the text goes out as an image (M header, I rows)
         Assert.Contains(Chr(2) & "M01", stream)
     End Sub

@@ -355,6 +355,7 @@ Public Class clsPrinterCmm
 
                     If print_error = True Then
                         print_callback(frm, PSTS_ERROR, print_err_msg)
+                        Exit Do
                     Else
                         print_done_cnt += m
                         print_callback(frm, PSTS_UPDATE, print_done_cnt)
@@ -566,7 +567,7 @@ Public Class clsPrinterCmm
         Dim sv_offset As PointF
         Dim label_face As clsPrinterCmmDef.enFaceNumber
         Dim lab_field As clsLayoutField
-        Dim dix As Integer = 1
+        Dim dix As Integer = field_idx + 1
         Dim dp As PointF
         Dim head_cur As Integer
         Dim head_name As Integer
@@ -675,7 +676,7 @@ Public Class clsPrinterCmm
                                         adj_x = lab_info.HeadInfo(head_name - 1).HeadXadjust
                                     End If
 
-                                    offset = New SizeF(sv_offset.X + adj_x, sv_offset.Y)
+                                    offset = New SizeF(prt_rec.Offset.X + sv_offset.X + adj_x, prt_rec.Offset.Y + sv_offset.Y)
                                     dp = rotate_field(prt_rec.Field.AreaOutsideMM.Location, clsPrinterInfo.enPrinterDirection.Dir0, label_size, offset)
                                     output_bitmap(prt_rec.Field(1), dp)
                                     prt_flag = False
@@ -702,6 +703,7 @@ Public Class clsPrinterCmm
                 End With
             Next
         Next
+        field_idx = dix - 1
     End Sub
 
 
@@ -1098,9 +1100,8 @@ bar_end:
                 Return ret
             End If
             dblock = .BarcodeDataMatrixLength
-            ' A length of 0 means the full text. A non-zero length must not exceed the text
-            ' length, or Substring throws.
-            If dblock = 0 Then
+            ' A length of 0, or one longer than the text, means the full text.
+            If dblock = 0 OrElse dblock > .BarcodeText.Length Then
                 dblock = .BarcodeText.Length
             End If
 
@@ -1374,7 +1375,7 @@ bar_end:
             dr = def.dw
         End If
 
-        dw = CInt(dr - skip_x + 1 - 1 + 1)
+        dw = CInt(dr - skip_x)
         If dw <= 0 Then Exit Sub
 
         ' The byte count per row is the pixel width rounded up to whole bytes. For example, 100
