@@ -99,7 +99,7 @@ Public Class clsVbBarcodeExt
                 Dim f_size As Single
                 ' A CharSize of 0 falls back to 2 mm.
                 f_size = mm_to_pixel_x(CSng(If(CharSize = 0, 2.0, CharSize)))
-                Using fnt As New Font(Me.Font.Name, f_size, Me.Font.Style)
+                Using fnt As New Font(Me.Font.Name, f_size, Me.Font.Style, GraphicsUnit.Pixel)
                     Dim rct As RectangleF = base_rct
                     Dim margin As Single = mm_to_pixel_x(CSng(2.0))
                     ' Characters are spaced evenly across the width less 2 mm on each side.
@@ -366,16 +366,17 @@ Public Class clsVbBarcodeExt
                             Dim f_size As Single
                             f_size = mm_to_pixel_x(CSng(If(CharSize = 0, 2.0, CharSize)))
                             Using fnt As New Font(Me.Font.Name, f_size, Me.Font.Style)
-                                Dim format_s As New StringFormat
-                                format_s.Alignment = StringAlignment.Center
-                                format_s.LineAlignment = StringAlignment.Center
-                                ' The first line is the display name of TypeDataBar taken from its
-                                ' attribute, and the second line is the value.
-                                Dim draw_msg As String = _
-                                                EnumDisplayNameAttribute.GetDisplayName(GetType(clsLayoutField.enFieldBarcodeDataBarType), CInt(TypeDataBar)) _
-                                                  & vbCrLf & _
-                                                msg
-                                .DrawString(draw_msg, fnt, brush, rct, format_s)
+                                Using format_s As New StringFormat
+                                    format_s.Alignment = StringAlignment.Center
+                                    format_s.LineAlignment = StringAlignment.Center
+                                    ' The first line is the display name of TypeDataBar taken from its
+                                    ' attribute, and the second line is the value.
+                                    Dim draw_msg As String = _
+                                                    EnumDisplayNameAttribute.GetDisplayName(GetType(clsLayoutField.enFieldBarcodeDataBarType), CInt(TypeDataBar)) _
+                                                      & vbCrLf & _
+                                                    msg
+                                    .DrawString(draw_msg, fnt, brush, rct, format_s)
+                                End Using
                             End Using
                         Catch ex As Exception
                         End Try
@@ -441,14 +442,15 @@ Public Class clsVbBarcodeExt
                             Dim f_size As Single
                             f_size = mm_to_pixel_x(CSng(If(CharSize = 0, 2.0, CharSize)))
                             Using fnt As New Font(Me.Font.Name, f_size, Me.Font.Style)
-                                Dim format_s As New StringFormat
-                                format_s.Alignment = StringAlignment.Center
-                                format_s.LineAlignment = StringAlignment.Center
-                                Dim draw_msg As String = _
-                                              "Data Matrix" _
-                                                  & vbCrLf & _
-                                                msg
-                                .DrawString(draw_msg, fnt, brush, rct, format_s)
+                                Using format_s As New StringFormat
+                                    format_s.Alignment = StringAlignment.Center
+                                    format_s.LineAlignment = StringAlignment.Center
+                                    Dim draw_msg As String = _
+                                                  "Data Matrix" _
+                                                      & vbCrLf & _
+                                                    msg
+                                    .DrawString(draw_msg, fnt, brush, rct, format_s)
+                                End Using
                             End Using
                         Catch ex As Exception
                         End Try
