@@ -5,7 +5,7 @@ Public Class ctlColorComboBox
     Inherits ComboBox
 
     Private mcolor As Color = Color.Black
-    Private mlisttype As enColorListType = enColorListType.Major
+    Private mlisttype As enColorListType = enColorListType.ALL
 
     Public Enum enColorListType As Integer
         [ALL]
