@@ -66,8 +66,9 @@ Public Class ctlFieldToolBox
         With tab
             ' Stores the typed name on the page being left. TextChanged already sets the tab
             ' caption, page.Text and EditFlag as the name is typed.
-            If .SelectedIndex >= 0 AndAlso mtool_pages.Count > .SelectedIndex AndAlso mtool_pages(.SelectedIndex).Text <> tabname Then
+            If .SelectedIndex >= 0 AndAlso tabname.Length > 0 AndAlso mtool_pages.Count > .SelectedIndex AndAlso mtool_pages(.SelectedIndex).Text <> tabname Then
                 mtool_pages(.SelectedIndex).Text = tabname
+                mtool_pages(.SelectedIndex).EditFlag = True
                 .TabPages(.SelectedIndex).Text = tabname
             End If
         End With
@@ -146,6 +147,7 @@ Public Class ctlFieldToolBox
                 tabFieldTool.TabPages.RemoveAt(index)
                 mtool_pages.RemoveAt(index)
                 If selected > 0 Then .SelectedIndex = selected - 1
+                txtPageName.Text = mtool_pages(.SelectedIndex).Text
             End With
 
         Catch ex As Exception
@@ -414,7 +416,7 @@ Public Class ctlFieldToolBox
             End Try
         End If
         Dim file_index As Integer = 0
-        For Each page As clsFieldToolPage In mtool_pages
+        For Each page As clsFieldToolPage In mtool_pages.ToArray()
             With page
                 If .EditFlag Then
                     ' The flag is cleared before writing, so an edit made while SavePage runs sets
@@ -431,7 +433,7 @@ Public Class ctlFieldToolBox
                         If Not File.Exists(fname) Then Exit While
                         fname = ""
                     End While
-                    .SavePage(fname)
+                    If Not .SavePage(fname) Then .EditFlag = True
                 End If
             End With
         Next
