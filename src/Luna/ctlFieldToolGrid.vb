@@ -84,6 +84,7 @@ Public Class ctlFieldToolGrid : Inherits C1FlexGrid
                     Rows(row).HeightDisplay = 20
                     expand_flag = itm.Expand
                 Case clsFieldToolItem.enToolItemType.Text
+                    SetCellImage(row, 1, Nothing)
                     SetData(row, 1, itm.Text)
                 Case clsFieldToolItem.enToolItemType.Image
                     ' Clears text left in a reused row.
@@ -133,6 +134,7 @@ Public Class ctlFieldToolGrid : Inherits C1FlexGrid
             End Using
             'テキストを描画する
             e.DrawCell(DrawCellFlags.Content)
+            e.Handled = True
         End If
     End Sub
 
@@ -261,6 +263,7 @@ Public Class ctlFieldToolGrid : Inherits C1FlexGrid
                     img.Dispose()
                 Else
                     allow_drop = True
+                    img.Dispose()
                 End If
             Catch ex As Exception
             End Try
