@@ -157,7 +157,7 @@ Public Class ctlFlexGrid
 							End If
 							' Row 0 holds the field name and row 1 its value. A blank name falls
 							' back to "F" plus the column index, so column 3 becomes F3.
-							fldname = .GetData(0, c).ToString
+							fldname = Convert.ToString(.GetData(0, c))
 							If fldname.Trim.Length = 0 Then
 								fldname = "F" & c.ToString
 							End If
@@ -234,7 +234,7 @@ Public Class ctlFlexGrid
 								' Only columns listed in SelectionMultiItems are copied. Rows are
 								' joined with CRLF, with no trailing break.
 								If mselect_multi_items.Contains(Me.Cols.Item(c).Name) Then
-									Dim str As String = Me.Item(r, c).ToString
+									Dim str As String = Convert.ToString(Me.Item(r, c))
 									If c > mselect_range.c1 Then
 										txt.Append(vbTab)
 									End If
@@ -422,7 +422,7 @@ Public Class ctlFlexGrid
 	Private Sub select_range(ByVal rm As Integer, ByVal cm As Integer, ByVal rng As C1.Win.C1FlexGrid.CellRange, Optional ByVal usesel As Boolean = False, Optional ByVal sel As Byte = 0)
 		Dim rng_hit As C1.Win.C1FlexGrid.CellRange
 		With Me
-			If mselect_flag.GetUpperBound(0) > 0 AndAlso .Rows.Count - .Rows.Fixed >= mselect_flag.GetUpperBound(0) Then
+			If mselect_flag Is Nothing OrElse (mselect_flag.GetUpperBound(0) > 0 AndAlso .Rows.Count - .Rows.Fixed >= mselect_flag.GetUpperBound(0)) Then
 				SelectionClear()
 			End If
 		End With
@@ -630,6 +630,9 @@ Public Class ctlFlexGrid
 					End If
 					Dim n As Integer = 0 '項目番号
 					For Each t In texts
+						If c + n >= .Cols.Count Then
+							Exit For
+						End If
 						Me(r, c + n) = texts(n)
 						n = n + 1
 					Next
