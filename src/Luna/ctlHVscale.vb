@@ -389,7 +389,7 @@ Public Class ctlHVscale
             z = g.MeasureString("0", Me.Font)
             Dim h As Integer
             Select Case Me.mtextalign
-                Case ContentAlignment.MiddleLeft, ContentAlignment.MiddleRight
+                Case ContentAlignment.MiddleLeft, ContentAlignment.MiddleRight, ContentAlignment.TopCenter, ContentAlignment.BottomCenter
                     ' If the text does not fit, labels are dropped and the ticks use the full
                     ' height.
                     If csize - 3 < z.Height Then
@@ -451,8 +451,8 @@ Public Class ctlHVscale
             ' While scrolled, the loop runs further so the visible end stays covered. Example:
             ' scroll -200, factor 4 and length 100 give 200 / 4 + 100 = 150.
             left_x = If(mscale = 0, mlength, -mscroll / mscale + mlength)
-            Dim i As Single
-            For i = 0.0# To left_x Step md_stp
+            Dim i As Decimal
+            For i = 0D To CDec(left_x) Step CDec(md_stp)
                 ' Unit to pixel: the scale offset plus the scroll and head margin. Negative scroll
                 ' moves unit 0 off the left edge.
                 stepX = CInt(i * pic_scale) + mscroll + mmargin1
@@ -460,7 +460,7 @@ Public Class ctlHVscale
                     Dim tmp_H As Integer
                     tmp_H = H6
                     ' Multiples of 10 get full-length ticks, multiples of 5 get mid-length ticks,
-                    ' and the rest get short ticks. The Mod works on Single, so fractional steps
+                    ' and the rest get short ticks. The counter is Decimal, so fractional steps
                     ' still land on these multiples.
                     If (i Mod 5) = 0 Then
                         If (i Mod 10) = 0 Then
@@ -473,7 +473,7 @@ Public Class ctlHVscale
                     If allnum AndAlso (i Mod 10) = 0 Then
                         '目盛りの文字列
                         Dim numstr As String
-                        numstr = i.ToString()
+                        numstr = CSng(i).ToString()
                         Dim n_x As SizeF
                         n_x = g.MeasureString(numstr, Me.Font)
                         Dim txt_x As Integer
@@ -531,7 +531,7 @@ Public Class ctlHVscale
             z = g.MeasureString(CInt(mlength).ToString(), Me.Font)
             Dim h As Integer
             Select Case Me.mtextalign
-                Case ContentAlignment.TopCenter, ContentAlignment.BottomCenter
+                Case ContentAlignment.TopCenter, ContentAlignment.BottomCenter, ContentAlignment.MiddleLeft, ContentAlignment.MiddleRight
                     If hsize - 4 < z.Width Then
                         allnum = False
                         h = hsize
@@ -581,8 +581,8 @@ Public Class ctlHVscale
             Dim stepX As Integer
             Dim left_x As Single
             left_x = If(mscale = 0, mlength, -mscroll / mscale + mlength)
-            Dim i As Single
-            For i = 0.0# To left_x Step md_stp
+            Dim i As Decimal
+            For i = 0D To CDec(left_x) Step CDec(md_stp)
                 stepX = CInt(i * pic_scale) + mscroll + mmargin1
                 If stepX >= -10 Then 'マイナス側は'-10で強制的に切る。
                     Dim tmp_H As Integer
@@ -598,7 +598,7 @@ Public Class ctlHVscale
                     If allnum AndAlso (i Mod 10) = 0 Then
                         '目盛りの文字列
                         Dim numstr As String
-                        numstr = i.ToString()
+                        numstr = CSng(i).ToString()
                         Dim n_x As SizeF
                         n_x = g.MeasureString(numstr, Me.Font)
                         Dim txt_x As Integer
@@ -665,7 +665,7 @@ Public Class ctlHVscale
             z = g.MeasureString(CInt(mlength).ToString(), Me.Font)
             Dim h As Integer
             Select Case Me.mtextalign
-                Case ContentAlignment.TopCenter, ContentAlignment.BottomCenter
+                Case ContentAlignment.TopCenter, ContentAlignment.BottomCenter, ContentAlignment.MiddleLeft, ContentAlignment.MiddleRight
                     If hsize - 3 < z.Height Then
                         allnum = False
                         h = hsize
@@ -718,8 +718,8 @@ Public Class ctlHVscale
             Dim stepX As Integer
             Dim left_x As Single
             left_x = If(mscale = 0, mlength, -mscroll / mscale + mlength)
-            Dim i As Single
-            For i = 0.0# To left_x Step md_stp
+            Dim i As Decimal
+            For i = 0D To CDec(left_x) Step CDec(md_stp)
                 stepX = CInt(i * pic_scale) + mscroll + mmargin1
                 If stepX >= -10 Then 'マイナス側は'-10で強制的に切る。
                     Dim tmp_H As Integer
@@ -735,7 +735,7 @@ Public Class ctlHVscale
                     If allnum AndAlso (i Mod 10) = 0 Then
                         '目盛りの文字列
                         Dim numstr As String
-                        numstr = i.ToString()
+                        numstr = CSng(i).ToString()
                         Dim n_x As SizeF
                         n_x = g.MeasureString(numstr, Me.Font)
                         Dim txt_x As Integer
