@@ -32,7 +32,7 @@ Namespace Luna
 #End Region
 
 #Region "PanelShow"
-    Dim mpanel_show As Boolean
+    Dim mpanel_show As Boolean = True
     Dim mpanel_animation As Boolean = False
 
     <System.ComponentModel.Category("ACS拡張")> _
@@ -49,6 +49,10 @@ Namespace Luna
           ' immediate at full width.
           If mpanel_animation Then
             If mpanel_show = True Then
+              If timerSlide.Enabled Then
+                timerSlide.Enabled = False
+                Me.Width = morg_width
+              End If
               morg_width = Me.Width
               Me.Visible = True
               Me.ResumeLayout()
