@@ -19,6 +19,7 @@ Public Class SettingTests
 
     ' 初回の起動でもプリンター設定の既定は設定フォルダを作って保存され、新しい設定に読み込まれる
     <Fact> Public Sub PrinterDefaultIsSavedOnAFreshHome()
+        TestSettings.EnsureLoaded()
         Dim home As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", home)
         Try
