@@ -7,7 +7,7 @@ Module CheckDigit
 	
 	Public Sub CheckDigitCode39(ByRef src As String, ByVal dig As Integer)
 		
-		Dim val_Renamed As Integer
+		Dim code As Integer
 		Dim pBody As String
 		Dim pBS As String
 		Dim pBE As String
@@ -38,17 +38,17 @@ Module CheckDigit
 		' The last body character is the check position, so it is dropped here and replaced by the
 		' new check character.
 		pBody = Left(pBody, lng - 1)
-		val_Renamed = 0
+		code = 0
 		For i = 1 To lng - 1
 			ch = Mid(pBody, i, 1)
 			pos = InStr(C39CHAR, ch)
 			' A character outside C39CHAR leaves src unchanged.
 			If pos = 0 Then Exit Sub
-			val_Renamed = val_Renamed + (pos - 1)
+			code = code + (pos - 1)
 		Next 
 		' The check character is the sum of the character indexes mod 43.
-		val_Renamed = val_Renamed Mod 43
-		ch = Mid(C39CHAR, val_Renamed + 1, 1)
+		code = code Mod 43
+		ch = Mid(C39CHAR, code + 1, 1)
 		src = pBS & pBody & ch & pBE
 		
 	End Sub
@@ -56,7 +56,7 @@ Module CheckDigit
 	Public Sub CheckDigitJan(ByRef src As String, ByVal dig As Integer)
 		
 		Dim weight As Integer
-		Dim val_Renamed As Integer
+		Dim code As Integer
 		Dim i As Integer
 		Dim pr As Integer
 		Dim w0 As Integer
@@ -74,15 +74,15 @@ Module CheckDigit
 		w0 = 0
 		w1 = 0
 		For i = 1 To pr - 1
-			val_Renamed = Asc(Mid(src, i, 1))
-			If val_Renamed < 48 Or val_Renamed > 57 Then Exit Sub
-			val_Renamed = val_Renamed - 48
+			code = Asc(Mid(src, i, 1))
+			If code < 48 Or code > 57 Then Exit Sub
+			code = code - 48
 			' Odd positions (1-based) sum into w0. JAN13 weights even positions by 3, and JAN8
 			' weights odd positions by 3.
 			If i And 1 Then
-				w0 = w0 + val_Renamed
+				w0 = w0 + code
 			Else
-				w1 = w1 + val_Renamed
+				w1 = w1 + code
 			End If
 		Next 
 		If pr = 13 Then
@@ -100,7 +100,7 @@ Module CheckDigit
 	Public Sub CheckDigitUpc(ByRef src As String, ByVal dig As Integer)
 		
 		Dim weight As Integer
-		Dim val_Renamed As Integer
+		Dim code As Integer
 		Dim i As Integer
 		Dim pr As Integer
 		Dim w0 As Integer
@@ -118,13 +118,13 @@ Module CheckDigit
 		w0 = 0
 		w1 = 0
 		For i = 1 To pr - 1
-			val_Renamed = Asc(Mid(src, i, 1))
-			If val_Renamed < 48 Or val_Renamed > 57 Then Exit Sub
-			val_Renamed = val_Renamed - 48
+			code = Asc(Mid(src, i, 1))
+			If code < 48 Or code > 57 Then Exit Sub
+			code = code - 48
 			If i And 1 Then
-				w0 = w0 + val_Renamed
+				w0 = w0 + code
 			Else
-				w1 = w1 + val_Renamed
+				w1 = w1 + code
 			End If
 		Next 
 		If pr = 13 Then
@@ -192,7 +192,7 @@ Module CheckDigit
 	Public Sub CheckDigitM10w2Sp(ByRef src As String, ByVal dig As Integer)
 		
 		Dim ch As String
-		Dim val_Renamed As Integer
+		Dim code As Integer
 		Dim i As Integer
 		Dim w(1) As Integer
 		
@@ -202,15 +202,15 @@ Module CheckDigit
 			ch = Mid(src, i, 1)
 			Select Case ch
 				Case "0" To "9"
-					val_Renamed = Asc(ch) - 48
-					If ((dig - i) And 1) = 1 Then val_Renamed = val_Renamed * 2
+					code = Asc(ch) - 48
+					If ((dig - i) And 1) = 1 Then code = code * 2
 					' Doubled values add their digits, so 7 gives 14, which counts as 1+4=5.
-					w(i And 1) = w(i And 1) + (val_Renamed \ 10) + (val_Renamed Mod 10)
+					w(i And 1) = w(i And 1) + (code \ 10) + (code Mod 10)
 			End Select
 		Next 
-		val_Renamed = w(0) + w(1)
-		val_Renamed = ((10 - (val_Renamed Mod 10)) Mod 10) + 48
-		Mid(src, dig, 1) = Chr(val_Renamed)
+		code = w(0) + w(1)
+		code = ((10 - (code Mod 10)) Mod 10) + 48
+		Mid(src, dig, 1) = Chr(code)
 		
 	End Sub
 	
