@@ -388,8 +388,8 @@ Public Class clsFileName
         Dim dpath = GetDirectoryName(ffull)
         Dim fbase = GetFileNameWithoutExtension(ffull)
         Dim fext = GetExtension(ffull)
-        Dim dotymlext = DefaultDotExt(typ)
-        Dim dotunziext = DefaultDotExt(typ, False)
+        Dim dot_compressed_ext = DefaultDotExt(typ)
+        Dim dot_plain_ext = DefaultDotExt(typ, False)
         Dim rpaths = New List(Of String)
         If dpath.Length > 0 Then
             rpaths.Add(dpath)
@@ -397,7 +397,7 @@ Public Class clsFileName
             ' With no folder part and an extension that is neither of the type's defaults, the
             ' whole name becomes the base. For Pattern, "abc.v2" is searched as "abc.v2.LNAX",
             ' then "abc.v2.LNA".
-            If fext.Length > 0 AndAlso fext.ToUpper <> dotymlext AndAlso fext.ToUpper <> dotunziext Then
+            If fext.Length > 0 AndAlso fext.ToUpper <> dot_compressed_ext AndAlso fext.ToUpper <> dot_plain_ext Then
                 fbase = GetFileName(ffull)
                 fext = ""
             End If
@@ -419,8 +419,8 @@ Public Class clsFileName
         ' For a Luna type with no extension, the compressed name is tried before the plain one in
         ' each folder.
         If fext.Length = 0 AndAlso IsLunaFile(typ) Then
-            fexts.Add(fbase & dotymlext)
-            fexts.Add(fbase & dotunziext)
+            fexts.Add(fbase & dot_compressed_ext)
+            fexts.Add(fbase & dot_plain_ext)
         Else
             fexts.Add(fbase & fext)
         End If

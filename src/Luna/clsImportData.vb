@@ -569,7 +569,7 @@ Public Class clsImportData
             ln = columns.Length
         Else
             Dim colname As New List(Of String)
-            Dim conecttion As New List(Of String)
+            Dim connection_list As New List(Of String)
             Dim kk1 As String = "\["
             Dim kk2 As String = "\]"
             Dim kr11 As String = "{{{{{"
@@ -599,7 +599,7 @@ Public Class clsImportData
                                 ' Text after a name's "]" up to the next "[" becomes that column's
                                 ' connector. Names left empty by the split are skipped and not
                                 ' counted.
-                                conecttion.Add(If(fls.Length > 1, fls(1), ""))
+                                connection_list.Add(If(fls.Length > 1, fls(1), ""))
                                 ln += 1
                             End If
                         Else
@@ -613,22 +613,22 @@ Public Class clsImportData
                         colname.Item(i) = colname.Item(i).Replace(kr11, "[").Replace(kr12, "]")
                     End If
                 Next
-                For i = 0 To conecttion.Count - 1
-                    If conecttion.Item(i).Contains(kr11) OrElse conecttion.Item(i).Contains(kr12) Then
-                        conecttion.Item(i) = conecttion.Item(i).Replace(kr11, "[").Replace(kr12, "]")
+                For i = 0 To connection_list.Count - 1
+                    If connection_list.Item(i).Contains(kr11) OrElse connection_list.Item(i).Contains(kr12) Then
+                        connection_list.Item(i) = connection_list.Item(i).Replace(kr11, "[").Replace(kr12, "]")
                     End If
                 Next
             ElseIf ls < 0 Then
                 header = ""
                 colname.Add(cname)
-                conecttion.Add("")
+                connection_list.Add("")
                 ln = 1
             Else
                 ln = -1
             End If
             If ln >= 0 Then
                 columns = colname.ToArray
-                connections = conecttion.ToArray
+                connections = connection_list.ToArray
             End If
         End If
         ' The caller must pass a non-null columns array: on a -1 result it is left as passed and
@@ -649,7 +649,7 @@ Public Class clsImportData
         Dim ln As Integer = 0
         Dim cn As String = cname
         Dim colname As New List(Of String)
-        Dim conecttion As New List(Of String)
+        Dim connection_list As New List(Of String)
         Dim ls As Integer = cn.IndexOf("[")
         Dim le As Integer = cn.IndexOf("]")
         If ls >= 0 AndAlso le > (ls + 1) Then
@@ -668,12 +668,12 @@ Public Class clsImportData
                         Dim cns As String = fls(0)
                         If cns.Length > 0 Then
                             colname.Add(cns)
-                            conecttion.Add(If(fls.Length > 1, fls(1), ""))
+                            connection_list.Add(If(fls.Length > 1, fls(1), ""))
                             ln += 1
                         End If
                     Else
                         colname.Add("")
-                        conecttion.Add(If(fls.Length > 0, fls(0), ""))
+                        connection_list.Add(If(fls.Length > 0, fls(0), ""))
                         ln += 1
                     End If
                 End If
@@ -681,12 +681,12 @@ Public Class clsImportData
         Else
             header = cname
             colname.Add(cname)
-            conecttion.Add("")
+            connection_list.Add("")
             ln = 0
         End If
         If ln >= 0 Then
             columns = colname.ToArray
-            connections = conecttion.ToArray
+            connections = connection_list.ToArray
         End If
         For i = 0 To columns.Length - 1
             columns(i) = columns(i).Trim

@@ -716,8 +716,8 @@ Partial Public Class clsLabelPrint : Implements IDisposable
                     mprint_info = work
                 Catch ex As IO.InvalidDataException
                     Try
-                        Using zip_strm As New IO.FileStream(fn, IO.FileMode.Open, IO.FileAccess.Read)
-                            work = ser.Deserialize(zip_strm)
+                        Using plain_strm As New IO.FileStream(fn, IO.FileMode.Open, IO.FileAccess.Read)
+                            work = ser.Deserialize(plain_strm)
                             mprint_info = work
                         End Using
                     Catch ex1 As Exception

@@ -40,13 +40,13 @@ Partial Public Class clsLayoutField
         ' tab is the fallback. With mgrid_keydigit > 0, delimitor stays Nothing (Chr(0)) and the
         ' text is cut by digit count below.
         If mgrid_keydigit = 0 Then
-            Dim dmitor As String
+            Dim delimitors As String
 
-            dmitor = vbTab & "," & ";"
-            If mgrid_keycrlf = False Then dmitor &= vbCr
+            delimitors = vbTab & "," & ";"
+            If mgrid_keycrlf = False Then delimitors &= vbCr
 
             '分割文字探索
-            For Each cc As Char In dmitor
+            For Each cc As Char In delimitors
                 If txdata.IndexOf(cc) >= 0 Then
                     delimitor = cc
                     Exit For

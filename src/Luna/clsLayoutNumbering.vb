@@ -218,17 +218,17 @@ Public Class clsLayoutNumberingConverter
                               ByVal value As Object, _
                               ByVal destinationType As System.Type) As Object
         If destinationType Is GetType(System.String) AndAlso TypeOf value Is clsLayoutNumbering Then
-            Dim fnt As clsLayoutNumbering = DirectCast(value, clsLayoutNumbering)
+            Dim numbering As clsLayoutNumbering = DirectCast(value, clsLayoutNumbering)
             Dim rtn As String = ""
-            Dim tpnm As String = EnumDisplayNameAttribute.GetDisplayName(GetType(clsLayoutNumbering.enNumberingType), fnt.Type)
-            ' Reading fnt.Name here may generate and store a NUM name on an unnamed instance, so
-            ' just showing the object in an editor assigns its name.
-            If fnt.Type <> clsLayoutNumbering.enNumberingType.No Then
+            Dim type_name As String = EnumDisplayNameAttribute.GetDisplayName(GetType(clsLayoutNumbering.enNumberingType), numbering.Type)
+            ' Reading numbering.Name here may generate and store a NUM name on an unnamed instance,
+            ' so just showing the object in an editor assigns its name.
+            If numbering.Type <> clsLayoutNumbering.enNumberingType.No Then
                 ' Example for the defaults with a first generated name: NUM1=(１０進数,0,1,1).
                 rtn = String.Format("{0}=({1},{2},{3},{4})", _
-                            fnt.Name, tpnm, fnt.Initial, fnt.Skip, fnt.Repeat)
+                            numbering.Name, type_name, numbering.Initial, numbering.Skip, numbering.Repeat)
             Else
-                rtn = String.Format("{0}=({1})", fnt.Name, tpnm)
+                rtn = String.Format("{0}=({1})", numbering.Name, type_name)
             End If
             Return rtn
         End If

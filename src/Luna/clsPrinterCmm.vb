@@ -575,7 +575,7 @@ Public Class clsPrinterCmm
         Dim adj_x As Single
 
         Dim prt_flist As List(Of cls_print_field)
-        Dim prt_list As cls_print_field
+        Dim prt_field As cls_print_field
 
         Dim label_size As SizeF
         Dim offset As SizeF
@@ -603,7 +603,7 @@ Public Class clsPrinterCmm
 
                 With lab_field
                     If .Print = False Then Continue For
-                    prt_list = New cls_print_field(lab_field)
+                    prt_field = New cls_print_field(lab_field)
                     prt_flag = True
 
                     ' A block is sent as a whole only if every printable child uses the block's
@@ -633,7 +633,7 @@ Public Class clsPrinterCmm
                         End If
                     End If
                     If prt_flag = True Then
-                        prt_flist.Add(prt_list)
+                        prt_flist.Add(prt_field)
                     End If
                 End With
             Next

@@ -786,13 +786,13 @@ Namespace Luna
     ''' </summary>
     Shared Function GetPrinterInfo(ByVal printerName As String) As API.PRINTER_INFO_2
         Dim hPrinter As IntPtr
-        Dim pinter_info As API.PRINTER_INFO_2
+        Dim printer_info As API.PRINTER_INFO_2
 
         If Not API.OpenPrinter(printerName, hPrinter, IntPtr.Zero) Then
             Throw New Win32Exception(System.Runtime.InteropServices.Marshal.GetLastWin32Error())
         End If
 
-        Dim pinter_info_ptr As IntPtr = IntPtr.Zero
+        Dim printer_info_ptr As IntPtr = IntPtr.Zero
         Dim pi2_size As Integer
         Dim pi2_value As Integer
         Try
@@ -800,17 +800,17 @@ Namespace Luna
             If pi2_size <= 0 Then
                 Throw New Exception(clsMessage.Text("GetPrinter 失敗"))
             End If
-            pinter_info_ptr = AllocHGlobal(pi2_size)
-            If Not API.GetPrinter(hPrinter, 2, pinter_info_ptr, pi2_size, pi2_value) Then
+            printer_info_ptr = AllocHGlobal(pi2_size)
+            If Not API.GetPrinter(hPrinter, 2, printer_info_ptr, pi2_size, pi2_value) Then
                 Throw New Win32Exception(System.Runtime.InteropServices.Marshal.GetLastWin32Error())
             End If
-            pinter_info = CType(PtrToStructure(pinter_info_ptr, GetType(API.PRINTER_INFO_2)), API.PRINTER_INFO_2)
-            Return pinter_info
+            printer_info = CType(PtrToStructure(printer_info_ptr, GetType(API.PRINTER_INFO_2)), API.PRINTER_INFO_2)
+            Return printer_info
         Finally
             ' The handle is closed and the buffer freed on every path, including after the
             ' structure has been read.
             API.ClosePrinter(hPrinter)
-            FreeHGlobal(pinter_info_ptr)
+            FreeHGlobal(printer_info_ptr)
         End Try
     End Function
 

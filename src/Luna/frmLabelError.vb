@@ -117,26 +117,26 @@ Public Class frmLabelError
                     word(2) = message.Substring(3)
                 End If
 
-                Dim i As New ListViewItem(word)
+                Dim item As New ListViewItem(word)
 
                 Select Case cate
                     Case 1 'ˆ—‘Ώœƒoƒbƒ`
-                        i.BackColor = Color.PaleGreen
-                        i.Font = fa
+                        item.BackColor = Color.PaleGreen
+                        item.Font = fa
                     Case 2 '×ƒGƒ‰[ˆÈ‰º
-                        i.ForeColor = Color.White
-                        i.BackColor = Color.Red
-                        i.Font = fa
+                        item.ForeColor = Color.White
+                        item.BackColor = Color.Red
+                        item.Font = fa
                     Case 3 '‘z’èŠO“ü—Íƒ`ƒFƒbƒN
-                        i.ForeColor = Color.White
-                        i.BackColor = Color.Red
-                        i.Font = fa
+                        item.ForeColor = Color.White
+                        item.BackColor = Color.Red
+                        item.Font = fa
                         ' Only category 3 blocks printing, and only while the cancel-print button
                         ' is visible.
                         mprint_prohibit = True
                 End Select
 
-                .Items.Add(i)
+                .Items.Add(item)
             Next
             ' Column widths are fitted to content after all rows are added, which replaces the
             ' initial widths.
