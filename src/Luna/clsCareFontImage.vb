@@ -221,7 +221,7 @@ Public Class clsCareFontImage
 
 				' 文字は透過して描画
 				GDI.SetBkMode(hdc, GDI.TRANSPARENT)
-				GDI.SetMapMode(hdc, 1)
+				GDI.SetMapMode(hdc, GDI.MM_TEXT)
 
 				GDI.SetTextColor(hdc, GDI.ColorToCOLORREF(Color.Black))
 				GDI.TextOut(hdc, 0, 0, mfont_chars.Chars(idx).ToString(), 1)
@@ -360,7 +360,7 @@ Public Class clsCareFontImage
 		lf.lfItalic = (0)
 		lf.lfUnderline = (0)
 		lf.lfStrikeOut = (0)
-		lf.lfCharSet = (1)
+		lf.lfCharSet = (FontCharSet.DEFAULT)
 		lf.lfOutPrecision = (GDI.OUT_TT_PRECIS)
 		lf.lfClipPrecision = (0)
 		lf.lfQuality = (GDI.ANTIALIASED_QUALITY)

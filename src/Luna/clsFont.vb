@@ -43,7 +43,7 @@ Public Class clsFont
             IsTrueType = True
             If hdc = IntPtr.Zero Then Return
             Dim lf As New LOGFONT
-            lf.lfCharSet = 1
+            lf.lfCharSet = FontCharSet.DEFAULT
             lf.lfFaceName = font_name
             Dim hfont As IntPtr = GDI.CreateFontIndirect(lf)
             Dim hold As IntPtr = GDI.SelectObject(hdc, hfont)

@@ -589,7 +589,7 @@ Partial Public Class clsLayoutField
         draw_count = 0
         ' A cached bitmap is reused unless bit 1 of mdraw_flag is set. In that case it returns
         ' True without looking at the keys.
-        If mbitmap_buffer IsNot Nothing AndAlso (CInt(mdraw_flag) And 1) = 0 Then
+        If mbitmap_buffer IsNot Nothing AndAlso (mdraw_flag And enDrawFlag.Field) = 0 Then
             draw_bitmap_buffer(g, SizeF.Empty, PointF.Empty, enDrawOrgin.orgLeftTop, False)
             Return True
         End If

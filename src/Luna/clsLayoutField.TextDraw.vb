@@ -247,7 +247,7 @@ Partial Public Class clsLayoutField
             Next
             GDI.EndPath(ghdc)
 
-            Dim hpen As IntPtr = GDI.CreatePen(0, ol_sz, GDI.ColorToCOLORREF(Me.OutlineColor))
+            Dim hpen As IntPtr = GDI.CreatePen(GDI.PenStyle.PS_SOLID, ol_sz, GDI.ColorToCOLORREF(Me.OutlineColor))
 
             Dim hpen_old As IntPtr = GDI.SelectObject(ghdc, hpen)
             GDI.StrokePath(ghdc)

@@ -20,8 +20,8 @@ Namespace Luna
 			Dim hfnt_old As IntPtr
 			Dim scale As Single = 1
 			hfnt_old = IntPtr.Zero
-			' Mode 1 is MM_TEXT, so measured rectangles are in device pixels.
-			GDI.SetMapMode(ghdc, 1)
+			' In MM_TEXT, measured rectangles are in device pixels.
+			GDI.SetMapMode(ghdc, GDI.MM_TEXT)
 			Do
 				hfnt = gdi_create_font(ghdc, scale)
 				If hfnt <> IntPtr.Zero Then hfnt_old = GDI.SelectObject(ghdc, hfnt)
@@ -286,7 +286,7 @@ Namespace Luna
 			hdc = g.GetHdc
 			hfnt = gdi_create_font(hdc, fname, fsize, fstyle, 0)
 			If hfnt <> IntPtr.Zero Then hfnt_old = GDI.SelectObject(hdc, hfnt)
-			GDI.SetMapMode(hdc, 1)
+			GDI.SetMapMode(hdc, GDI.MM_TEXT)
 			rct = gdi_measure_string(hdc, txt, siz, flags, align, lines, info)
 			' The font is deleted only after the previous font is selected back.
 			If hfnt_old <> IntPtr.Zero Then

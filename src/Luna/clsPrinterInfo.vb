@@ -280,9 +280,9 @@ Namespace Luna
                             End With
                         Next
                     End With
-                    ' An orientation of 2 is DMORIENT_LANDSCAPE. Width and height are swapped so
-                    ' PaperWidth and PaperHeight describe the page as printed.
-                    If dev.dmOrientation = 2 Then
+                    ' In landscape, width and height are swapped so PaperWidth and PaperHeight
+                    ' describe the page as printed.
+                    If dev.dmOrientation = GDI.DEVMODE.DMORIENT_LANDSCAPE Then
                         clsShared.Swap(Of Single)(paper_size.Width, paper_size.Height)
                     End If
                     .PaperWidth = paper_size.Width
