@@ -254,7 +254,7 @@ ByRef iCh As Integer, ByRef iTrailing As Integer) As Integer
         ' Without a breakable point, a wrap needs ccnt > 1, so a lone cluster wider than width
         ' stays on its line and the loop keeps moving. An IsOverTrailChar cluster is placed on the
         ' current line even past width.
-        If CInt(xpos_t + llen) > m_format_info.width Then
+        If xpos_t + llen > m_format_info.width Then
           If breakable = True Then
             If back_to_breakable(cidx, ccnt) = True Then
               can_fold = True

@@ -1717,7 +1717,7 @@ Partial Public Class clsLabel
             Get
                 ' The value is shown rounded to one decimal, but the stored size is not rounded.
                 ' For example, 50.26 displays as 50.3 and is saved as 50.26.
-                Return CType(Math.Round(CType(msize.Width, Double), 1), Single)
+                Return CType(Math.Round(msize.Width, 1), Single)
             End Get
             Set(ByVal Value As Single)
                 msize.Width = Value
@@ -1726,7 +1726,7 @@ Partial Public Class clsLabel
         <PropertyDisplayName("サイズ縦(mm)"), Category(CATEGORY_BASIC), XmlIgnore(), Description("パターンの縦サイズ(mm)")> _
         Public Property Height() As Single
             Get
-                Return CType(Math.Round(CType(msize.Height, Double), 1), Single)
+                Return CType(Math.Round(msize.Height, 1), Single)
             End Get
             Set(ByVal Value As Single)
                 msize.Height = Value
@@ -2154,7 +2154,7 @@ Partial Public Class clsLabel
         <Category("レイアウト面"), Description("この面の横サイズ(mm)"), XmlIgnore(), PropertyDisplayName("サイズ横(mm)")> _
         Public Property Width() As Single
             Get
-                Return CType(Math.Round(CType(msize.Width, Double), 1), Single)
+                Return CType(Math.Round(msize.Width, 1), Single)
             End Get
             Set(ByVal Value As Single)
                 msize.Width = Value
@@ -2169,7 +2169,7 @@ Partial Public Class clsLabel
         <Description("この面の縦サイズ(mm)"), PropertyDisplayName("サイズ縦(mm)"), Category("レイアウト面"), XmlIgnore()> _
         Public Property Height() As Single
             Get
-                Return CType(Math.Round(CType(msize.Height, Double), 1), Single)
+                Return CType(Math.Round(msize.Height, 1), Single)
             End Get
             Set(ByVal Value As Single)
                 msize.Height = Value

@@ -320,11 +320,11 @@ Public Class clsPrinterCmm
                     print_callback(frm, PCMD_STOP, 0)
                 Else
                     print_callback(frm, PSTS_UPDATE, print_done_cnt)
-                    print_execute(CInt(print_req_cnt))
+                    print_execute(print_req_cnt)
                     If print_error = True Then
                         print_callback(frm, PSTS_ERROR, print_err_msg)
                     Else
-                        print_done_cnt = CInt(print_req_cnt)
+                        print_done_cnt = print_req_cnt
                         print_callback(frm, PSTS_UPDATE, print_done_cnt)
                         print_callback(frm, PSTS_END, print_done_cnt)
                         ret = True
@@ -334,7 +334,7 @@ Public Class clsPrinterCmm
                 ' The copies are sent in batches of unit. For cnt 25 and unit 10, the batches are
                 ' 10, 10 and 5, with an OK/Cancel pause after each batch except the last.
                 Dim n As Integer
-                n = CInt(print_req_cnt)
+                n = print_req_cnt
                 Do While n > 0
                     If print_stop = True Then
                         print_callback(frm, PCMD_STOP, 0)
@@ -1360,22 +1360,22 @@ bar_end:
         Dim label_x As Integer = CInt(label_rect.X * 10)
 
         If def.px < label_x Then
-            dx = CInt(label_x)
-            skip_x = prt_def.PrtMmToDot(CInt(label_x - def.px))
+            dx = label_x
+            skip_x = prt_def.PrtMmToDot(label_x - def.px)
         Else
-            dx = CInt(def.px)
+            dx = def.px
             skip_x = 0
         End If
 
         Dim label_r As Integer = CInt(label_rect.Right * 10)
-        Dim dx2 As Integer = CInt(def.px + prt_def.PrtDotToMm(def.dw))
+        Dim dx2 As Integer = def.px + prt_def.PrtDotToMm(def.dw)
         If dx2 > label_r Then
-            dr = CInt(def.dw - prt_def.PrtMmToDot(dx2 - label_r))
+            dr = def.dw - prt_def.PrtMmToDot(dx2 - label_r)
         Else
             dr = def.dw
         End If
 
-        dw = CInt(dr - skip_x)
+        dw = dr - skip_x
         If dw <= 0 Then Exit Sub
 
         ' The byte count per row is the pixel width rounded up to whole bytes. For example, 100
@@ -1384,19 +1384,19 @@ bar_end:
 
         If def.py < 0 Then
             dy = 0
-            skip_y = prt_def.PrtMmToDot(CInt(Math.Abs(def.py)))
+            skip_y = prt_def.PrtMmToDot(Math.Abs(def.py))
         Else
-            dy = CInt(def.py)
+            dy = def.py
             skip_y = 0
         End If
         Dim label_b As Integer = CInt(label_rect.Bottom * 10)
-        Dim dy2 As Integer = CInt(def.py + prt_def.PrtDotToMm(def.dh))
+        Dim dy2 As Integer = def.py + prt_def.PrtDotToMm(def.dh)
         If dy2 > label_b Then
-            rerc = CInt(def.dh - prt_def.PrtMmToDot(dy2 - label_b))
+            rerc = def.dh - prt_def.PrtMmToDot(dy2 - label_b)
         Else
             rerc = def.dh
         End If
-        dh = CInt(rerc - skip_y)
+        dh = rerc - skip_y
 
         Dim dno As String
         dno = String.Format("{0:X2}", def.imgno)

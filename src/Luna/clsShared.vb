@@ -78,8 +78,8 @@ Public Class clsShared
   ''' <returns></returns>
   ''' <remarks></remarks>
   Public Shared Function ImageSizeFit(ByVal orgsize As Size, ByVal fitsize As Size) As Size
-    Dim rX As Double = CType(fitsize.Width, Double) / CType(orgsize.Width, Double)
-    Dim rY As Double = CType(fitsize.Height, Double) / CType(orgsize.Height, Double)
+    Dim rX As Double = fitsize.Width / orgsize.Width
+    Dim rY As Double = fitsize.Height / orgsize.Height
     Dim rBase As Double = Math.Min(rX, rY)
     ' CInt rounds to nearest with ties to even, so a side can differ by one pixel from the exact
     ' product.

@@ -21,7 +21,7 @@ Namespace Luna
     ''' </summary>
     Public Overrides Property Text() As String
       Get
-        Return CStr(lblCustomPanel.Text)
+        Return lblCustomPanel.Text
       End Get
       Set(ByVal value As String)
         lblCustomPanel.Text = value

@@ -94,7 +94,7 @@ Public Class frmFieldEdit
                             Dim cn As Integer = 0, aw As Integer
                             Dim fmt As clsLayoutFormat() = Me.field.TabFormat
                             If fmt IsNot Nothing AndAlso fmt.Length > 0 Then
-                                ReDim Me.column_font(CType(fmt.Length - 1, Integer))
+                                ReDim Me.column_font(fmt.Length - 1)
                                 For Each col As Column In .Cols
                                     ' Columns beyond the format list keep the default style; the
                                     ' jump ends styling at the first such column.
