@@ -37,8 +37,7 @@ Public Class EnumDisplayNameAttribute
     Dim fi As FieldInfo = typ.GetField(enname)
     Dim attrs As Attribute = Attribute.GetCustomAttribute(fi, GetType(EnumDisplayNameAttribute))
     Dim attr As EnumDisplayNameAttribute = TryCast(attrs, EnumDisplayNameAttribute)
-    Dim dispname As String = If(attr Is Nothing, "", attr.GetName())
-    Return dispname
+    Return If(attr Is Nothing, "", attr.GetName())
   End Function
 
   ''' <summary>

@@ -922,12 +922,10 @@ Partial Public Class clsHanSheet
     ''' The printable bound mhan_bound converted to pixels at dpi.
     ''' </summary>
     Public Function HanBoundPixel(ByVal dpi As SizeF) As Rectangle
-        Dim rc As Rectangle = clsPrinter.MmToPixel(dpi, mhan_bound)
-        Return rc
+        Return clsPrinter.MmToPixel(dpi, mhan_bound)
     End Function
     Public Function MarginePixel(ByVal dpi As SizeF) As Rectangle
-        Dim rc As Rectangle = clsPrinter.MmToPixel(dpi, mhan_info.Margine)
-        Return rc
+        Return clsPrinter.MmToPixel(dpi, mhan_info.Margine)
     End Function
     Public Function HanLabelCount() As Integer
         Return mhan_count.Width * mhan_count.Height

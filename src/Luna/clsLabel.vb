@@ -1483,8 +1483,7 @@ Partial Public Class clsLabel
     Public Shared Function ThumbnailBlockFile(ByVal fn As String) As String
         ' Only the path is built here; the file may not exist.
         Dim dir As String = Path.Combine(clsFileName.GetDirectoryName(fn, ""), "_Luna_Option")
-        Dim t As String = Path.Combine(dir, clsFileName.GetFileNameWithoutExtension(fn, "") & mthumbnail_ext)
-        Return t
+        Return Path.Combine(dir, clsFileName.GetFileNameWithoutExtension(fn, "") & mthumbnail_ext)
     End Function
 
 #End Region

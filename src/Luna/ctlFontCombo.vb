@@ -107,8 +107,7 @@ Public Class ToolStripFontDropDown
 		End With
 	End Sub
 	Private Shared Function CreateControlInstance() As Control
-		Dim cp As ctlFontCombo = New ctlFontCombo
-		Return cp
+		Return New ctlFontCombo
 	End Function
 
 	<Category("acs拡張")> _
