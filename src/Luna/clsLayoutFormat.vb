@@ -795,36 +795,34 @@ Public Class clsLayoutFormat
         Dim str As String = txt.Trim
         Dim vals As Double = 0
         If cu Is Nothing Then cu = System.Globalization.CultureInfo.CurrentCulture
-        If cu IsNot Nothing Then
-            Try
-                ' Full-width digits and signs are narrowed first so they can parse. If the
-                ' conversion fails for this locale, the text is used as is.
-                str = StrConv(str, VbStrConv.Narrow, cu.LCID)
-            Catch ex As Exception
+        Try
+            ' Full-width digits and signs are narrowed first so they can parse. If the
+            ' conversion fails for this locale, the text is used as is.
+            str = StrConv(str, VbStrConv.Narrow, cu.LCID)
+        Catch ex As Exception
 
-            End Try
-            ' NumberStyles.Number accepts a sign, a decimal point and cu's group separators, but
-            ' not a currency or percent sign. So "1,234.5" parses here, while "50%" falls through
-            ' to the next branch.
-            If Double.TryParse(str, System.Globalization.NumberStyles.Number, cu.NumberFormat, vals) Then
-                v = vals
-            Else
-                Try
-                    ' The fallback needs a leading digit. Val turns "50%" into 50 and "12abc" into
-                    ' 12, while "-5%" or "abc" return False. Val reads '.' as the decimal
-                    ' separator regardless of cu.
-                    If str.Trim.Length > 0 AndAlso Char.IsDigit(str, 0) Then
-                        '先頭が数字なら
-                        str = str.Replace("%", "")
-                        str = str.Replace("％", "")
-                        v = Val(str)
-                    Else
-                        ValText = False
-                    End If
-                Catch ex As Exception
+        End Try
+        ' NumberStyles.Number accepts a sign, a decimal point and cu's group separators, but
+        ' not a currency or percent sign. So "1,234.5" parses here, while "50%" falls through
+        ' to the next branch.
+        If Double.TryParse(str, System.Globalization.NumberStyles.Number, cu.NumberFormat, vals) Then
+            v = vals
+        Else
+            Try
+                ' The fallback needs a leading digit. Val turns "50%" into 50 and "12abc" into
+                ' 12, while "-5%" or "abc" return False. Val reads '.' as the decimal
+                ' separator regardless of cu.
+                If str.Trim.Length > 0 AndAlso Char.IsDigit(str, 0) Then
+                    '先頭が数字なら
+                    str = str.Replace("%", "")
+                    str = str.Replace("％", "")
+                    v = Val(str)
+                Else
                     ValText = False
-                End Try
-            End If
+                End If
+            Catch ex As Exception
+                ValText = False
+            End Try
         End If
     End Function
     ''' <summary>
