@@ -117,6 +117,16 @@ Public Class SheetTests : Implements IDisposable
             Next
             Assert.Equal(Color.White.ToArgb, img.GetPixel(95, 95).ToArgb)
         End Using
+        ' 中央マーク(十字、長さ4mm)は用紙端から 4+5mm、用紙幅 210mm の中央
+        With sh.HanInfo
+            .TrimCenter = clsHanSheet.clsHanSheetInfo.enHanCenterTrim.Plus
+            .TrimLineLength = 4
+            .TrimCenterOffset = 5
+        End With
+        Using img As Bitmap = CType(sh.MakePreview(0, Nothing, 254), Bitmap)
+            Assert.True(img.GetPixel(1040, 90).R < 128)
+            Assert.True(img.GetPixel(1050, 80).R < 128)
+        End Using
     End Sub
 
     <Fact> Public Sub OutputImageWritesBmpPagesAndMultiPageTiff()
@@ -147,6 +157,15 @@ Public Class SheetTests : Implements IDisposable
                 .TiffBW = True
             End With
             sh.OutputImage(map, New Integer() {0})
+            ' 鏡像: 1件で埋めた面のどの位置も同じ向き(列 c の左端は (10+32c)mm、254dpi は 10px/mm)
+            sh.HanInfo.LabelMirrorFace0 = clsHanSheet.clsHanSheetInfo.enHanLabelMirror.Mirror1
+            Using img As Bitmap = CType(sh.MakePreview(0, map, 254), Bitmap)
+                For x As Integer = 0 To 299 Step 2
+                    For y As Integer = 0 To 199 Step 2
+                        Assert.Equal(img.GetPixel(100 + x, 100 + y).ToArgb, img.GetPixel(420 + x, 100 + y).ToArgb)
+                    Next
+                Next
+            End Using
         End Using
         Assert.False(File.Exists(Path.Combine(mdir, "page_01.tif")))
         Using img As Image = Image.FromFile(Path.Combine(mdir, "page.tif"))

@@ -767,8 +767,9 @@ Partial Public Class clsHanSheet
                                 End If
                                 Select Case pmir
                                     Case clsHanSheetInfo.enHanLabelMirror.Mirror1
-                                        ' RotateFlip changes the slot bitmap itself, not a copy.
-                                        image.RotateFlip(RotateFlipType.RotateNoneFlipX)
+                                        ' RotateFlip changes the slot bitmap itself, not a copy,
+                                        ' so a slot that reuses the last drawing is not flipped again.
+                                        If flg_import Then image.RotateFlip(RotateFlipType.RotateNoneFlipX)
                                     Case Else
                                 End Select
                                 Select Case pdir
@@ -1225,7 +1226,7 @@ Partial Public Class clsHanSheet
                 ' to.
                 Dim cx As Single = prect.Width / 2
                 Dim cy As Single = prect.Height / 2
-                Dim cen_offset As Single = .TrimCenterOffset
+                Dim cen_offset As Single = clsPrinter.MmToPixel(g.DpiX, .TrimCenterOffset)
                 mx += cen_offset
                 draw_center(g, tm_pen, cx, mx, 0, 0)
                 draw_center(g, tm_pen, cx, prect.Height - mx, prect.Height, 1)
