@@ -70,6 +70,25 @@ Public Class FormsTests : Implements IDisposable
             Assert.Equal(ok, frm.IsUpdate)
         Next
         Assert.Equal("新しい文字", fld.ValueString)
+        ' プロパティのページで数でない文字の大きさを入れて閉じても、文字は入り大きさは元のまま
+        Dim size As Single = fld.FontHeight
+        Dim edit As New frmFieldEdit
+        Assert.True(edit.Setup(mhost, mlayout, fld, mlayout.RectangleToScreen(mlayout.ClientRectangle)))
+        edit.Show()
+        Application.DoEvents()
+        edit.tsExpand.PerformClick()
+        edit.txtMultiLine.Text = "大きさ不明"
+        edit.cbxTextFontSize.Text = "大"
+        edit.cbxTextFontSize.Focus()
+        edit.txtMultiLine.Focus()
+        Dim thrown As Exception = Nothing
+        Dim on_error As Threading.ThreadExceptionEventHandler = Sub(s, e) thrown = e.Exception
+        AddHandler Application.ThreadException, on_error
+        edit.tsOkButton.PerformClick()
+        RemoveHandler Application.ThreadException, on_error
+        Assert.Null(thrown)
+        Assert.Equal("大きさ不明", fld.ValueString)
+        Assert.Equal(size, fld.FontHeight)
     End Sub
 
     <Fact> Public Sub ToolboxPageSavedLoadedAndDroppedAsField()

@@ -360,8 +360,9 @@ SkipWidth:
                             If Me.edit_property Then
                                 With Me.field
                                     .FontName = Me.cbxTextFont.Text
-                                    ' The size box text must convert to Single here.
-                                    .FontHeight = CType(Me.cbxTextFontSize.Text, Single)
+                                    ' A size box text that is not a number leaves the size as it was.
+                                    Dim font_size As Single
+                                    If Single.TryParse(Me.cbxTextFontSize.Text, font_size) Then .FontHeight = font_size
                                 End With
                             End If
                         Else
