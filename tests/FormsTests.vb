@@ -132,6 +132,8 @@ Public Class FormsTests : Implements IDisposable
             Dim fld As clsLayoutField = New clsMasterItem("", "", grd, 2, 2).ToField(mlayout.Label)
             Assert.Equal("あお", fld.ValueString)
         End Using
+        ' 読めない表ファイルは空の表として渡さない
+        Assert.Throws(Of IOException)(Function() New clsMultiTable(clsMultiTable.enTableType.tblText, Path.Combine(mdir, "none.LNTX")))
     End Sub
 
     <Fact> Public Sub PropertyGridShowsFieldTypeProperties()

@@ -52,9 +52,9 @@ Public Class clsMultiTable
     Public Sub New(ByVal typ As enTableType, ByVal fn As String)
         mtype = typ
         init_data_table()
-        ' The load result is ignored. If no file is found or reading fails, the table stays empty
-        ' but keeps its columns.
-        load_data_table(fn)
+        ' A table file that is not found or can't be read is reported, so an empty table is never
+        ' taken for the stored one.
+        If Not load_data_table(fn) Then Throw New IOException("テーブルファイルを読み込めません - " + fn)
     End Sub
 
     Public Function ColumnDisplayName() As String()
