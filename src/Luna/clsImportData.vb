@@ -1051,8 +1051,9 @@ Public Class clsImportData
     ''' <summary>
     ''' In-memory filter: reads the whole table and keeps rows whose key cell, as a trimmed String,
     ''' equals keyvalue exactly. The comparison is case-sensitive and keyvalue is not trimmed.
-    ''' Requested fields missing from the table come back as "". fields must not be Nothing. Returns
-    ''' an empty table when no row matches, and Nothing when the key column is absent.
+    ''' Requested fields missing from the table come back as "". Nothing, an empty array or a single
+    ''' empty name selects all columns. Returns an empty table when no row matches, and Nothing when
+    ''' the key column is absent.
     ''' </summary>
     Private Function get_data_table_custom(ByVal tbl As String, ByVal keycol As String, ByVal keyvalue As String, ByVal fields() As String) As DataTable
         Dim udt As DataTable = Nothing
@@ -1064,6 +1065,9 @@ Public Class clsImportData
                 If ki < 0 Then
                     Me.ErrorListAdd(True, clsMessage.Text("キーのカラムがありません"))
                 Else
+                    If fields Is Nothing OrElse fields.Length = 0 OrElse (fields.Length = 1 AndAlso fields(0).Length = 0) Then
+                        fields = fds.ToArray
+                    End If
                     ReDim fis(fields.Length - 1)
                     udt = New DataTable
                     For i = 0 To fields.Length - 1
@@ -1071,7 +1075,7 @@ Public Class clsImportData
                         udt.Columns.Add(fields(i))
                     Next
                     For i = 0 To dt.Rows.Count - 1
-                        If CType(dt.Rows(i).Item(ki), String).Trim = keyvalue Then
+                        If dt.Rows(i).Item(ki).ToString.Trim = keyvalue Then
                             Dim dr As DataRow = udt.NewRow
                             For j = 0 To fis.Length - 1
                                 fi = fis(j)
