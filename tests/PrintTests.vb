@@ -59,6 +59,15 @@ Public Class PrintTests : Implements IDisposable
             Assert.Equal(Printing.PrinterResolutionKind.Custom, res.Kind)
             Assert.Equal(300, res.X)
         End Using
+        ' a VP driver: the head enables read from the printer's DEVMODE stay when the paper is assigned
+        Using info As New clsPrinterInfo With {.PrinterName = "PDF", .DriverName = "CMM VP-4000"}
+            info.PrinterProperty = "A4"
+            Assert.False(info.HeadInfo2.HeadEnable)
+            info.Devmode = New Byte(503) {}
+            info.HeadInfo2.HeadEnable = True
+            info.PrinterProperty = "A4"
+            Assert.True(info.HeadInfo2.HeadEnable)
+        End Using
     End Sub
 
     <Fact> Public Sub MergePrintPrintsTheCountOfEachRow()

@@ -302,8 +302,7 @@ Namespace Luna
                 Cursor.Current = last_cursor
             End If
             ' This string becomes the new PrinterProperty value. Assigning it runs update_printer,
-            ' which for VP printers can reset the head enables that were just set from the
-            ' DEVMODE.
+            ' which keeps the head enables just read while the DEVMODE is held.
             Return paper_name
         End Function
     End Class
@@ -490,8 +489,8 @@ Namespace Luna
     End Function
 
     ''' <summary>
-    ''' Keeps the PrintDocument on the current printer and, for CMM printers, reloads the model's
-    ''' head defaults. It is called on every PrinterProperty assignment.
+    ''' Keeps the PrintDocument on the current printer and, for CMM printers with no DEVMODE read
+    ''' yet, reloads the model's head defaults. It is called on every PrinterProperty assignment.
     ''' </summary>
     Private Sub update_printer()
         If mprint_doc IsNot Nothing Then
@@ -767,8 +766,12 @@ Namespace Luna
             FreeHGlobal(hDevModeIn)
             API.ClosePrinter(hPrinter)
         End Try
-        ' The output buffer is returned whether or not DocumentProperties succeeded, and this
-        ' method never frees it. The caller owns the returned memory.
+        ' On failure the output buffer is freed and zero returned. Otherwise the caller owns the
+        ' returned memory.
+        If Not returnVal Then
+            FreeHGlobal(hDevModeOut)
+            hDevModeOut = IntPtr.Zero
+        End If
         Return hDevModeOut
     End Function
 
@@ -1381,7 +1384,7 @@ Namespace Luna
     End Function
 
     Private Sub update_cmm_printer()
-        If IsCmmVP() Then
+        If IsCmmVP() AndAlso mdevmode_raw Is Nothing Then
             cls_cmm_info_cache.GetHeadDefault(mprinter_name, mpaper_name, Me)
         End If
     End Sub
