@@ -169,7 +169,7 @@ Public Class frmPrintDialog
                 End If
 
                 ' A network printer's "\\server\name" is kept as one file name in the folder.
-                Dim path As String = IO.Path.Combine(setting_path, String.Join("_", deviceName.Split(IO.Path.GetInvalidFileNameChars())) & DEV_EXT)
+                Dim path As String = IO.Path.Combine(setting_path, clsFileName.RemoveInvalidChar(deviceName) & DEV_EXT)
                 Using fs As New FileStream(path, FileMode.Create, FileAccess.Write)
                     fs.Write(arr, 0, arr.Length)
                     fs.Close()
@@ -197,7 +197,7 @@ Public Class frmPrintDialog
         Dim path As String
 
         If IO.Path.GetExtension(printerName).Length = 0 Then
-            path = IO.Path.Combine(setting_path, String.Join("_", printerName.Split(IO.Path.GetInvalidFileNameChars())) & DEV_EXT)
+            path = IO.Path.Combine(setting_path, clsFileName.RemoveInvalidChar(printerName) & DEV_EXT)
         Else
             path = printerName
         End If
